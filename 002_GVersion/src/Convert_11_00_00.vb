@@ -78,7 +78,7 @@ Module Convert_11_00_00
         If gvmdbGSDControl.AddColumn("ACSkiCompany", "DAZDatabase", "varchar(128) null") Then
           ' feed with data
           Dim pdsnGSDControl As New GBasic.GDsn
-          Dim pvbtGSD370RefDB As GBasic.GDeclaration.EDBDriverType = GBasic.GDeclaration.EDBDriverType.EDBMSSQL
+          Dim pvbtGSD370RefDB As GBasic.GDeclaration.EDBDriverType = GBasic.GDeclaration.EDBDriverType.EDBSQLServer
           If pdsnGSDControl.Find("SD370", pvbtGSD370RefDB) Then
             ' There is no WHERE clause, so every ACSkiCompany row receives the server and database
             ' of the SD370 data source.
@@ -214,7 +214,7 @@ Module Convert_11_00_00
         gblnOpenDataBase = gvmdbDTA.DropColumn("Partner", "LocalDTA")
       End If
 
-      If gvmdbDTA.BaseType = GBasic.GDeclaration.EDBDriverType.EDBMSSQL Then
+      If gvmdbDTA.BaseType = GBasic.GDeclaration.EDBDriverType.EDBSQLServer Then
         ' KeyNumber is renamed to Identification through add, copy and drop. Each step runs only
         ' if the previous one succeeded, so KeyNumber stays when the copy fails.
         gblnOpenDataBase = gvmdbDTA.AddColumn("TicketItem", "Identification", "char(50) null")
@@ -340,12 +340,12 @@ Module Convert_11_00_00
   ''' </summary>
   Private Sub AddNewServices()
     ' Service created with company + user rights
-    AddNewServiceCompanyAndUser("SGDProfile", "80000000000000001000000000000000", 38, GDeclaration.ECashDeskType.ECTBackOffice Or GDeclaration.ECashDeskType.ECTOperationCenter, True, GDeclaration.EAddNewService.EANSUserDefault, "Service_Code = 'SGDUser'")
+    AddNewServiceCompanyAndUser("SGDProfile", "80000000000000001000000000000000", 38, GDeclaration.ECashDeskType.ECDTBackOffice Or GDeclaration.ECashDeskType.ECTOperationCenter, True, GDeclaration.EAddNewService.EANSUserDefault, "Service_Code = 'SGDUser'")
     ' Service created with company + user rights
     AddNewServiceCompanyAndUser("SGDProfileUpd", "80000000000000001000000000000001", 0, GDeclaration.ECashDeskType.ECTOperationCenter, True, GDeclaration.EAddNewService.EANSUserDefault, "Service_Code = 'SGDUserUpd'")
 
     ' Service created with company + user rights
-    AddNewServiceCompanyAndUser("SCRMCMDeleteCard", "00100000000000000000000000000112", 259, GDeclaration.ECashDeskType.ECTBackOffice Or GDeclaration.ECashDeskType.ECTOperationCenter Or GDeclaration.ECashDeskType.ECTeStation, True, GDeclaration.EAddNewService.EANSUserDefault, "Service_Code='SCRMCMUpdate'")
+    AddNewServiceCompanyAndUser("SCRMCMDeleteCard", "00100000000000000000000000000112", 259, GDeclaration.ECashDeskType.ECDTBackOffice Or GDeclaration.ECashDeskType.ECTOperationCenter Or GDeclaration.ECashDeskType.ECTeStation, True, GDeclaration.EAddNewService.EANSUserDefault, "Service_Code='SCRMCMUpdate'")
 
     ' Service created with company + user rights
     AddNewServiceCompanyAndUser("SCashDeskInventory", "00000400000000000000000000000000", 260, GDeclaration.ECashDeskType.ECTSelfService, True, GDeclaration.EAddNewService.EANSUserDefault, "")
@@ -1139,14 +1139,14 @@ Module Convert_11_00_00
     Dim objGGClient As GVMDB
 
 
-    astrDatabaseTypes(GDeclaration.EDatabases.EDGGClient) = "GGClient"
-    astrDatabaseTypes(GDeclaration.EDatabases.EDGGClientLocal) = "GGClientLocal"
+    astrDatabaseTypes(GDeclaration.DatabaseEnum.GGClient) = "GGClient"
+    astrDatabaseTypes(GDeclaration.DatabaseEnum.GGClientLocal) = "GGClientLocal"
 
     gCfgGGClient.Init(GLocalPath & "\LocalIni\GGClient.ini")
 
     ' Both client databases are processed in turn. If the first cannot be opened, the loop exits
     ' and the local database is not attempted.
-    For eAppType As GDeclaration.EDatabases = GDeclaration.EDatabases.EDGGClient To GDeclaration.EDatabases.EDGGClientLocal
+    For eAppType As GDeclaration.DatabaseEnum = GDeclaration.DatabaseEnum.GGClient To GDeclaration.DatabaseEnum.GGClientLocal
       objGGClient = New GVMDB
       gblnOpenDataBase = gCfgGGClient.ReadString("LocalDatabase", astrDatabaseTypes(eAppType), "", gstrGGClientDatabaseName)
       If gblnOpenDataBase Then
@@ -1365,7 +1365,7 @@ Module Convert_11_00_00
 
     ' Indexes are created only when the GSale data source exists and is SQL Server. Each CREATE
     ' INDEX result is overwritten, so one failure does not stop the others.
-    If gdsnGSale.Find("GSale", gvmdbGSale.BaseType) AndAlso gvmdbGSale.BaseType = GBasic.GDeclaration.EDBDriverType.EDBMSSQL Then
+    If gdsnGSale.Find("GSale", gvmdbGSale.BaseType) AndAlso gvmdbGSale.BaseType = GBasic.GDeclaration.EDBDriverType.EDBSQLServer Then
       gblnOpenDataBase = gvmdbGSale.Init(gdsnGSale.Name)
     End If
 

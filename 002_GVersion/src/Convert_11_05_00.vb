@@ -109,7 +109,7 @@ Module Convert_11_05_00
 
         ' Changes run only on SQL Server, and only when IsUpdatable(VERSION) is True.
         ' Otherwise GDTA is left as it is and gets no version stamp.
-        If (rc = True) AndAlso (gGVMDB.IsUpdatable(VERSION)) AndAlso (gGVMDB.BaseType = GBasic.GDeclaration.EDBDriverType.edtMSSQLServer) Then
+        If (rc = True) AndAlso (gGVMDB.IsUpdatable(VERSION)) AndAlso (gGVMDB.BaseType = GBasic.GDeclaration.EDBDriverType.EDBSQLServer) Then
 
             'OrderItemHistory table
             sQuery = "CREATE TABLE OrderItemHistory"

@@ -40,7 +40,7 @@ Module Convert_12_00_00
         If (rc = True) Then rc = gGVMDB.Init(gDatabaseName)
 
         ' Not ... <> is the same as =, so this runs on SQL Server only.
-        If (rc = True) AndAlso (gGVMDB.IsUpdatable(VERSION)) AndAlso (Not gGVMDB.BaseType <> GBasic.GDeclaration.EDBDriverType.edtMSSQLServer) Then
+        If (rc = True) AndAlso (gGVMDB.IsUpdatable(VERSION)) AndAlso (Not gGVMDB.BaseType <> GBasic.GDeclaration.EDBDriverType.EDBSQLServer) Then
 
             Dim gQueryResult As GBasic.GMDBResultSet = Nothing
 

@@ -87,7 +87,7 @@ Module Convert_12_02_00
         rc = gGConfig.ReadString("Database", "GDTA", "GDTA", gDatabaseName)
         If rc Then rc = gGVMDB.Init(gDatabaseName)
 
-        If rc AndAlso gGVMDB.IsUpdatable(VERSION) AndAlso gGVMDB.BaseType = GBasic.GDeclaration.EDBDriverType.edtMSSQLServer Then
+        If rc AndAlso gGVMDB.IsUpdatable(VERSION) AndAlso gGVMDB.BaseType = GBasic.GDeclaration.EDBDriverType.EDBSQLServer Then
             ' The table name starts with a digit, so it must stay bracketed. Both AddColumn
             ' results are ignored, and the version is stamped anyway.
             rc = gGVMDB.AddColumn("[370WebCashDesk]", "TicketSellerId", "varchar(15) null")

@@ -314,7 +314,7 @@ Module Convert_13_00_00
             bRes = gData.Init(DBName)
         End If
 
-        If bRes AndAlso gData.IsUpdatable(VERSION) AndAlso gData.BaseType = GDeclaration.EDBDriverType.SQLServerFamilyTypeDBD Then
+        If bRes AndAlso gData.IsUpdatable(VERSION) AndAlso gData.BaseType = GBasic.GDeclaration.EDBDriverType.EDBSQLServer Then
             ' Existing rows get CashDeskId -1, so the new not-null column is filled before the key
             ' is rebuilt over it. Each call overwrites bRes, so no step depends on an earlier one.
             bRes = gData.ExecuteQuery("ALTER TABLE [370WebCashDesk] DROP CONSTRAINT [370WebCashDesk_PK]")

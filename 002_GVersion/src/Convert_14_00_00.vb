@@ -157,7 +157,7 @@ Module Convert_14_00_00
 
         If bRes Then bRes = gData.Init(DBName)
         ' Only SQL Server family databases are changed; others keep their version.
-        If bRes AndAlso gData.IsUpdatable(VERSION) AndAlso gData.BaseType = GBasic.GDeclaration.EDBDriverType.SQLServerFamilyTypeDBD Then
+        If bRes AndAlso gData.IsUpdatable(VERSION) AndAlso gData.BaseType = GBasic.GDeclaration.EDBDriverType.EDBSQLServer Then
 
             ' The new column is nullable with no default, so existing rows start empty until the
             ' copy below fills them.

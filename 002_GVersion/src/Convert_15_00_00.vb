@@ -36,7 +36,7 @@ Module Convert_15_00_00
                 ' extended; only the extension is skipped.
                 If Not IsDataBaseAlreadyUpdated(vmdb) Then
                     ' SQL Server gets varchar(512); every other driver gets LONGTEXT.
-                    If vmdb.BaseType = GBasic.GDeclaration.EDBDriverType.EDDTSql Then
+                    If vmdb.BaseType = GBasic.GDeclaration.EDBDriverType.EDBSQLServer Then
                         vmdb.ExtendColumn("Config", "IComment", "varchar (512) null")
                     Else
                         vmdb.ExtendColumn("Config", "IComment", "LONGTEXT null")
@@ -76,7 +76,7 @@ Module Convert_15_00_00
         bOk = gconfig.ReadString("Database", "GDTA", "GDTA", sDatabaseName, False)
         If bOk Then bOk = vmdb.Init(sDatabaseName)
         If bOk And vmdb.IsUpdatable(VERSION) Then
-            If vmdb.BaseType = GBasic.GDeclaration.EDBDriverType.EDDTSql Then
+            If vmdb.BaseType = GBasic.GDeclaration.EDBDriverType.EDBSQLServer Then
                 '---------------- Needed for the SKI Solution
                 sSQL = "SELECT ACPermissionSerialNumber FROM TicketItem WHERE TicketItemID IS NULL"
                 rs = Nothing

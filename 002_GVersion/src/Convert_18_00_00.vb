@@ -53,7 +53,7 @@ Module Convert_18_00_00
 		Dim Req As String
 		' The table is created only on a SQL Server base that IsUpdatable accepts for this
 		' version.
-		If P.Init("Gsale") And P.BaseType = GDeclaration.EDBDriverType.SQLSERVER And P.IsUpdatable(VERSION) Then
+		If P.Init("Gsale") And P.BaseType = GBasic.GDeclaration.EDBDriverType.EDBSQLServer And P.IsUpdatable(VERSION) Then
 			'Traitement de la base Gsale SQL 
 			'afin de créer la table ReaderLog
 			Req = "CREATE TABLE ReaderLog "
@@ -303,7 +303,7 @@ Module Convert_18_00_00
 
 		If Rc Then
 			If P.IsUpdatable(VERSION) Then
-				If P.BaseType = GDeclaration.EDBDriverType.SQLSERVER Then
+				If P.BaseType = GBasic.GDeclaration.EDBDriverType.EDBSQLServer Then
 
 					Rc = P.AddColumn("Config", "PITCash", "Char(5) null", Nothing, Nothing)
 					Rc = P.AddColumn("Config", "PITCreditCard", "Char(5) null", Nothing, Nothing)
@@ -388,7 +388,7 @@ Module Convert_18_00_00
 				Rc = P.ExecuteQuery("UPDATE ArchiveOrder SET ExpiryDate=" & Date_Null.DateVBtoSQL(P.BaseType))
 
 				' SQL Server gets varchar(512), and every other base type gets LONGTEXT.
-				If P.BaseType = GDeclaration.EDBDriverType.SQLSERVER Then
+				If P.BaseType = GBasic.GDeclaration.EDBDriverType.EDBSQLServer Then
 					Rc = P.AddColumn("Config", "QuoteBodyText", "varchar(512) null", Nothing, Nothing)
 				Else
 					Rc = P.AddColumn("Config", "QuoteBodyText", "LONGTEXT null", Nothing, Nothing)

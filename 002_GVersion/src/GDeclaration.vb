@@ -53,6 +53,20 @@ Friend Module GDeclaration
         ECDTAuxInterCentral = 8
         ECDTCashDesk = 16
         ECDTSlotMachine = 32
+        ECDTBackOffice = 64
+        ECTOperationCenter = 128
+        ECTeStation = 256
+        ECTSelfService = 512
+        ECDTCS = 1024
+        ECDTLiner = 2048
+        ECDTPAD = 4096
+        ECDTFBOCP = 8192
+        CDTLevel1R1 = 16384
+        CDTLevel2R3 = 32768
+        ECDTRemoteDevices = 65536
+        ECDTBuild37 = 131072
+        ECDTMBWS = 262144
+        DTD2V = 524288
     End Enum
 
 

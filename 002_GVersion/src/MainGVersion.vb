@@ -549,7 +549,7 @@ Module MainGVersion
         ' An SQL Server DSN of that name counts as success untouched. Otherwise the DSN is
         ' (re)defined as Access on dbq.
         If bKeepExistingSQLServer Then
-            If mDsn.Find(dsnName, GBasic.GDeclaration.EDBDriverType.EDBTSQLServer) Then
+            If mDsn.Find(dsnName, GBasic.GDeclaration.EDBDriverType.EDBSQLServer) Then
                 Return True
             End If
         End If
@@ -1305,7 +1305,7 @@ Module MainGVersion
 
             ' For SQL Server DSNs, an .mdb left in GPath\DB is checked. One that fails to open or
             ' has another version than NewVersion is moved aside.
-            If msDSN.Type = GBasic.GDeclaration.EDBDriverType.EDBTSQLServer Then
+            If msDSN.Type = GBasic.GDeclaration.EDBDriverType.EDBSQLServer Then
                 ' SQL database
                 If System.IO.File.Exists(dbPath) Then
                     Dim cVersion As String = ""

@@ -102,7 +102,7 @@ Public Class frmRepair
             Dim sAccessName As String = iDB.ToString & ".mdb"
 
             Dim sDescr As String
-            If dsn.Type = GBasic.GDeclaration.EDBDriverType.SQLServer Then
+            If dsn.Type = GBasic.GDeclaration.EDBDriverType.EDBSQLServer Then
                 sDescr = dsn.SQLServer & " (" & dsn.SQLDatabase & ")"
             Else
                 Dim sMDBFileName As String = dsn.AccessDBQ
@@ -130,7 +130,7 @@ Public Class frmRepair
 
                     sDescr &= " - Database is not accessible (see GVersion log file)"
                     sDescr &= " - DSN=<" & sDsn & ">"
-                    If dsn.Type = GBasic.GDeclaration.EDBDriverType.Access Then
+                    If dsn.Type = GBasic.GDeclaration.EDBDriverType.EDBJet Then
                         sDescr &= " DBQ=<" & dsn.AccessDBQ & "> SystemDB=<" & dsn.AccessSystemDB & ">"
                     End If
                 End If
