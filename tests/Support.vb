@@ -1,0 +1,105 @@
+Imports System.IO
+
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>
+''' An installation laid by the stand-in installer in a folder of its own, with its own registry
+''' (MONO_REGISTRY_PATH, HOME) and SQL Server data folder, and GVersion run on it as a process.
+''' </summary>
+Public Class Installation
+    Public Shared ReadOnly RepoRoot As String = FindRepoRoot()
+    Private Shared ReadOnly Configuration As String = New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory.TrimEnd("/"c)).Parent.Name
+
+    Public ReadOnly Root As String
+    Public ReadOnly Env As New Dictionary(Of String, String)
+
+    Public ReadOnly Property G7 As String
+        Get
+            Return Path.Combine(Root, "G7")
+        End Get
+    End Property
+    Public ReadOnly Property GPath As String
+        Get
+            Return Path.Combine(Root, "GPath")
+        End Get
+    End Property
+    Public ReadOnly Property GLocal As String
+        Get
+            Return Path.Combine(Root, "GLocal")
+        End Get
+    End Property
+
+    Private Shared Function FindRepoRoot() As String
+        Dim d As String = AppDomain.CurrentDomain.BaseDirectory
+        While Not File.Exists(Path.Combine(d, "BackEnd.slnx"))
+            d = Path.GetDirectoryName(d.TrimEnd("/"c))
+        End While
+        Return d
+    End Function
+
+    Public Shared Function Bin(ByVal project As String, ByVal exe As String) As String
+        Return Path.Combine(RepoRoot, project, "bin", Configuration, "net48", exe)
+    End Function
+
+    ''' <summary>Lays an installation with the installer's arguments (see stubs/Installer).</summary>
+    Public Sub New(ParamArray installArgs As String())
+        Root = Path.Combine(Path.GetTempPath(), "gv-" & Guid.NewGuid().ToString("N").Substring(0, 8))
+        Directory.CreateDirectory(Root)
+        Env("MONO_REGISTRY_PATH") = Path.Combine(Root, "registry")
+        Env("HOME") = Path.Combine(Root, "home")
+        Env("GSQLSERVER_DATA") = Path.Combine(Root, "sql")
+        Env("MONO_IOMAP") = "all"
+        Env("PATH") = Path.Combine(RepoRoot, "stubs", "bin") & ":" & Environment.GetEnvironmentVariable("PATH")
+        Directory.CreateDirectory(Env("HOME"))
+        Dim result = Run(Bin("stubs/Installer", "Install.exe"), Root & " " & String.Join(" ", installArgs))
+        Assert.True(result.ExitCode = 0, result.Output)
+    End Sub
+
+    ''' <summary>Runs a program under Mono with this installation's environment; returns its exit code and output.</summary>
+    Public Function Run(ByVal exe As String, ByVal args As String, Optional ByVal timeoutSeconds As Integer = 300) As (ExitCode As Integer, Output As String)
+        Dim psi As New ProcessStartInfo("mono", """" & exe & """ " & args) With {
+            .UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True}
+        For Each kv In Env
+            psi.EnvironmentVariables(kv.Key) = kv.Value
+        Next
+        Using p As Process = Process.Start(psi)
+            Dim err = p.StandardError.ReadToEndAsync()
+            Dim out As String = p.StandardOutput.ReadToEnd()
+            If Not p.WaitForExit(timeoutSeconds * 1000) Then
+                p.Kill()
+                Throw New TimeoutException(exe & " " & args & " did not end")
+            End If
+            Return (p.ExitCode, out & err.Result)
+        End Using
+    End Function
+
+    Public Function GVersion(ByVal switch As String) As (ExitCode As Integer, Output As String)
+        Return Run(Bin("002_GVersion/src", "GVersion.exe"), switch)
+    End Function
+
+    ''' <summary>The one GVersion log in GLocal\Log, or Nothing.</summary>
+    Public Function LogText() As String
+        Dim logs As String() = If(Directory.Exists(Path.Combine(GLocal, "Log")), Directory.GetFiles(Path.Combine(GLocal, "Log"), "GVersion_*.log"), New String() {})
+        Return If(logs.Length = 0, Nothing, File.ReadAllText(logs(logs.Length - 1)))
+    End Function
+
+    ''' <summary>The rows of a query on a SQLite (.mdb or stand-in SQL Server) file.</summary>
+    Public Shared Function Query(ByVal file As String, ByVal sql As String) As DataTable
+        Using cn As New Mono.Data.Sqlite.SqliteConnection("Data Source=" & file & ";FailIfMissing=True")
+            cn.Open()
+            Using cmd As New Mono.Data.Sqlite.SqliteCommand(sql, cn)
+                Dim t As New DataTable
+                t.Load(cmd.ExecuteReader())
+                Return t
+            End Using
+        End Using
+    End Function
+
+    Public Function IniValue(ByVal file As String, ByVal section As String, ByVal key As String) As String
+        Dim c As New GBasic.GConfig
+        c.Init(file)
+        Dim v As String = Nothing
+        c.ReadString(section, key, Nothing, v)
+        Return v
+    End Function
+End Class
