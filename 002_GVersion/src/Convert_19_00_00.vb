@@ -77,7 +77,7 @@ Module Convert_19_00_00
 
 		Trace("UpdateGSale " & Root)
 
-		vFileName = Dir(Root & "\*.MDB")
+		vFileName = Dir(Root & "\*.mdb")
 		If vFileName <> "" Then
 			Do
 				' Only .MDB files whose name contains "-" are treated as GSale bases holding cash

@@ -112,7 +112,7 @@ Module MainGVersion
             Try
                 Kill(GPath & "\DB\GAccount.mdb")
                 Kill(GPath & "\DB\GInvoicing.mdb")
-                Kill(GPath & "\DB\GImportExport.MDB")
+                Kill(GPath & "\DB\GImportExport.mdb")
             Catch ex As Exception
 
             End Try
@@ -142,7 +142,7 @@ Module MainGVersion
         'Second Install : apply  GVersion files
         SeasonCode = ReadSeasonCode()
         ' Installed version from GPath\INI, target version from the model folder. A missing
-        ' GBASIC.INI gives "", which CompareVersion turns into 255.
+        ' GBasic.ini gives "", which CompareVersion turns into 255.
         ReadVersion(GPath + "\INI", OldVersion)
         ReadVersion(G7Path + "\MODELINI", NewVersion)
 
@@ -566,7 +566,7 @@ Module MainGVersion
     End Function
 
     ''' <summary>
-    ''' Reads [IXNOREL] VERSION from GBASIC.INI in that folder, the key UpdateVersionINI writes.
+    ''' Reads [IXNOREL] VERSION from GBasic.ini in that folder, the key UpdateVersionINI writes.
     ''' Version is "" when the file or key is absent. This call also resets the shared Dir
     ''' enumeration.
     ''' </summary>
@@ -574,7 +574,7 @@ Module MainGVersion
         Dim File As String
 
         Dim myPath As String = SubDirectory & "\"
-        File = Dir(myPath & "GBASIC.INI", FileAttribute.Normal)
+        File = Dir(myPath & "GBasic.ini", FileAttribute.Normal)
         If File = "" Then
             Version = ""
         Else
@@ -595,7 +595,7 @@ Module MainGVersion
 
         ' As in CopyAll, files are finished before subfolders because Dir has one shared state.
         ' Each database is opened, stamped and disposed before the next Dir() call.
-        SourceFile = Dir(Root & "\*.MDB", FileAttribute.Normal)
+        SourceFile = Dir(Root & "\*.mdb", FileAttribute.Normal)
 
         If SourceFile <> "" Then
             Do
@@ -640,7 +640,7 @@ Module MainGVersion
 
         Dim Directory As New GBasic.GDirectory
 
-        SourceFile = Dir(Root & "\*.INI", FileAttribute.Normal)
+        SourceFile = Dir(Root & "\*.ini", FileAttribute.Normal)
 
         If SourceFile <> "" Then
             Do
@@ -744,9 +744,9 @@ Module MainGVersion
         Try
             System.IO.Directory.CreateDirectory(GLocalPath & "\Log")
             ' The name is fixed once per process, e.g.
-            ' GLocalPath\log\GVersion_yyyy_MM_dd_HHmmss.log, so every call afterwards appends to
-            ' the same file. "\Log" and "\log" are the same folder on Windows.
-            If _LogFileName = "" Then : _LogFileName = GLocalPath & "\log\GVersion_" & Now().ToString("yyyy_MM_dd_HHmmss") + ".log" : End If
+            ' GLocalPath\Log\GVersion_yyyy_MM_dd_HHmmss.log, so every call afterwards appends to
+            ' the same file.
+            If _LogFileName = "" Then : _LogFileName = GLocalPath & "\Log\GVersion_" & Now().ToString("yyyy_MM_dd_HHmmss") + ".log" : End If
         Catch ex As Exception
 
         End Try
