@@ -77,6 +77,35 @@ Public Class Installation
         Return Run(Bin("002_GVersion/src", "GVersion.exe"), switch)
     End Function
 
+    ''' <summary>
+    ''' Runs GVersion and answers its message boxes in turn: each answer is "caption|keys", the keys
+    ''' (xdotool names, e.g. "Return" or "Tab Return") sent once a window of that caption shows.
+    ''' </summary>
+    Public Function GVersion(ByVal switch As String, ParamArray answers As String()) As (ExitCode As Integer, Output As String)
+        Dim task = System.Threading.Tasks.Task.Run(Function() GVersion(switch))
+        For Each answer As String In answers
+            Dim parts As String() = answer.Split("|"c)
+            Dim deadline As Date = Now.AddSeconds(120)
+            Do
+                Assert.False(task.IsCompleted, "GVersion ended before showing " & parts(0) & ": " & If(task.IsCompleted, task.Result.Output, ""))
+                Assert.True(Now < deadline, "No window " & parts(0))
+                System.Threading.Thread.Sleep(300)
+            Loop While XDoTool("search --onlyvisible --name """ & parts(0) & """").Trim() = ""
+            System.Threading.Thread.Sleep(300)
+            XDoTool("key " & parts(1))
+        Next
+        Return task.Result
+    End Function
+
+    Private Shared Function XDoTool(ByVal args As String) As String
+        Dim psi As New ProcessStartInfo("xdotool", args) With {.UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True}
+        Using p As Process = Process.Start(psi)
+            Dim out As String = p.StandardOutput.ReadToEnd()
+            p.WaitForExit()
+            Return out
+        End Using
+    End Function
+
     ''' <summary>The one GVersion log in GLocal\Log, or Nothing.</summary>
     Public Function LogText() As String
         Dim logs As String() = If(Directory.Exists(Path.Combine(GLocal, "Log")), Directory.GetFiles(Path.Combine(GLocal, "Log"), "GVersion_*.log"), New String() {})
