@@ -156,6 +156,7 @@ Namespace GBasic
         Private Shared ReadOnly Rules As (Pattern As Regex, Replacement As MatchEvaluator)() = {
             (New Regex("^\s*(SELECT\s+(?:DISTINCT\s+)?)TOP\s+(\d+)\s+(.*)$", RegexOptions.IgnoreCase Or RegexOptions.Singleline), Function(m) m.Groups(1).Value & m.Groups(3).Value & " LIMIT " & m.Groups(2).Value),
             (New Regex("^\s*DROP\s+INDEX\s+(\S+)\s+ON\s+\S+\s*$", RegexOptions.IgnoreCase), Function(m) "DROP INDEX " & m.Groups(1).Value),
+            (New Regex("\bAS\s+Default\b", RegexOptions.IgnoreCase), Function(m) "AS [Default]"),
             (New Regex("^(?!.*\bDEFAULT\b)(\s*ALTER\s+TABLE\s+\S+\s+ADD\s+(?:COLUMN\s+)?\S+\s+([A-Za-z]+)[^,]*?\bNOT\s+NULL)\s*$", RegexOptions.IgnoreCase), Function(m) m.Value & " DEFAULT " & ZeroOf(m.Groups(2).Value))
         }
 

@@ -86,6 +86,13 @@ Public Class Installation
         For Each answer As String In answers
             Dim parts As String() = answer.Split("|"c)
             Dim deadline As Date = Now.AddSeconds(120)
+            ' "*caption|keys" answers every such window until GVersion ends.
+            If parts(0).StartsWith("*") Then
+                While Not task.Wait(300)
+                    If XDoTool("search --onlyvisible --name """ & parts(0).Substring(1) & """").Trim() <> "" Then XDoTool("key " & parts(1))
+                End While
+                Exit For
+            End If
             Do
                 Assert.False(task.IsCompleted, "GVersion ended before showing " & parts(0) & ": " & If(task.IsCompleted, task.Result.Output, ""))
                 Assert.True(Now < deadline, "No window " & parts(0))

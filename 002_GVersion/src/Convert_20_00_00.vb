@@ -31,7 +31,7 @@ Module Convert_20_00_00
       ' same variable.
       GSDControl_Config.ReadString("SD370", "Login", sqlLogin, sqlLogin, False)
       ' Existing rows take the login as the default value required by the not null column.
-      gSDControlGVMDB.AddColumn("Config", "SqlLogin", "varchar(255) not null", sqlLogin, Nothing)
+      gSDControlGVMDB.AddColumn("Config", "SqlLogin", "varchar(255) not null", GBasic.GBString.VBtoSQL(sqlLogin), Nothing)
       gSDControlGVMDB.Dispose()
     End If
   End Sub

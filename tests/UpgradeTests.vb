@@ -1,0 +1,89 @@
+Imports System.IO
+
+Public Class UpgradeTests
+
+    Private Shared Function Version(ByVal file As String) As String
+        Return CStr(Installation.Query(file, "SELECT VersionNumber FROM Ixnorel").Rows(0)(0))
+    End Function
+
+    Private Shared Function Columns(ByVal file As String, ByVal table As String) As String()
+        Return Installation.Query(file, "PRAGMA table_info(" & table & ")").Rows.Cast(Of DataRow).Select(Function(r) CStr(r("name")).Trim()).ToArray()
+    End Function
+
+    <Fact>
+    Public Sub Admin_From19_BringsSettingsAndDatabasesTo21()
+        Dim inst As New Installation("--version", "19.0.0")
+        Dim db = Function(name As String) Path.Combine(inst.GPath, "DB", name & ".mdb")
+        Assert.Equal(0, inst.GVersion("-admin").ExitCode)
+
+        For Each ini In Directory.GetFiles(Path.Combine(inst.GPath, "INI"), "*.ini")
+            Assert.Equal("21.0.0", inst.IniValue(ini, "IXNOREL", "VERSION"))
+        Next
+        For Each mdb In Directory.GetFiles(Path.Combine(inst.GPath, "DB"), "*.mdb", SearchOption.AllDirectories)
+            Assert.Equal("21.0.0", Version(mdb))
+        Next
+        Assert.Equal("21.0.0", Version(Path.Combine(inst.GLocal, "DB", "GGClientLocal.mdb")))
+        Assert.Equal("gsdlogin", Installation.Query(db("GSDControl"), "SELECT SqlLogin FROM Config").Rows(0)(0))
+        Assert.Contains("PersonalData", Columns(db("GData"), "MoreInfo"))
+        Dim config = Columns(db("GACDTA"), "Config")
+        Assert.Contains("BaseServiceURL", config)
+        Assert.Contains("UseOcc", config)
+        Assert.DoesNotContain("InventoryServiceURL", config)
+        Assert.DoesNotContain("SalesServiceURL", config)
+        Dim label = Installation.Query(Path.Combine(inst.G7, "Message", "GMGData.mdb"), "SELECT English FROM Message WHERE Domain=59 AND Code=282").Rows(0)(0)
+        Assert.Equal(label, Installation.Query(db("GSafe"), "SELECT Label FROM Service WHERE Code='SED3VExcelSheets'").Rows(0)(0))
+        Dim log = inst.LogText()
+        Assert.Contains("[GACDTA] ExecuteQuery ALTER TABLE Config DROP COLUMN SalesServiceURL" & vbCrLf & "OK", log)
+        Assert.Contains("Fin du GVersion", log)
+    End Sub
+
+    <Fact>
+    Public Sub Admin_From10_OnDatabasesWithOnlyIxnorel_RunsEveryStep()
+        Dim inst As New Installation("--version", "10.0.0", "--only-ixnorel")
+        Assert.Equal(0, inst.GVersion("-admin", "*GVersion|Return").ExitCode)
+        Dim log = inst.LogText()
+        For Each v In {"10.1.0", "11.0.0", "15.0.0", "19.0.0", "21.0.0"}
+            Assert.Contains("CONVERSION " & v, log)
+        Next
+        Assert.DoesNotContain("La conversion a echou", log)
+        Assert.Equal("21.0.0", inst.IniValue(Path.Combine(inst.GPath, "INI", "GBasic.ini"), "IXNOREL", "VERSION"))
+        Assert.Equal("21.0.0", Version(Path.Combine(inst.GPath, "DB", "GData.mdb")))
+    End Sub
+
+    <Fact>
+    Public Sub Admin_WithSqlServerDatabases_StampsThemAndChecksTheSharedDatabases()
+        Dim inst As New Installation("--version", "19.0.0", "--sql", "GSale", "--accounts", "SQL")
+        ' An .mdb left under DB for a SQL Server DSN, at another version; an Access one gone.
+        Dim leftover = Path.Combine(inst.GPath, "DB", "GSale.mdb")
+        File.Copy(Path.Combine(inst.GPath, "DB", "GDTA.mdb"), leftover)
+        File.Delete(Path.Combine(inst.GPath, "DB", "GStock.mdb"))
+        Assert.Equal(0, inst.GVersion("-admin").ExitCode)
+
+        Dim server = Path.Combine(inst.Env("GSQLSERVER_DATA"), "(local)")
+        Assert.Equal("21.0.0", Version(Path.Combine(server, "GSale.db")))
+        Assert.Equal("21.0.0", Version(Path.Combine(server, "GAccount01.db")))
+        Assert.Equal("21.0.0", Version(Path.Combine(server, "GInvoicing01.db")))
+        Assert.False(File.Exists(leftover))
+        Assert.Equal("19.0.0", Version(Path.Combine(inst.GPath, "OLDDB", "GSale1.mdb")))
+        Assert.Equal("21.0.0", Version(Path.Combine(inst.GPath, "DB", "GStock.mdb")))
+    End Sub
+
+    <Fact>
+    Public Sub Admin_OnANewerInstallation_SaysSoAndChangesNothing()
+        Dim inst As New Installation("--version", "22.0.0")
+        Assert.Equal(0, inst.GVersion("-admin", "Procédure de mise à jour|Return").ExitCode)
+        Assert.Equal("22.0.0", inst.IniValue(Path.Combine(inst.GPath, "INI", "GBasic.ini"), "IXNOREL", "VERSION"))
+        Assert.Equal("22.0.0", Version(Path.Combine(inst.GPath, "DB", "GData.mdb")))
+        Assert.False(File.Exists(Path.Combine(inst.GPath, "UpdateAP")))
+    End Sub
+
+    <Fact>
+    Public Sub Interactive_ConfirmedWithBackup_CopiesDbAndIniThenUpgrades()
+        Dim inst As New Installation("--version", "19.0.0")
+        Dim caption = "Procédure de mise à jour"
+        Assert.Equal(0, inst.GVersion("", caption & "|Return", caption & "|Return", caption & "|Return").ExitCode)
+        Assert.Equal("19.0.0", Version(Path.Combine(inst.GPath, "DB19.0.0", "GData.mdb")))
+        Assert.Equal("19.0.0", inst.IniValue(Path.Combine(inst.GPath, "INI19.0.0", "GBasic.ini"), "IXNOREL", "VERSION"))
+        Assert.Equal("21.0.0", Version(Path.Combine(inst.GPath, "DB", "GData.mdb")))
+    End Sub
+End Class
