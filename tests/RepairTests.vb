@@ -3,7 +3,8 @@ Imports System.IO
 ''' <summary>
 ''' GVersion -r on a laid installation, driven as a user would under the test's X display
 ''' (xvfb-run): xdotool clicks the screen's buttons by their names and answers the message boxes,
-''' and the list is read back through the screen's own Copy to Clipboard (xclip).
+''' and the list is read back through the screen's own Copy to Clipboard (xclip; Debian packages
+''' xdotool and xclip).
 ''' </summary>
 Public Class RepairTests
 
