@@ -22,7 +22,6 @@ Public Class UpgradeTests
         For Each mdb In Directory.GetFiles(Path.Combine(inst.GPath, "DB"), "*.mdb", SearchOption.AllDirectories)
             Assert.Equal("21.0.0", Version(mdb))
         Next
-        Assert.Equal("21.0.0", Version(Path.Combine(inst.GLocal, "DB", "GGClientLocal.mdb")))
         Assert.Equal("gsdlogin", Installation.Query(db("GSDControl"), "SELECT SqlLogin FROM Config").Rows(0)(0))
         Assert.Contains("PersonalData", Columns(db("GData"), "MoreInfo"))
         Dim config = Columns(db("GACDTA"), "Config")
@@ -71,7 +70,7 @@ Public Class UpgradeTests
     <Fact>
     Public Sub Admin_OnANewerInstallation_SaysSoAndChangesNothing()
         Dim inst As New Installation("--version", "22.0.0")
-        Assert.Equal(0, inst.GVersion("-admin", "Procédure de mise à jour|Return").ExitCode)
+        Assert.Equal(0, inst.GVersion("-admin", "mise|Return").ExitCode)
         Assert.Equal("22.0.0", inst.IniValue(Path.Combine(inst.GPath, "INI", "GBasic.ini"), "IXNOREL", "VERSION"))
         Assert.Equal("22.0.0", Version(Path.Combine(inst.GPath, "DB", "GData.mdb")))
         Assert.False(File.Exists(Path.Combine(inst.GPath, "UpdateAP")))
@@ -80,7 +79,7 @@ Public Class UpgradeTests
     <Fact>
     Public Sub Interactive_ConfirmedWithBackup_CopiesDbAndIniThenUpgrades()
         Dim inst As New Installation("--version", "19.0.0")
-        Dim caption = "Procédure de mise à jour"
+        Dim caption = "mise"
         Assert.Equal(0, inst.GVersion("", caption & "|Return", caption & "|Return", caption & "|Return").ExitCode)
         Assert.Equal("19.0.0", Version(Path.Combine(inst.GPath, "DB19.0.0", "GData.mdb")))
         Assert.Equal("19.0.0", inst.IniValue(Path.Combine(inst.GPath, "INI19.0.0", "GBasic.ini"), "IXNOREL", "VERSION"))

@@ -1349,7 +1349,7 @@ Module MainGVersion
                 End If
             ElseIf Not System.IO.File.Exists(dbPath) Then
                 ' Access database
-                Dim srcPath As String = System.IO.Path.Combine(G7Path, "ModelDB\" + dbName)
+                Dim srcPath As String = System.IO.Path.Combine(G7Path, "MODELDB\" + dbName)
                 Try
                     System.IO.File.Copy(srcPath, dbPath, True)
                 Catch ex As Exception
