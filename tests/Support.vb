@@ -119,6 +119,23 @@ Public Class Installation
         Return If(logs.Length = 0, Nothing, File.ReadAllText(logs(logs.Length - 1)))
     End Function
 
+    Private Shared _testRegistry As String
+
+    ''' <summary>
+    ''' Points this test process's registry and SQL Server stand-in at folders of its own, before
+    ''' its first registry access (Mono reads MONO_REGISTRY_PATH once); returns a scratch folder.
+    ''' </summary>
+    Public Shared Function UseTestRegistry() As String
+        If _testRegistry Is Nothing Then
+            _testRegistry = Path.Combine(Path.GetTempPath(), "gv-tests-" & Process.GetCurrentProcess().Id)
+            Environment.SetEnvironmentVariable("MONO_REGISTRY_PATH", Path.Combine(_testRegistry, "registry"))
+            Environment.SetEnvironmentVariable("GSQLSERVER_DATA", Path.Combine(_testRegistry, "sql"))
+        End If
+        Dim scratch As String = Path.Combine(_testRegistry, Guid.NewGuid().ToString("N").Substring(0, 8))
+        Directory.CreateDirectory(scratch)
+        Return scratch
+    End Function
+
     ''' <summary>The rows of a query on a SQLite (.mdb or stand-in SQL Server) file.</summary>
     Public Shared Function Query(ByVal file As String, ByVal sql As String) As DataTable
         Using cn As New Mono.Data.Sqlite.SqliteConnection("Data Source=" & file & ";FailIfMissing=True")
