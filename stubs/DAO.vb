@@ -8,32 +8,18 @@ Namespace DAO
         Public Property Value As Object
     End Class
 
+    ''' <summary>The rows of a query, as GBasic's result set walks them, read through Fields.</summary>
     Public Class Recordset
-        Private ReadOnly _table As DataTable
-        Private _row As Integer
+        Inherits GBasic.GMDBResultSet
 
         Public Sub New(ByVal table As DataTable)
-            _table = table
-        End Sub
-
-        Public ReadOnly Property EOF As Boolean
-            Get
-                Return _table Is Nothing OrElse _row >= _table.Rows.Count
-            End Get
-        End Property
-
-        Public Sub MoveNext()
-            _row += 1
-        End Sub
-
-        Public Sub Close()
-            _row = Integer.MaxValue
+            MyBase.New(table)
         End Sub
 
         ''' <summary>The named column of the current row; a column name is found whatever its case.</summary>
         Public ReadOnly Property Fields(ByVal name As String) As Field
             Get
-                Return New Field With {.Value = _table.Rows(_row)(name)}
+                Return New Field With {.Value = rdoColumns(name).Value}
             End Get
         End Property
     End Class
