@@ -46,7 +46,7 @@ Namespace GGCLient
         End Function
 
         ''' <summary>A date as the GBDate literals write it, or DBNull.</summary>
-        Friend Shared Function SqlDate(ByVal d As GBDate) As Object
+        Private Shared Function SqlDate(ByVal d As GBDate) As Object
             If d Is Nothing OrElse d.IsNull Then Return DBNull.Value
             Return d.Value.ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture)
         End Function
