@@ -81,11 +81,24 @@ Namespace GBasicCS
             End Get
         End Property
 
-        Public Shared Function BitmapFromByteArray(ByVal data As Byte()) As System.Drawing.Bitmap
+        Public Shared Function BitmapFromByteArray(ByVal data As Byte()) As GBitmap
             Using ms As New System.IO.MemoryStream(data)
-                Return New System.Drawing.Bitmap(System.Drawing.Image.FromStream(ms))
+                Return New GBitmap(New System.Drawing.Bitmap(System.Drawing.Image.FromStream(ms)))
             End Using
         End Function
+    End Class
+
+    ''' <summary>An image that saves to a Windows-style path, as Windows would find it.</summary>
+    Public Class GBitmap
+        Private ReadOnly _image As System.Drawing.Bitmap
+
+        Public Sub New(ByVal image As System.Drawing.Bitmap)
+            _image = image
+        End Sub
+
+        Public Sub Save(ByVal path As String, ByVal format As System.Drawing.Imaging.ImageFormat)
+            _image.Save(GBasic.GFile.Resolve(path), format)
+        End Sub
     End Class
 
 End Namespace
