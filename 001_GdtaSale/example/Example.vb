@@ -4,14 +4,20 @@
 Imports GBasic
 
 Module Example
-    Private ReadOnly Contacts As New GMDB
+    Private Contacts As Mono.Data.Sqlite.SqliteConnection
 
-    Private Sub Exec(ByVal ParamArray sql As String())
-        If Not Contacts.ExecuteQuery(String.Join("", sql)) Then Throw New Exception(GError.Current.message.Message)
+    ''' <summary>Runs a statement on the contacts' database, its values as parameters @p0, @p1, ...</summary>
+    Private Sub Exec(ByVal sql As String, ByVal ParamArray values As Object())
+        Using cmd As New Mono.Data.Sqlite.SqliteCommand(sql, Contacts)
+            For i As Integer = 0 To values.Length - 1
+                cmd.Parameters.AddWithValue("@p" & i, values(i))
+            Next
+            cmd.ExecuteNonQuery()
+        End Using
     End Sub
 
     Private Function NewContact(ByVal id As String, ByVal lastName As String, ByVal firstName As String) As GDta.GB2CContact
-        Exec("INSERT INTO Contact (ContactID, UpdateNeeded) VALUES (", GBString.VBtoSQL(id), ", 0)")
+        Exec("INSERT INTO Contact (ContactID, UpdateNeeded) VALUES (@p0, 0)", id)
         Dim c As New GDta.GB2CContact
         c.ContactID.Value = id
         c.DTAContactID.Value = id
@@ -29,21 +35,24 @@ Module Example
     End Function
 
     Function Main() As Integer
-        If Not Contacts.Init("GDTA") Then
-            Console.Error.WriteLine("No GDTA database: " & GError.Current.message.Message)
+        Dim dsn As GDsn = GDsn.GetDSN("GDTA")
+        If dsn Is Nothing OrElse Not IO.File.Exists(GFile.Resolve(dsn.AccessDBQ)) Then
+            Console.Error.WriteLine("No GDTA database: lay an installation first")
             Return 2
         End If
+        Contacts = New Mono.Data.Sqlite.SqliteConnection("Data Source=" & GFile.Resolve(dsn.AccessDBQ))
+        Contacts.Open()
         Dim stamp As String = Now.ToString("yyyyMMddHHmmss")
         Dim ann = NewContact("EX" & stamp & "1", "Martin", "Ann")
         ann.Gender = GDta.GDeclaration.EGender.Female
-        Exec("INSERT INTO ContactAddress (ContactID, Region, FirstAddress, City, PostalCode, Country) VALUES (",
-             GBString.VBtoSQL(ann.ContactID.Value), ", 'Brittany', '2 rue de Brest', 'Rennes', '35000', 'FR')")
+        Exec("INSERT INTO ContactAddress (ContactID, Region, FirstAddress, City, PostalCode, Country) VALUES (@p0, @p1, @p2, @p3, @p4, @p5)",
+             ann.ContactID.Value, "Brittany", "2 rue de Brest", "Rennes", "35000", "FR")
         Using photo As New System.Drawing.Bitmap(16, 16), ms As New IO.MemoryStream
             photo.Save(ms, System.Drawing.Imaging.ImageFormat.Png)
             ann.Photo = ms.ToArray()
         End Using
         Dim bob = NewContact("EX" & stamp & "2", "Meyer", "Bob")
-        Exec("INSERT INTO ContactAttribute (ContactID, Name, Value) VALUES (", GBString.VBtoSQL(bob.ContactID.Value), ", 'EXTERNALREF', ", GBString.VBtoSQL("WEB-" & stamp), ")")
+        Exec("INSERT INTO ContactAttribute (ContactID, Name, Value) VALUES (@p0, @p1, @p2)", bob.ContactID.Value, "EXTERNALREF", "WEB-" & stamp)
         Dim ok As Boolean = ToClient(ann) And ToClient(bob)
         ' Ann's contact changed: it now knows its client and asks for the client's update.
         ann.Phone.Value = "0299000000"
