@@ -2,13 +2,12 @@ Imports System.IO
 Imports GBasic
 Imports Mono.Data.Sqlite
 
-''' <summary>One installation for GdtaSale's tests: person2Client runs in this process, whose registry
-''' is this installation's (Mono reads MONO_REGISTRY_PATH once, at the first registry access).</summary>
+''' <summary>One installation for GdtaSale's tests, laid in this process's registry: person2Client
+''' runs in this process.</summary>
 Public Class GdtaSaleInstallation
-    Public ReadOnly Inst As New Installation()
+    Public ReadOnly Inst As New Installation(True, {})
 
     Public Sub New()
-        Environment.SetEnvironmentVariable("MONO_REGISTRY_PATH", Inst.Env("MONO_REGISTRY_PATH"))
         Environment.SetEnvironmentVariable("HOME", Inst.Env("HOME"))
         Assert.Equal(Inst.GPath, GFile.Resolve(GBasicCS.GG7.GetGPath()))
     End Sub

@@ -43,9 +43,15 @@ Public Class Installation
 
     ''' <summary>Lays an installation with the installer's arguments (see stubs/Installer).</summary>
     Public Sub New(ParamArray installArgs As String())
+        Me.New(False, installArgs)
+    End Sub
+
+    ' inThisProcess: laid in this test process's registry (see UseTestRegistry), for code run in-process.
+    Public Sub New(ByVal inThisProcess As Boolean, ByVal installArgs As String())
         Root = Path.Combine(Path.GetTempPath(), "gv-" & Guid.NewGuid().ToString("N").Substring(0, 8))
         Directory.CreateDirectory(Root)
-        Env("MONO_REGISTRY_PATH") = Path.Combine(Root, "registry")
+        If inThisProcess Then UseTestRegistry()
+        Env("MONO_REGISTRY_PATH") = If(inThisProcess, Environment.GetEnvironmentVariable("MONO_REGISTRY_PATH"), Path.Combine(Root, "registry"))
         Env("HOME") = Path.Combine(Root, "home")
         Env("GSQLSERVER_DATA") = Path.Combine(Root, "sql")
         Env("MONO_IOMAP") = "all"
