@@ -1,6 +1,5 @@
 Imports System.IO
 Imports GBasic
-Imports Mono.Data.Sqlite
 
 ''' <summary>One installation for GdtaSale's tests, laid in this process's registry: person2Client
 ''' runs in this process.</summary>
@@ -27,15 +26,7 @@ Public Class GdtaSaleTests
 
     ''' <summary>The rows of a statement on the database behind a DSN, values as parameters @p0, @p1, ...</summary>
     Private Shared Function Sql(ByVal dsn As String, ByVal text As String, ParamArray values As Object()) As DataTable
-        Using cn As New SqliteConnection("Data Source=" & GFile.Resolve(GDsn.GetDSN(dsn).AccessDBQ)), cmd As New SqliteCommand(text, cn)
-            cn.Open()
-            For i As Integer = 0 To values.Length - 1
-                cmd.Parameters.AddWithValue("@p" & i, values(i))
-            Next
-            Dim t As New DataTable
-            t.Load(cmd.ExecuteReader())
-            Return t
-        End Using
+        Return Installation.Query(GFile.Resolve(GDsn.GetDSN(dsn).AccessDBQ), text, values)
     End Function
 
     Private Shared Function ClientRow(ByVal code As String) As DataRow

@@ -17,40 +17,20 @@ Public Class RepairTests
 
         Public Sub New(ByVal inst As Installation)
             Assert.False(String.IsNullOrEmpty(Environment.GetEnvironmentVariable("DISPLAY")), "run the tests under xvfb-run")
-            Dim psi As New ProcessStartInfo("mono", """" & Installation.Bin("002_GVersion/src", "GVersion.exe") & """ -r") With {.UseShellExecute = False}
-            For Each kv In inst.Env
-                psi.EnvironmentVariables(kv.Key) = kv.Value
-            Next
-            _process = Process.Start(psi)
-            Xdo("search --sync --name ""^Close$""")
+            _process = Process.Start(inst.MonoStartInfo(Installation.Bin("002_GVersion/src", "GVersion.exe"), "-r"))
+            Installation.XDoTool("search --sync --name ""^Close$""")
         End Sub
-
-        Private Shared Function Tool(ByVal exe As String, ByVal args As String) As (ExitCode As Integer, Output As String)
-            Dim psi As New ProcessStartInfo(exe, args) With {.UseShellExecute = False, .RedirectStandardOutput = True}
-            Using p As Process = Process.Start(psi)
-                Dim out = p.StandardOutput.ReadToEndAsync()
-                If Not p.WaitForExit(60000) Then
-                    p.Kill()
-                    Throw New TimeoutException(exe & " " & args)
-                End If
-                Return (p.ExitCode, out.Result)
-            End Using
-        End Function
-
-        Private Shared Function Xdo(ByVal args As String) As String
-            Return Tool("xdotool", args).Output.Trim()
-        End Function
 
         ''' <summary>Clicks the control whose text is name.</summary>
         Public Sub Click(ByVal name As String)
-            Xdo("mousemove --window " & Xdo("search --limit 1 --name ""^" & name & "$""") & " 8 8 click 1")
+            Installation.XDoTool("mousemove --window " & Installation.XDoTool("search --limit 1 --name ""^" & name & "$""") & " 8 8 click 1")
         End Sub
 
         ''' <summary>Waits for the message box, answers it with Enter and waits for it to go.</summary>
         Public Sub AnswerMessageBox()
-            Xdo("windowfocus " & Xdo("search --sync --onlyvisible --limit 1 --name ""^GVersion$""") & " key Return")
+            Installation.XDoTool("windowfocus " & Installation.XDoTool("search --sync --onlyvisible --limit 1 --name ""^GVersion$""") & " key Return")
             For i As Integer = 1 To 100
-                If Tool("xdotool", "search --onlyvisible --name ""^GVersion$""").ExitCode <> 0 Then Return
+                If Installation.Tool("xdotool", "search --onlyvisible --name ""^GVersion$""").ExitCode <> 0 Then Return
                 Threading.Thread.Sleep(100)
             Next
             Throw New TimeoutException("the message box stays")
@@ -61,7 +41,7 @@ Public Class RepairTests
             Dim previous As String = _list
             Click("Copy to Clipboard")
             For i As Integer = 1 To 100
-                _list = Tool("xclip", "-o -selection clipboard").Output
+                _list = Installation.Tool("xclip", "-o -selection clipboard").Output
                 If _list <> previous Then Exit For
                 Threading.Thread.Sleep(100)
             Next

@@ -63,11 +63,9 @@ Public Class Installation
 
     ''' <summary>Runs a program under Mono with this installation's environment; returns its exit code and output.</summary>
     Public Function Run(ByVal exe As String, ByVal args As String, Optional ByVal timeoutSeconds As Integer = 300) As (ExitCode As Integer, Output As String)
-        Dim psi As New ProcessStartInfo("mono", """" & exe & """ " & args) With {
-            .UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True}
-        For Each kv In Env
-            psi.EnvironmentVariables(kv.Key) = kv.Value
-        Next
+        Dim psi As ProcessStartInfo = MonoStartInfo(exe, args)
+        psi.RedirectStandardOutput = True
+        psi.RedirectStandardError = True
         Using p As Process = Process.Start(psi)
             Dim err = p.StandardError.ReadToEndAsync()
             Dim out As String = p.StandardOutput.ReadToEnd()
@@ -77,6 +75,15 @@ Public Class Installation
             End If
             Return (p.ExitCode, out & err.Result)
         End Using
+    End Function
+
+    ''' <summary>How a program starts under Mono with this installation's environment.</summary>
+    Public Function MonoStartInfo(ByVal exe As String, ByVal args As String) As ProcessStartInfo
+        Dim psi As New ProcessStartInfo("mono", """" & exe & """ " & args) With {.UseShellExecute = False}
+        For Each kv In Env
+            psi.EnvironmentVariables(kv.Key) = kv.Value
+        Next
+        Return psi
     End Function
 
     Public Function GVersion(ByVal switch As String) As (ExitCode As Integer, Output As String)
@@ -95,7 +102,7 @@ Public Class Installation
             ' "*caption|keys" answers every such window until GVersion ends.
             If parts(0).StartsWith("*") Then
                 While Not task.Wait(300)
-                    If XDoTool("search --onlyvisible --name """ & parts(0).Substring(1) & """").Trim() <> "" Then XDoTool("key " & parts(1))
+                    If XDoTool("search --onlyvisible --name """ & parts(0).Substring(1) & """") <> "" Then XDoTool("key " & parts(1))
                 End While
                 Exit For
             End If
@@ -103,19 +110,28 @@ Public Class Installation
                 Assert.False(task.IsCompleted, "GVersion ended before showing " & parts(0) & ": " & If(task.IsCompleted, task.Result.Output, ""))
                 Assert.True(Now < deadline, "No window " & parts(0))
                 System.Threading.Thread.Sleep(300)
-            Loop While XDoTool("search --onlyvisible --name """ & parts(0) & """").Trim() = ""
+            Loop While XDoTool("search --onlyvisible --name """ & parts(0) & """") = ""
             System.Threading.Thread.Sleep(300)
             XDoTool("key " & parts(1))
         Next
         Return task.Result
     End Function
 
-    Private Shared Function XDoTool(ByVal args As String) As String
-        Dim psi As New ProcessStartInfo("xdotool", args) With {.UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True}
+    ''' <summary>Runs xdotool; returns its output, trimmed.</summary>
+    Public Shared Function XDoTool(ByVal args As String) As String
+        Return Tool("xdotool", args).Output.Trim()
+    End Function
+
+    ''' <summary>Runs a tool of this machine (xdotool, xclip); returns its exit code and standard output.</summary>
+    Public Shared Function Tool(ByVal exe As String, ByVal args As String) As (ExitCode As Integer, Output As String)
+        Dim psi As New ProcessStartInfo(exe, args) With {.UseShellExecute = False, .RedirectStandardOutput = True}
         Using p As Process = Process.Start(psi)
-            Dim out As String = p.StandardOutput.ReadToEnd()
-            p.WaitForExit()
-            Return out
+            Dim out = p.StandardOutput.ReadToEndAsync()
+            If Not p.WaitForExit(60000) Then
+                p.Kill()
+                Throw New TimeoutException(exe & " " & args)
+            End If
+            Return (p.ExitCode, out.Result)
         End Using
     End Function
 
@@ -142,11 +158,14 @@ Public Class Installation
         Return scratch
     End Function
 
-    ''' <summary>The rows of a query on a SQLite (.mdb or stand-in SQL Server) file.</summary>
-    Public Shared Function Query(ByVal file As String, ByVal sql As String) As DataTable
+    ''' <summary>The rows of a statement on a SQLite (.mdb or stand-in SQL Server) file, values as parameters @p0, @p1, ...</summary>
+    Public Shared Function Query(ByVal file As String, ByVal sql As String, ParamArray values As Object()) As DataTable
         Using cn As New Mono.Data.Sqlite.SqliteConnection("Data Source=" & file & ";FailIfMissing=True")
             cn.Open()
             Using cmd As New Mono.Data.Sqlite.SqliteCommand(sql, cn)
+                For i As Integer = 0 To values.Length - 1
+                    cmd.Parameters.AddWithValue("@p" & i, values(i))
+                Next
                 Dim t As New DataTable
                 t.Load(cmd.ExecuteReader())
                 Return t
