@@ -57,7 +57,10 @@ Module Convert_06_03_00
 
         ' Both databases must open and report a version number before anything is changed.
         ' Otherwise the step is skipped.
-        If Not bRet Then Return
+        If Not bRet Then
+            GV1.Dispose()
+            Return
+        End If
 
         ' Database initialization
         GCfg1.Init(gpath & "\Ini\GSharedData.ini")
@@ -69,7 +72,11 @@ Module Convert_06_03_00
             bRet = GV2.GetVersionNumber(sVersionNumber)
         End If
 
-        If Not bRet Then Return
+        If Not bRet Then
+            GV1.Dispose()
+            GV2.Dispose()
+            Return
+        End If
 
         sQuery = "CREATE TABLE HS2LastID ("
         sQuery = sQuery & " CompanyCode CHAR(5) NOT NULL,"
@@ -165,8 +172,8 @@ Module Convert_06_03_00
 
         If Not bRet Then Return
 
-        ' Every ExecuteQuery and AddColumn result here is overwritten. A failing step does not
-        ' stop the ones after it.
+        ' Outside the TicketLabel round trip below, every ExecuteQuery and AddColumn result here is
+        ' overwritten. A failing step does not stop the ones after it.
         bRet = GV.AddColumn("TCurrency", "CodeIso", "CHAR(3) NULL")
         bRet = GV.AddColumn("TicketLabel", "ProductLabel", "VARCHAR(64) NULL")
 
@@ -190,21 +197,22 @@ Module Convert_06_03_00
 
         sQuery = "UPDATE TicketLabel SET ProductLabel = Label"
         ' The order matters. Label must be copied into ProductLabel before it is dropped, or its
-        ' values are lost. The net effect keeps the Label values, moves the column to the end, and
-        ' leaves ProductLabel set to ''.
+        ' values are lost, so each later step of this round trip runs only when the one before it
+        ' succeeded. The net effect keeps the Label values, moves the column to the end, and leaves
+        ' ProductLabel set to ''.
         bRet = GV.ExecuteQuery(sQuery)
 
-        bRet = GV.DropColumn("TicketLabel", "Label")
+        If bRet Then bRet = GV.DropColumn("TicketLabel", "Label")
 
-        bRet = GV.AddColumn("TicketLabel", "Label", "VARCHAR(64) NULL")
+        If bRet Then bRet = GV.AddColumn("TicketLabel", "Label", "VARCHAR(64) NULL")
 
         ' And Label in GroupType + Reloading
 
         sQuery = "UPDATE TicketLabel SET Label = ProductLabel"
-        bRet = GV.ExecuteQuery(sQuery)
+        If bRet Then bRet = GV.ExecuteQuery(sQuery)
 
         sQuery = "UPDATE TicketLabel SET ProductLabel = ''"
-        bRet = GV.ExecuteQuery(sQuery)
+        If bRet Then bRet = GV.ExecuteQuery(sQuery)
 
         sQuery = "INSERT INTO GroupType (Code,Label,Exclusive) VALUES"
         Select Case LCase(sLanguage)
@@ -258,7 +266,10 @@ Module Convert_06_03_00
             bRet = GV.GetVersionNumber(sVersionNumber)
         End If
 
-        If Not bRet Then Return
+        If Not bRet Then
+            GV.Dispose()
+            Return
+        End If
 
         ' Access takes the type name byte. The other drivers take tinyint.
         Select Case GV.BaseType
@@ -282,19 +293,20 @@ Module Convert_06_03_00
         bRet = GV.ExecuteQuery(sQuery)
 
         ' This round trip through HS2TransmitServerPort2 recreates the port column at the end of
-        ' the table and keeps its values. Each copy must run before its drop.
+        ' the table and keeps its values. Each copy must run before its drop, so each step after
+        ' the first copy runs only when the one before it succeeded.
         sQuery = "ALTER TABLE HS2Config ADD COLUMN HS2TransmitServerPort2 INT NULL"
         bRet = GV.ExecuteQuery(sQuery)
         sQuery = "UPDATE HS2Config SET HS2TransmitServerPort2 = HS2TransmitServerPort"
         bRet = GV.ExecuteQuery(sQuery)
         sQuery = "ALTER TABLE HS2Config DROP COLUMN HS2TransmitServerPort"
-        bRet = GV.ExecuteQuery(sQuery)
+        If bRet Then bRet = GV.ExecuteQuery(sQuery)
         sQuery = "ALTER TABLE HS2Config ADD COLUMN HS2TransmitServerPort INT NULL"
-        bRet = GV.ExecuteQuery(sQuery)
+        If bRet Then bRet = GV.ExecuteQuery(sQuery)
         sQuery = "UPDATE HS2Config SET HS2TransmitServerPort = HS2TransmitServerPort2"
-        bRet = GV.ExecuteQuery(sQuery)
+        If bRet Then bRet = GV.ExecuteQuery(sQuery)
         sQuery = "ALTER TABLE HS2Config DROP COLUMN HS2TransmitServerPort2"
-        bRet = GV.ExecuteQuery(sQuery)
+        If bRet Then bRet = GV.ExecuteQuery(sQuery)
 
         ' The new NOT NULL columns are then filled with 1 on every existing row.
         sQuery = "ALTER TABLE HS2Config ADD COLUMN HS2IssuerID SMALLINT NOT NULL, HS2ReceiverID SMALLINT NOT NULL"

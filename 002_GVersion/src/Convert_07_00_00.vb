@@ -56,7 +56,10 @@ Module Convert_07_00_00
         ' version cannot be read. The version read is not compared to anything.
         If bOk Then bOk = DBGData.Init(SDBFilePath)
         If bOk Then bOk = DBGData.GetVersionNumber(SVersion)
-        If bOk = False Then Exit Sub
+        If bOk = False Then
+            DBGData.Dispose()
+            Exit Sub
+        End If
 
         ' Under Access the views are stored queries and are removed with DROP TABLE; other engines
         ' use DROP VIEW. Every drop result is ignored, so a view that does not exist yet does not
@@ -610,7 +613,10 @@ Module Convert_07_00_00
         If bOk Then bOk = DBGData.GetVersionNumber(SVersion)
         ' Same guard as UpdateGData: a missing path, failed open or unreadable version ends this
         ' step with no change.
-        If bOk = False Then Exit Sub
+        If bOk = False Then
+            DBGData.Dispose()
+            Exit Sub
+        End If
 
 
         'GPRI-5782 Extension of Periodgroup for the Transport
@@ -652,15 +658,15 @@ Module Convert_07_00_00
         bOk = DBGData.ExecuteQuery(SDatabase)
 
         ' Runs only after Temp holds the copied values.
-        bOk = DBGData.DropColumn("ACSkiCustomerTypeLink", "GProductType_Code")
+        If bOk Then bOk = DBGData.DropColumn("ACSkiCustomerTypeLink", "GProductType_Code")
 
-        bOk = DBGData.AddColumn("ACSkiCustomerTypeLink", "GProductType_Code", "char(1) null")
+        If bOk Then bOk = DBGData.AddColumn("ACSkiCustomerTypeLink", "GProductType_Code", "char(1) null")
 
         SDatabase = "UPDATE ACSkiCustomerTypeLink Set GProductType_Code=Temp"
-        bOk = DBGData.ExecuteQuery(SDatabase)
+        If bOk Then bOk = DBGData.ExecuteQuery(SDatabase)
 
         ' Drop Temp only after the values have been copied back.
-        bOk = DBGData.DropColumn("ACSkiCustomerTypeLink", "Temp")
+        If bOk Then bOk = DBGData.DropColumn("ACSkiCustomerTypeLink", "Temp")
 
         DBGData.Dispose()
 
@@ -689,7 +695,10 @@ Module Convert_07_00_00
         bOk = DBGData.Init(SDBFilePath)
         If bOk Then bOk = DBGData.GetVersionNumber(SVersion)
         ' If the device database does not open, nothing below runs.
-        If bOk = False Then Exit Sub
+        If bOk = False Then
+            DBGData.Dispose()
+            Exit Sub
+        End If
 
 
         'GMDAY-7750 - Remove Driver for printer Fujitsu FTP-632 MKII

@@ -21,6 +21,8 @@ Module Convert_07_01_00
         UpdateGGRental()
         MainGVersion.Trace("UpdateGGClient")
         UpdateGGClient()
+        MainGVersion.Trace("UpdateGIEI")
+        UpdateGIEI()
     End Sub
     
     Private Sub UpdateGData()
@@ -41,7 +43,10 @@ Module Convert_07_01_00
         ' currentVersion is never compared. Only the success of the read decides whether the step
         ' goes on.
         If ok Then ok = GDATA.GetVersionNumber(currentVersion)
-        If Not ok Then Exit Sub
+        If Not ok Then
+            GDATA.Dispose()
+            Exit Sub
+        End If
         
         ' GData gets the new columns but no version stamp in this step.
         ok = GDATA.AddColumn("CashDesk", "AutomatAllowExtensionGroup_Type", "char(5) null")
@@ -136,7 +141,10 @@ Module Convert_07_01_00
         
         If ok Then ok = GSharedData.Init(strConnection)
         If ok Then ok = GSharedData.GetVersionNumber(currentVersion)
-        If Not ok Then Exit Sub
+        If Not ok Then
+            GSharedData.Dispose()
+            Exit Sub
+        End If
         
         ok = GSharedData.SetVersionNumber(VERSION)
         GSharedData.Dispose()
@@ -156,7 +164,10 @@ Module Convert_07_01_00
         
         If ok Then ok = GGREntal.Init(strConnection)
         If ok Then ok = GGREntal.GetVersionNumber(currentVersion)
-        If Not ok Then Exit Sub
+        If Not ok Then
+            GGREntal.Dispose()
+            Exit Sub
+        End If
         
         ok = GGREntal.SetVersionNumber(VERSION)
         GGREntal.Dispose()

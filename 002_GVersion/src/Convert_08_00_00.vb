@@ -127,7 +127,7 @@ Module Convert_08_00_00
         Found = GConfig.ReadString("Database", "GStock", "", DataBasePath)
         If Found Then Found = MDB.Init(DataBasePath)
         If Found Then Found = MDB.GetVersionNumber(VersionNumber)
-        If Not Found Then Exit Sub
+        If Not Found Then MDB.Dispose() : Exit Sub
 
         RSet1 = Nothing
         TicketCompanyCode = New GBasic.GBString
@@ -256,7 +256,7 @@ Module Convert_08_00_00
         MDB = New GVMDB
         If Found Then Found = MDB.Init(DataBasePath)
         If Found Then Found = MDB.GetVersionNumber(VersionNumber)
-        If Not Found Then Exit Sub
+        If Not Found Then MDB.Dispose() : Exit Sub
 
         ' This local hides the module-level DefaultCompanyCode.
         DefaultCompanyCode = New GBasic.GBString
@@ -364,7 +364,7 @@ Module Convert_08_00_00
         MDB = New GVMDB
         If Found Then Found = MDB.Init(DataBasePath)
         If Found Then Found = MDB.GetVersionNumber(VersionNumber)
-        If Not Found Then Exit Sub
+        If Not Found Then MDB.Dispose() : Exit Sub
 
         DefaultCompanyCode = New GBasic.GBString
         RSet = Nothing
@@ -412,7 +412,7 @@ Module Convert_08_00_00
         MDB = New GVMDB
         If Found Then Found = MDB.Init(DataBasePath)
         If Found Then Found = MDB.GetVersionNumber(VersionNumber)
-        If Not Found Then Exit Sub
+        If Not Found Then MDB.Dispose() : Exit Sub
 
         DefaultCompanyCode = New GBasic.GBString
         RSet = Nothing
@@ -471,7 +471,7 @@ Module Convert_08_00_00
         MDB = New GVMDB
         If Found Then Found = MDB.Init(DataBasePath)
         If Found Then Found = MDB.GetVersionNumber(VersionNumber)
-        If Not Found Then Exit Sub
+        If Not Found Then MDB.Dispose() : Exit Sub
 
         DefaultCompanyCode = New GBasic.GBString
         RSet = Nothing
@@ -546,7 +546,7 @@ Module Convert_08_00_00
         Found = GConfig.ReadString("Database", "GGExport", "", DataBasePath)
         If Found Then Found = MDB.Init(DataBasePath)
         If Found Then Found = MDB.GetVersionNumber(VersionNumber)
-        If Not Found Then Exit Sub
+        If Not Found Then MDB.Dispose() : Exit Sub
 
         Found = MDB.AddColumn("Batch", "CultureName", "varchar(32) null")
         Found = MDB.DropColumn("Batch", "ArchiveOnce")
@@ -555,34 +555,34 @@ Module Convert_08_00_00
         ' The type is changed by copying. Values go to temp, the column is dropped and
         ' re-added as int, then the values are copied back. Between the drop and the copy
         ' back, temp holds the only copy of the values, so these six steps must keep this
-        ' order with temp dropped last.
-        Found = MDB.ExecuteQuery("UPDATE Line SET temp=TypeExp")
-        Found = MDB.DropColumn("Line", "TypeExp")
-        Found = MDB.AddColumn("Line", "TypeExp", "int not null")
-        Found = MDB.ExecuteQuery("UPDATE Line SET TypeExp=temp")
-        Found = MDB.DropColumn("Line", "temp")
+        ' order with temp dropped last, and each runs only when the one before succeeded.
+        If Found Then Found = MDB.ExecuteQuery("UPDATE Line SET temp=TypeExp")
+        If Found Then Found = MDB.DropColumn("Line", "TypeExp")
+        If Found Then Found = MDB.AddColumn("Line", "TypeExp", "int not null", "0")
+        If Found Then Found = MDB.ExecuteQuery("UPDATE Line SET TypeExp=temp")
+        If Found Then Found = MDB.DropColumn("Line", "temp")
 
         ' Same six-step sequence for TableExp.TypeExp, RefInfo.Flag and RefCriteria.Flag.
         Found = MDB.AddColumn("TableExp", "temp", "smallint null")
-        Found = MDB.ExecuteQuery("UPDATE TableExp SET temp=TypeExp")
-        Found = MDB.DropColumn("TableExp", "TypeExp")
-        Found = MDB.AddColumn("TableExp", "TypeExp", "int not null")
-        Found = MDB.ExecuteQuery("UPDATE TableExp SET TypeExp=temp")
-        Found = MDB.DropColumn("TableExp", "temp")
+        If Found Then Found = MDB.ExecuteQuery("UPDATE TableExp SET temp=TypeExp")
+        If Found Then Found = MDB.DropColumn("TableExp", "TypeExp")
+        If Found Then Found = MDB.AddColumn("TableExp", "TypeExp", "int not null", "0")
+        If Found Then Found = MDB.ExecuteQuery("UPDATE TableExp SET TypeExp=temp")
+        If Found Then Found = MDB.DropColumn("TableExp", "temp")
 
         Found = MDB.AddColumn("RefInfo", "temp", "smallint null")
-        Found = MDB.ExecuteQuery("UPDATE RefInfo SET temp=Flag")
-        Found = MDB.DropColumn("RefInfo", "Flag")
-        Found = MDB.AddColumn("RefInfo", "Flag", "int not null")
-        Found = MDB.ExecuteQuery("UPDATE RefInfo SET Flag=temp")
-        Found = MDB.DropColumn("RefInfo", "temp")
+        If Found Then Found = MDB.ExecuteQuery("UPDATE RefInfo SET temp=Flag")
+        If Found Then Found = MDB.DropColumn("RefInfo", "Flag")
+        If Found Then Found = MDB.AddColumn("RefInfo", "Flag", "int not null", "0")
+        If Found Then Found = MDB.ExecuteQuery("UPDATE RefInfo SET Flag=temp")
+        If Found Then Found = MDB.DropColumn("RefInfo", "temp")
 
         Found = MDB.AddColumn("RefCriteria", "temp", "smallint null")
-        Found = MDB.ExecuteQuery("UPDATE RefCriteria SET temp=Flag")
-        Found = MDB.DropColumn("RefCriteria", "Flag")
-        Found = MDB.AddColumn("RefCriteria", "Flag", "int not null")
-        Found = MDB.ExecuteQuery("UPDATE RefCriteria SET Flag=temp")
-        Found = MDB.DropColumn("RefCriteria", "temp")
+        If Found Then Found = MDB.ExecuteQuery("UPDATE RefCriteria SET temp=Flag")
+        If Found Then Found = MDB.DropColumn("RefCriteria", "Flag")
+        If Found Then Found = MDB.AddColumn("RefCriteria", "Flag", "int not null", "0")
+        If Found Then Found = MDB.ExecuteQuery("UPDATE RefCriteria SET Flag=temp")
+        If Found Then Found = MDB.DropColumn("RefCriteria", "temp")
 
         MDB.Dispose()
     End Sub
@@ -602,16 +602,16 @@ Module Convert_08_00_00
         Found = GConfig.ReadString("Database", "GGImport", "", DataBasePath)
         If Found Then Found = MDB.Init(DataBasePath)
         If Found Then Found = MDB.GetVersionNumber(VersionNumber)
-        If Not Found Then Exit Sub
+        If Not Found Then MDB.Dispose() : Exit Sub
 
         Found = MDB.AddColumn("Batch", "CultureName", "varchar(32) null")
         'Convert Bool into Enum
         Found = MDB.AddColumn("Line", "temp", "smallint null")
-        Found = MDB.ExecuteQuery("UPDATE Line SET temp=TypeImp")
-        Found = MDB.DropColumn("Line", "TypeImp")
-        Found = MDB.AddColumn("Line", "TypeImp", "int not null")
-        Found = MDB.ExecuteQuery("UPDATE Line SET TypeImp=temp")
-        Found = MDB.DropColumn("Line", "temp")
+        If Found Then Found = MDB.ExecuteQuery("UPDATE Line SET temp=TypeImp")
+        If Found Then Found = MDB.DropColumn("Line", "TypeImp")
+        If Found Then Found = MDB.AddColumn("Line", "TypeImp", "int not null", "0")
+        If Found Then Found = MDB.ExecuteQuery("UPDATE Line SET TypeImp=temp")
+        If Found Then Found = MDB.DropColumn("Line", "temp")
 
         MDB.Dispose()
     End Sub
@@ -634,13 +634,14 @@ Module Convert_08_00_00
         Dim RecordCount As Integer
         Dim RSet1 As GBasic.GMDBResultSet
         Dim MinUnit As Short
+        Dim CompanyLinkCopied As Boolean
 
         VersionNumber = ""
         GConfig.Init(MainGVersion.GPath & "\Ini\GData.ini")
         Found = GConfig.ReadString("Database", "GData", "", DataBasePath)
         If Found Then Found = MDB.Init(DataBasePath)
         If Found Then Found = MDB.GetVersionNumber(VersionNumber)
-        If Not Found Then Exit Sub
+        If Not Found Then MDB.Dispose() : Exit Sub
 
         DefaultCompanyCode = New GBasic.GBString
         RSet1 = Nothing
@@ -1062,6 +1063,7 @@ Module Convert_08_00_00
             SQL &= FV.VBtoSQL(MDB.BaseType) & " as UseConfigData,"
             SQL &= FV.VBtoSQL(MDB.BaseType) & " as UseExploitationData FROM SaleAutorisation"
             Found = MDB.ExecuteQuery(SQL)
+            CompanyLinkCopied = Found
 
         End If
 
@@ -1618,16 +1620,16 @@ Module Convert_08_00_00
             Found = MDB.AddColumn("Company", "FreeBookInfo2_CompanyCode", "char(5) null", DefaultCompanyCode.VBtoSQL, "FreeBookInfo2_Code")
             Call GConfig.ReadString("MoreInfoList", "ContractCustomer", "", GocgCode.Value)
             Found = MDB.AddColumn("Company", "TermBookInfo_Code", "char(5) null", GocgCode.VBtoSQL)
-            Found = MDB.AddColumn("Company", "TermBookInfo_CompanyCode", "char(5) null", DefaultCompanyCode.Value, "TermBookInfo_Code")
+            Found = MDB.AddColumn("Company", "TermBookInfo_CompanyCode", "char(5) null", DefaultCompanyCode.VBtoSQL, "TermBookInfo_Code")
 
             Call GConfig.ReadString("Parameters", "SecondCurrency", "", GocgCode.Value)
             Found = MDB.AddColumn("Company", "SecondCurrency_Code", "char(5) null", GocgCode.VBtoSQL)
-            Found = MDB.AddColumn("Company", "SecondCurrency_CompanyCode", "char(5) null", DefaultCompanyCode.Value, "SecondCurrency_Code")
+            Found = MDB.AddColumn("Company", "SecondCurrency_CompanyCode", "char(5) null", DefaultCompanyCode.VBtoSQL, "SecondCurrency_Code")
 
             ' FV is overwritten here. The CompanyLink copy above has already used its True
             ' value.
             Call GConfig.ReadBoolean("Parameters", "bAutomaticMoreInfoCancel", False, FV.Value)
-            Found = MDB.AddColumn("Company", "AutomaticMoreInfoCancel", "bit not null", FV.Value)
+            Found = MDB.AddColumn("Company", "AutomaticMoreInfoCancel", "bit not null", FV.VBtoSQL(MDB.BaseType))
             Call GConfig.ReadInteger("Order", "ContractCustomer", 1, MinUnit)
             Found = MDB.AddColumn("Company", "B2BOrderBy", "int not null", CStr(MinUnit))
 
@@ -1697,8 +1699,8 @@ Module Convert_08_00_00
 
         '       delete table SaleAutorisation
         SQL = "DROP TABLE SaleAutorisation"
-        ' Runs after the CompanyLink copy above, which reads from this table.
-        Found = MDB.ExecuteQuery(SQL)
+        ' Runs only when the CompanyLink copy above, which reads from this table, succeeded.
+        If CompanyLinkCopied Then Found = MDB.ExecuteQuery(SQL)
         ' The old ActionPads table is dropped without copying, so the ActionPad table created
         ' next starts empty.
         SQL = "DROP TABLE ActionPads"
@@ -1904,9 +1906,9 @@ Module Convert_08_00_00
 
             If MDB.IsUpdatable(VERSION) Then
                 Found = MDB.ExecuteQueryWithResult("SELECT CompanyCode FROM Config", RSet1, RecordCount)
-                ' If Config already has a readable CompanyCode column, the method returns at
-                ' once. No further database is opened and no photo is renamed.
-                If Found Then Exit Sub
+                ' If Config already has a readable CompanyCode column, this database is closed
+                ' unchanged. The next database and the photo renaming still run.
+                If Found Then RSet1.Close() : MDB.Dispose() : Continue For
                 ' The company code here comes from the first Client row, not from GData. With
                 ' no clients it stays empty.
                 Found = MDB.ExecuteQueryWithResult("SELECT TOP 1 CompanyCode from Client", RSet1, RecordCount)
@@ -2356,7 +2358,7 @@ Module Convert_08_00_00
         Found = MDB.Init(DataBasePath)
         If Not Found Then Exit Sub
         Found = MDB.GetVersionNumber(VersionNumber)
-        If Not Found Then Exit Sub
+        If Not Found Then MDB.Dispose() : Exit Sub
 
         ' HS2LastID is dropped with its data, and SaleInfo starts empty.
         SQL = "DROP TABLE HS2LastID"
@@ -2414,7 +2416,7 @@ Module Convert_08_00_00
         MDBMessage.Init(MainGVersion.G7Path & "\Message\GMGData.mdb")
 
         ' Open Safe bd
-        If Not MDBGSafe.Init(MainGVersion.GPath & "\DB\GSAFE.MDB") Then Exit Sub
+        If Not MDBGSafe.Init(MainGVersion.GPath & "\DB\GSAFE.MDB") Then MDBMessage.Dispose() : Exit Sub
 
         'Service Management
         SQL = "INSERT INTO Service (Code,Flag,Label) VALUES"

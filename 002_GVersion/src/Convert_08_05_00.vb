@@ -143,7 +143,8 @@ Module Convert_08_05_00
                         Dim gstrQuery As String =
                             "SELECT [CompanyCode], [Code] " &
                             "FROM [ActionPad] " &
-                            "WHERE [Code]" & GBString.VBtoSQLEgal(IO.Path.GetFileNameWithoutExtension(slotFoldersPath))
+                            "WHERE [Code]" & GBString.VBtoSQLEgal(IO.Path.GetFileNameWithoutExtension(slotFoldersPath)) &
+                            " AND [CompanyCode]" & GBString.VBtoSQLEgal(companyDir)
                         Dim gcolRs As GMDBResultSet = Nothing
                         Dim gintNumberOfRecord As Integer = 0
 
@@ -157,6 +158,7 @@ Module Convert_08_05_00
                                  "VALUES(" & GBString.VBtoSQL(companyDir) & "," & GBString.VBtoSQL(IO.Path.GetFileNameWithoutExtension(slotFoldersPath)) & "," &
                                  GBString.VBtoSQL(IO.Path.GetFileNameWithoutExtension(slotFoldersPath)) & "," & GBString.VBtoSQL(xmlContent) & ",1)"
                             gDataGVMDB.ExecuteQuery(gstrQuery)
+                            If gcolRs IsNot Nothing Then gcolRs.Close()
                             Continue For
                         End If
 
@@ -191,6 +193,7 @@ Module Convert_08_05_00
 
         If gDataGVMDB.ExecuteQueryWithResult(gstrQuery, gcolRs, gintNumberOfRecord) Then
             If gintNumberOfRecord <= 0 Then
+                If gcolRs IsNot Nothing Then gcolRs.Close()
                 Exit Sub
             End If
             While Not gcolRs.EOF
@@ -204,7 +207,9 @@ Module Convert_08_05_00
                         ' The xml can contain characters between " and < if the file comes from an import from 7.2.2.
                         updated = True
                         xmlContent = xmlContent.Trim()
-                        xmlContent = xmlContent.Substring(xmlContent.IndexOf("<"), xmlContent.LastIndexOf(">") - xmlContent.IndexOf("<") + 1)
+                        Dim startIndex As Integer = xmlContent.IndexOf("<")
+                        Dim endIndex As Integer = xmlContent.LastIndexOf(">")
+                        If startIndex >= 0 AndAlso endIndex > startIndex Then xmlContent = xmlContent.Substring(startIndex, endIndex - startIndex + 1)
                     End If
                 End If
                 ' The match includes both quotes, so an ID that is only a prefix of another is
@@ -237,6 +242,7 @@ Module Convert_08_05_00
         gstrQuery = "SELECT * FROM [ActionPad]"
         If gDataGVMDB.ExecuteQueryWithResult(gstrQuery, gcolRs, gintNumberOfRecord) Then
             If gintNumberOfRecord <= 0 Then
+                If gcolRs IsNot Nothing Then gcolRs.Close()
                 Exit Sub
             End If
             ' The keys are names as Keys.ToString renders them, and combined values render as
@@ -330,7 +336,8 @@ Module Convert_08_05_00
                 Dim xmlContent As String = GBString.ConvertFromSQL(gcolRs.rdoColumns("XMLDescription").Value)
                 ' Text that does not start with "<" and end with ">" is trimmed and cut to run
                 ' from the first "<" to the last ">". For example, ` x<Pad/>y` becomes
-                ' `<Pad/>`. The literal "Empty" is left as it is. Setting updated here saves
+                ' `<Pad/>`. Text without a "<" followed by a ">" is only trimmed, and the
+                ' literal "Empty" is left as it is. Setting updated here saves
                 ' the cleaned XML even when no key matches.
                 If Not xmlContent.StartsWith("<") OrElse Not xmlContent.EndsWith(">") Then
                     ' Pourquoi certains sont vides ?
@@ -338,7 +345,9 @@ Module Convert_08_05_00
                         ' The xml can contain characters between " and < if the file comes from an import from 7.2.2.
                         updated = True
                         xmlContent = xmlContent.Trim()
-                        xmlContent = xmlContent.Substring(xmlContent.IndexOf("<"), xmlContent.LastIndexOf(">") - xmlContent.IndexOf("<") + 1)
+                        Dim startIndex As Integer = xmlContent.IndexOf("<")
+                        Dim endIndex As Integer = xmlContent.LastIndexOf(">")
+                        If startIndex >= 0 AndAlso endIndex > startIndex Then xmlContent = xmlContent.Substring(startIndex, endIndex - startIndex + 1)
                     End If
                 End If
                 ' Only an exact `<StringDictionaryEntry Key="referenceids" Value="..." />` is
@@ -395,6 +404,12 @@ Module Convert_08_05_00
                 Return "U+" & AscW(c).ToString("X4") & separator & "LowerThan"
             Case ">"
                 Return "U+" & AscW(c).ToString("X4") & separator & "GreaterThan"
+            ' An ampersand or a double quote is written as its XML entity, so the attribute
+            ' stays well-formed and still reads back as the character itself.
+            Case "&"
+                Return "U+" & AscW(c).ToString("X4") & separator & "&amp;"
+            Case """"
+                Return "U+" & AscW(c).ToString("X4") & separator & "&quot;"
         End Select
         Return "U+" & AscW(c).ToString("X4") & separator & c
     End Function
@@ -624,9 +639,9 @@ Module Convert_08_05_00
                                 gblnReturnCode = gvmdbGVMDB.ExecuteQuery(gstrQuery)
                             Next
                         Case 2 ' 370
-                            gstrQuery = "INSERT INTO [370Config] (CompanyCode, HostName, PortNumber) VALUES ("
+                            gstrQuery = "INSERT INTO [370Config] (CompanyCode, Url) VALUES ("
                             gstrQuery = gstrQuery & CompanyCode.VBtoSQL
-                            gstrQuery = gstrQuery & ",NULL, NULL)"
+                            gstrQuery = gstrQuery & ",NULL)"
                             gblnReturnCode = gvmdbGVMDB.ExecuteQuery(gstrQuery)
                     End Select
                     gcolRs.MoveNext()

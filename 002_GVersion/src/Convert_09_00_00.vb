@@ -379,7 +379,7 @@ Module Convert_09_00_00
         Res = GC.ReadString("Database", "GData", "", Connection)
         If Res Then Res = MDB.Init(Connection)
         If Res Then Res = MDB.GetVersionNumber(VERSIONS)
-        If Not Res Then Exit Sub
+        If Not Res Then MDB.Dispose() : Exit Sub
 
         'Update the GroupType table to set Exclusive=0 to the group FACTU in order to avoid to create a
         'classification (FACTU) while creating a group (NewGroupFACTU)
@@ -388,6 +388,7 @@ Module Convert_09_00_00
         Dim RS2 As GMDBResultSet = Nothing : ConfigSDate = New GBDate()
         Res = MDB.ExecuteQueryWithResult("SELECT EndDate FROM Config", RS2, NBR2)
         If NBR2 > 0 Then ConfigSDate.SQLToVB(RS2.rdoColumns("EndDate").Value)
+        If Not RS2 Is Nothing Then RS2.Close() : RS2 = Nothing
         ' UpdateCTNUM is True only when Config has at least one row and its EndDate passes
         ' ConfigSDate.IsDaySupTo for today. With no row it is False. If GData cannot be opened,
         ' the method exits earlier and the flag keeps its initial True.
@@ -462,9 +463,10 @@ Module Convert_09_00_00
                     ' String.Compare is case-sensitive here, so ".XML" files are skipped.
                     If (String.Compare(System.IO.Path.GetExtension(mdcFile), ".xml") = 0) Then
 
-                        ' Is this model already existing in ActionPad table?
+                        ' Is this model already existing in ActionPad table for this company?
                         Dim qry As String = "SELECT [CompanyCode], [Code] FROM [ActionPad] WHERE [Code]" &
-                                VBtoSQLEgal(System.IO.Path.GetFileNameWithoutExtension(mdcFile))
+                                VBtoSQLEgal(System.IO.Path.GetFileNameWithoutExtension(mdcFile)) &
+                                " AND [CompanyCode]" & VBtoSQLEgal(companyCode)
                         Dim GMR As GMDBResultSet = Nothing, NbRec As Integer = 0
 
                         If Not (gDataGVMDB.ExecuteQueryWithResult(qry, GMR, NbRec) AndAlso NbRec > 0) Then
@@ -476,10 +478,11 @@ Module Convert_09_00_00
                                 VBtoSQL(System.IO.Path.GetFileNameWithoutExtension(mdcFile)) & "," &
                                 VBtoSQL(buffer) & ",1)"
                             gDataGVMDB.ExecuteQuery(qry)
+                            If Not GMR Is Nothing Then GMR.Close() : GMR = Nothing
                             Continue For
                         End If
 
-                        ' Update all existing models to the new company
+                        ' Update the existing model of this company
                         While Not GMR.EOF
                             ' Delete then insert, not update, so Label and IsSystem are reset too,
                             ' and XMLDescription is rebuilt from the file with the row's own
@@ -516,15 +519,16 @@ Module Convert_09_00_00
         Dim GMR As GMDBResultSet = Nothing, NbRec As Integer = 0
 
         If gDataGVMDB.ExecuteQueryWithResult(qry, GMR, NbRec) Then
-            If NbRec <= 0 Then Return
+            If NbRec <= 0 Then GMR.Close() : GMR = Nothing : Return
             While Not GMR.EOF
 
                 Dim updateDatabase As Boolean = False
 
                 Dim actionPadDescription As String = GBString.ConvertFromSQL(GMR.rdoColumns("XMLDescription").Value)
                 ' Only text starting with "<" and ending with ">" is taken as XML. "Empty" is left
-                ' as stored. Any other value is trimmed, cut from its first "<" and always written
-                ' back, even when no ActionId matches.
+                ' as stored. Any other value is trimmed, cut from its first "<" to its last ">" when
+                ' both are found in that order, and always written back, even when no ActionId
+                ' matches.
                 If Not (actionPadDescription.StartsWith("<") AndAlso actionPadDescription.EndsWith(">")) Then
                     ' Last chance to have a legacy definition.
                     If String.Compare(actionPadDescription, "Empty") = 0 Then
@@ -533,7 +537,9 @@ Module Convert_09_00_00
                         updateDatabase = True
                         ' Legacy definition.
                         actionPadDescription = actionPadDescription.Trim
-                        actionPadDescription = actionPadDescription.Substring(actionPadDescription.IndexOf("<"), actionPadDescription.LastIndexOf(">") - 1)
+                        Dim startIndex As Integer = actionPadDescription.IndexOf("<")
+                        Dim endIndex As Integer = actionPadDescription.LastIndexOf(">")
+                        If startIndex >= 0 AndAlso endIndex > startIndex Then actionPadDescription = actionPadDescription.Substring(startIndex, endIndex - startIndex + 1)
                     End If
                 End If
 
@@ -574,7 +580,7 @@ Module Convert_09_00_00
 
         If gDataGVMDB.ExecuteQueryWithResult(qry, GMR, NbRec) Then
 
-            If NbRec <= 0 Then Return
+            If NbRec <= 0 Then GMR.Close() : GMR = Nothing : Return
 
             ' Keys.ToString gives the member name, or for combined values the text Enum.ToString
             ' builds for the flags set. Each entry must therefore yield a distinct string, because
@@ -675,7 +681,9 @@ Module Convert_09_00_00
                         updateDatabase = True
                         ' Legacy definition.
                         actionPadDescription = actionPadDescription.Trim
-                        actionPadDescription = actionPadDescription.Substring(actionPadDescription.IndexOf("<"), actionPadDescription.LastIndexOf(">") - 1)
+                        Dim startIndex As Integer = actionPadDescription.IndexOf("<")
+                        Dim endIndex As Integer = actionPadDescription.LastIndexOf(">")
+                        If startIndex >= 0 AndAlso endIndex > startIndex Then actionPadDescription = actionPadDescription.Substring(startIndex, endIndex - startIndex + 1)
                     End If
                 End If
 

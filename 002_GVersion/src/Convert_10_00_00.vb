@@ -555,7 +555,7 @@ Module Convert_10_00_00
         ' Company row.
         If Not lCompanyCode.Value = "" Then
 
-            While Not lRs.EOF
+            If Not lRs.EOF Then
 
                 lSQL = " INSERT INTO MoreInfo (CompanyCode,Code,InfoListCode,InfoList_CompanyCode,List,Label,"
                 lSQL = lSQL & " MinLength,MaxLength,Format,Type,FreeEdit,MultiLine,ProcessType,"
@@ -686,9 +686,7 @@ Module Convert_10_00_00
                 lSQL = lSQL & "," & New GBasic.GBDate(Now).DateTimeVBtoSQL(lGDataGVMDB.BaseType)
                 lSQL = lSQL & ")"
                 lOk = lGDataGVMDB.ExecuteQuery(lSQL)
-
-                lRs.MoveNext()
-            End While
+            End If
         End If
         If Not lRs Is Nothing Then
             lRs.Close()
@@ -1197,9 +1195,10 @@ Module Convert_10_00_00
                     ' String.Compare here is case-sensitive, so only files whose extension is
                     ' exactly ".xml" in lower case are loaded.
                     If String.Compare(System.IO.Path.GetExtension(lFile), ".xml") = 0 Then
-                        ' The lookup is by Code alone, across all companies. Every matching row is
-                        ' deleted and re-inserted from the template with its own CompanyCode.
-                        Dim lSQL As String = "SELECT [CompanyCode], [Code] FROM [ActionPad] WHERE [Code]" _
+                        ' The lookup is by company and Code. A matching row is deleted and
+                        ' re-inserted from the template with its own CompanyCode.
+                        Dim lSQL As String = "SELECT [CompanyCode], [Code] FROM [ActionPad] WHERE [CompanyCode]" _
+                            & GBasic.GBString.VBtoSQLEgal(lCompanyId) & " AND [Code]" _
                             & GBasic.GBString.VBtoSQLEgal(System.IO.Path.GetFileNameWithoutExtension(lFile))
                         Dim lRsInner As GBasic.GMDBResultSet = Nothing
                         Dim lRowsInner As Integer = 0
@@ -1226,6 +1225,7 @@ Module Convert_10_00_00
                                 lRsInner.Close()
                             End If
                         Else
+                            If lRsInner IsNot Nothing Then lRsInner.Close()
                             'replace companyId value into the file content before inserting the new row
                             Dim lXML As String = System.IO.File.ReadAllText(lFile).Replace(cCompanyIdMacro, lCompanyId)
                             lSQL = "INSERT INTO ActionPad(CompanyCode, Code, Label, XMLDescription, IsSystem) VALUES(" _
@@ -1251,6 +1251,7 @@ Module Convert_10_00_00
             Exit Sub
         End If
         If lErr <= 0 Then
+            If lRS IsNot Nothing Then lRS.Close()
             Exit Sub
         End If
         While Not lRS.EOF()
@@ -1269,8 +1270,11 @@ Module Convert_10_00_00
                     lXMLDesc = lXMLDesc.Trim()
                     ' This keeps the span from the first "<" to the last ">". Example: "  x<Pad/>y
                     ' " trims to "x<Pad/>y"; IndexOf("<") is 1 and LastIndexOf(">") is 6, so the
-                    ' length is 6-1+1=6 and the result is "<Pad/>".
-                    lXMLDesc = lXMLDesc.Substring(lXMLDesc.IndexOf("<"), Math.Max(0, lXMLDesc.LastIndexOf(">") - lXMLDesc.IndexOf("<") + 1))
+                    ' length is 6-1+1=6 and the result is "<Pad/>". Without a "<" before the last
+                    ' ">" the trimmed text stays as it is.
+                    Dim lStartIndex As Integer = lXMLDesc.IndexOf("<")
+                    Dim lEndIndex As Integer = lXMLDesc.LastIndexOf(">")
+                    If lStartIndex >= 0 AndAlso lEndIndex > lStartIndex Then lXMLDesc = lXMLDesc.Substring(lStartIndex, lEndIndex - lStartIndex + 1)
                 End If
             End If
             ' No new id in the map equals any old id, so the order in which the dictionary yields
@@ -1313,6 +1317,7 @@ Module Convert_10_00_00
             Exit Sub
         End If
         If lErr <= 0 Then
+            If lRS IsNot Nothing Then lRS.Close()
             Exit Sub
         End If
 
@@ -1436,7 +1441,9 @@ Module Convert_10_00_00
                 If String.Compare(lXMLDesc, "Empty") <> 0 Then
                     lIsChangeDone = True
                     lXMLDesc = lXMLDesc.Trim()
-                    lXMLDesc = lXMLDesc.Substring(lXMLDesc.IndexOf("<"), Math.Max(0, lXMLDesc.LastIndexOf(">") - lXMLDesc.IndexOf("<") + 1))
+                    Dim lStartIndex As Integer = lXMLDesc.IndexOf("<")
+                    Dim lEndIndex As Integer = lXMLDesc.LastIndexOf(">")
+                    If lStartIndex >= 0 AndAlso lEndIndex > lStartIndex Then lXMLDesc = lXMLDesc.Substring(lStartIndex, lEndIndex - lStartIndex + 1)
                 End If
             End If
             For Each lKeyValue As String In lDictionary.Keys
@@ -2038,7 +2045,7 @@ Module Convert_10_00_00
     End Sub
 
     Private Sub UpdateGSharedData()
-        Dim lOk As Boolean
+        Dim lOk As Boolean = True
         Dim lCreateGSharedDSN As Boolean
         If lOk Then
             Dim lConfig As New GBasic.GConfig
