@@ -90,6 +90,8 @@ Namespace GBasicCS
 
     ''' <summary>An image that saves to a Windows-style path, as Windows would find it.</summary>
     Public Class GBitmap
+        Implements IDisposable
+
         Private ReadOnly _image As System.Drawing.Bitmap
 
         Public Sub New(ByVal image As System.Drawing.Bitmap)
@@ -98,6 +100,10 @@ Namespace GBasicCS
 
         Public Sub Save(ByVal path As String, ByVal format As System.Drawing.Imaging.ImageFormat)
             _image.Save(GBasic.GFile.Resolve(path), format)
+        End Sub
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+            _image.Dispose()
         End Sub
     End Class
 

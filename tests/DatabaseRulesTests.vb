@@ -82,6 +82,16 @@ Public Class DatabaseRulesTests
     End Sub
 
     <Fact>
+    Public Sub CreateTable_OnSqlServer_TurnsTheByteTypeIntoTinyintButNotAColumnName()
+        Dim t = OpenDb(GDeclaration.EDBDriverType.EDBSQLServer, "19.0.0")
+        Assert.True(t.Db.CreateTable("CREATE TABLE U (Code char(5) not null, ByteCount int null, Qty BYTE not null)"))
+        t.Db.Dispose()
+        Dim columns = Installation.Query(t.File, "PRAGMA table_info(U)").Rows.Cast(Of DataRow)
+        Assert.Equal({"Code", "ByteCount", "Qty"}, columns.Select(Function(r) CStr(r("name"))))
+        Assert.Equal("Tinyint", CStr(columns.Last()("type")))
+    End Sub
+
+    <Fact>
     Public Sub GetVersionNumber_NeedsExactlyOneRow()
         Dim version As String = Nothing
         Dim one = OpenDb(GDeclaration.EDBDriverType.EDBJet, " 19.0.0 ")

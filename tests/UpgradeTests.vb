@@ -10,6 +10,12 @@ Public Class UpgradeTests
         Return Installation.Query(file, "PRAGMA table_info(" & table & ")").Rows.Cast(Of DataRow).Select(Function(r) CStr(r("name")).Trim()).ToArray()
     End Function
 
+    Private Shared Sub Exec(ByVal file As String, ParamArray statements As String())
+        For Each statement In statements
+            Installation.Query(file, statement)
+        Next
+    End Sub
+
     <Fact>
     Public Sub Admin_From19_BringsSettingsAndDatabasesTo21()
         Dim inst As New Installation("--version", "19.0.0")
@@ -47,6 +53,62 @@ Public Class UpgradeTests
         Assert.DoesNotContain("La conversion a echou", log)
         Assert.Equal("21.0.0", inst.IniValue(Path.Combine(inst.GPath, "INI", "GBasic.ini"), "IXNOREL", "VERSION"))
         Assert.Equal("21.0.0", Version(Path.Combine(inst.GPath, "DB", "GData.mdb")))
+    End Sub
+
+    <Fact>
+    Public Sub Admin_WhenTheFirstStepFails_PutsTheOldVersionBackInGBasicIni()
+        Dim inst As New Installation("--version", "20.0.0")
+        ' A service label with no text in any language makes the 21.0.0 step fail.
+        Exec(Path.Combine(inst.G7, "Message", "GMGData.mdb"), "UPDATE Message SET French=NULL, English=NULL WHERE Domain=59 AND Code=282")
+        Assert.Equal(0, inst.GVersion("-admin", "*GVersion|Return").ExitCode)
+        Assert.Contains("CONVERSION 21.0.0", inst.LogText())
+        Assert.Equal("20.0.0", inst.IniValue(Path.Combine(inst.GPath, "INI", "GBasic.ini"), "IXNOREL", "VERSION"))
+    End Sub
+
+    <Fact>
+    Public Sub Admin_From10_KeepsActionPadDescriptionsThatHoldNoXml()
+        Dim inst As New Installation("--version", "10.0.0")
+        Dim gdata = Path.Combine(inst.GPath, "DB", "GData.mdb")
+        Exec(gdata, "CREATE TABLE ActionPad (CompanyCode char(5) not null, Code varchar(32) not null, Label varchar(64) null, XMLDescription text null, IsSystem bit null)",
+             "INSERT INTO ActionPad (CompanyCode, Code, XMLDescription) VALUES ('01', 'P1', 'plain text')",
+             "INSERT INTO ActionPad (CompanyCode, Code, XMLDescription) VALUES ('01', 'P2', 'x>y')")
+        Assert.Equal(0, inst.GVersion("-admin", "*GVersion|Return").ExitCode)
+        Assert.DoesNotContain("Exception", inst.LogText())
+        Assert.Equal("21.0.0", inst.IniValue(Path.Combine(inst.GPath, "INI", "GBasic.ini"), "IXNOREL", "VERSION"))
+        Assert.Equal({"plain text", "x>y"}, Installation.Query(gdata, "SELECT XMLDescription FROM ActionPad ORDER BY Code").Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))))
+    End Sub
+
+    <Fact>
+    Public Sub Admin_From10_1_ConvertsEveryCompanyOfGData()
+        Dim inst As New Installation("--version", "10.1.0", "--company", "01,02")
+        Dim gdata = Path.Combine(inst.GPath, "DB", "GData.mdb")
+        Exec(gdata, "ALTER TABLE Company ADD Logo text null", "ALTER TABLE Company ADD B2BOrderBy int null",
+             "UPDATE Company SET Logo='TG9nbzAx', B2BOrderBy=1 WHERE Code='01'", "UPDATE Company SET Logo='TG9nbzAy' WHERE Code='02'",
+             "CREATE TABLE PriceGroupLinkTicket (CompanyCode char(5) not null, Code char(5) not null, Optional bit not null)",
+             "INSERT INTO PriceGroupLinkTicket VALUES ('01', 'A', 1)", "INSERT INTO PriceGroupLinkTicket VALUES ('02', 'A', 1)",
+             "CREATE TABLE Tax (CompanyCode char(5) not null, Code char(5) not null, Label varchar(32) null, ExternalRef varchar(32) null)",
+             "CREATE TABLE TaxPeriod (CompanyCode char(5) not null, InternalRef varchar(32) null, Tax_Code char(5) not null, Rate float not null, StartDate datetime null)",
+             "INSERT INTO TaxPeriod (CompanyCode, Tax_Code, Rate) VALUES ('01', 'T0', 0)",
+             "CREATE TABLE ParamTicket (CompanyCode char(5) not null, Code char(5) not null, TaxCode char(5) null, Tax_CompanyCode char(5) null)",
+             "INSERT INTO ParamTicket (CompanyCode, Code) VALUES ('02', 'PT')")
+        Assert.Equal(0, inst.GVersion("-admin", "*GVersion|Return").ExitCode)
+
+        Dim rows = Function(sql As String) Installation.Query(gdata, sql).Rows.Cast(Of DataRow).Select(Function(r) Convert.ToString(r(0)).Trim()).ToArray()
+        Assert.Equal({"TG9nbzAx", "TG9nbzAy"}, rows("SELECT CAST(Logo AS text) FROM Company ORDER BY Code"))
+        Assert.Equal({"1", "1"}, rows("SELECT LinkTicketType FROM PriceGroupLinkTicket ORDER BY CompanyCode"))
+        Assert.Equal({"2", "0"}, rows("SELECT Representation FROM DataPresentation WHERE DataType IN (5, 6) ORDER BY DataType"))
+        Assert.Equal({"NOTAX"}, rows("SELECT TaxCode FROM ParamTicket WHERE CompanyCode='02'"))
+        Assert.Equal({"NOTAX"}, rows("SELECT Code FROM Tax WHERE CompanyCode='02'"))
+    End Sub
+
+    <Fact>
+    Public Sub Admin_From14_OnAnSqlServerGdtaWithoutWebCashDesks_RunsEveryStep()
+        Dim inst As New Installation("--version", "14.0.0", "--sql", "GDTA")
+        Exec(Path.Combine(inst.Env("GSQLSERVER_DATA"), "(local)", "GDTA.db"),
+             "CREATE TABLE [370WebCashDesk] (CompanyCode char(5) not null, ContractorId smallint not null, CashDeskId int null, ClientID varchar(50) not null, UserName varchar(15) not null, TicketSellerName varchar(15) null)")
+        Assert.Equal(0, inst.GVersion("-admin", "*GVersion|Return").ExitCode)
+        Assert.DoesNotContain("Exception", inst.LogText())
+        Assert.Equal("21.0.0", inst.IniValue(Path.Combine(inst.GPath, "INI", "GBasic.ini"), "IXNOREL", "VERSION"))
     End Sub
 
     <Fact>

@@ -238,7 +238,9 @@ Public Class GPersonToClient
             Try
                 Dim ls_path As String
                 ls_path = GGClientGGCGlobal_definst.GGC.PathPhoto + "\" + Cli.Code.Value + ".jpg"
-                GBasicCS.Tool.BitmapFromByteArray(Contact.Photo).Save(ls_path, System.Drawing.Imaging.ImageFormat.Jpeg)
+                Using lo_photo = GBasicCS.Tool.BitmapFromByteArray(Contact.Photo)
+                    lo_photo.Save(ls_path, System.Drawing.Imaging.ImageFormat.Jpeg)
+                End Using
 
             Catch ex As Exception
                 trace.Print(GBasicCS.TraceLevel.TraceExecpt, ex.ToString)

@@ -46,17 +46,17 @@ Module Convert_10_01_00
     Dim rdoResults As GBasic.GMDBResultSet = Nothing
     Dim rowsAffected As Int32 = 0
     If gDataGVMDB.ExecuteQueryWithResult(query, rdoResults, rowsAffected) Then
-      If rowsAffected <= 0 Then Return
+      If rowsAffected <= 0 Then rdoResults.Close() : Return
       Do Until rdoResults.EOF
         Dim xmlDescription As String = GBasic.GBString.ConvertFromSQL(rdoResults.rdoColumns("XMLDescription").Value)
         ' Strips text around the outermost tags, e.g. "x<Pad/>y" becomes "<Pad/>". The literal
-        ' "Empty" is left alone. With no "<" or ">" both indexes are -1 and the text stays as it
-        ' is.
+        ' "Empty" is left alone. Without a "<" followed later by a ">" the trimmed text stays as
+        ' it is.
         If (Not xmlDescription.StartsWith("<") OrElse Not xmlDescription.EndsWith(">")) AndAlso String.Compare(xmlDescription, "Empty") <> 0 Then
           xmlDescription = xmlDescription.Trim()
           Dim startIndex As Integer = xmlDescription.IndexOf("<")
           Dim endIndex As Integer = xmlDescription.LastIndexOf(">")
-          If endIndex > startIndex Then xmlDescription = xmlDescription.Substring(startIndex, endIndex - startIndex + 1)
+          If startIndex >= 0 AndAlso endIndex > startIndex Then xmlDescription = xmlDescription.Substring(startIndex, endIndex - startIndex + 1)
         End If
         'In XMLDescription replace
         'TouchButton with ActionButton
@@ -179,6 +179,7 @@ Module Convert_10_01_00
           Dim tmpFileName As String = System.IO.Path.GetTempFileName()
           xmlDocument.Save(tmpFileName)
           xmlDescription = System.IO.File.ReadAllText(tmpFileName, System.Text.Encoding.UTF8)
+          System.IO.File.Delete(tmpFileName)
         Catch ex As Exception
 
         End Try

@@ -395,22 +395,22 @@ Module Convert_11_00_00
       ' Update company Default image
       Dim gvbsCompanyCode As New GBasic.GBString
       Dim blnSetDefaultLogo As Boolean = False
-      Dim strLogoBase64 As String = Nothing
+      Dim dicLogoBase64 As New Dictionary(Of String, String)
       Dim rdoCompany As GBasic.GMDBResultSet = Nothing
 
       '1/ Get Company Logo Base64
       lstrSQLCmd = "SELECT Code, Logo FROM Company"
       ' Only the first Company row's Code and Logo are captured here. That code drives the
-      ' DataPresentation rows, the MoreInfo insert and the logo rewrite below, while the loop
-      ' further down walks all companies.
+      ' DataPresentation rows and the MoreInfo insert, and that Logo decides the logo rewrite
+      ' below, while the loop further down walks all companies and keeps each one's logo.
       gblnOpenDataBase = gvmdbGData.ExecuteQueryWithResult(lstrSQLCmd, rdoCompany, lintRC)
       If (gblnOpenDataBase And rdoCompany IsNot Nothing) Then
         If lintRC > 0 Then
           gvbsCompanyCode.SQLToVB(rdoCompany.rdoColumns("Code").Value)
-          ' A text Logo is kept as base64 for rewriting into an image column. A Logo already read
-          ' as an Array is binary, and the drop and re-add of the column is skipped.
+          ' A text Logo is kept as base64, by company, for rewriting into an image column. A Logo
+          ' already read as an Array is binary, and the drop and re-add of the column is skipped.
           If TypeOf rdoCompany.rdoColumns("Logo").Value Is String Then
-            strLogoBase64 = GBasic.GBString.ConvertFromSQL(rdoCompany.rdoColumns("Logo").Value)
+            dicLogoBase64(gvbsCompanyCode.Value) = GBasic.GBString.ConvertFromSQL(rdoCompany.rdoColumns("Logo").Value)
           ElseIf TypeOf rdoCompany.rdoColumns("Logo").Value Is Array Then
             blnSetDefaultLogo = True
           End If
@@ -432,6 +432,9 @@ Module Convert_11_00_00
         Do While Not rdoCompany.EOF
           Dim vbCodeCompany As New GBasic.GBString
           vbCodeCompany.SQLToVB(rdoCompany.rdoColumns("Code").Value)
+          If TypeOf rdoCompany.rdoColumns("Logo").Value Is String Then
+            dicLogoBase64(vbCodeCompany.Value) = GBasic.GBString.ConvertFromSQL(rdoCompany.rdoColumns("Logo").Value)
+          End If
 
           'Cashier 
           gblnOpenDataBase = gvmdbGData.AddColumn("Cashier", "Password", "varchar(10) null")
@@ -515,15 +518,13 @@ Module Convert_11_00_00
           UpdateTaxCode(vbCodeCompany, gvmdbGData)
 
           ' Rows that were Optional become LinkTicketType 1 and all others keep 0. Optional is
-          ' dropped once the value has been copied.
+          ' dropped after the loop, once every company's value has been copied.
           gblnOpenDataBase = gvmdbGData.AddColumn("PriceGroupLinkTicket", "LinkTicketType", "byte not null", 0)
           lstrSQLCmd = "UPDATE PriceGroupLinkTicket"
           lstrSQLCmd = lstrSQLCmd & " SET LinkTicketType=" & 1
           lstrSQLCmd = lstrSQLCmd & " WHERE CompanyCode" & vbCodeCompany.VBtoSQLEgal
           lstrSQLCmd = lstrSQLCmd & " AND Optional=" & New GBasic.GBBoolean(True).VBtoSQL(gvmdbGData.BaseType)
           gblnOpenDataBase = gvmdbGData.ExecuteQuery(lstrSQLCmd)
-          ' Dropped once the link type has been copied.
-          gblnOpenDataBase = gvmdbGData.DropColumn("PriceGroupLinkTicket", "Optional")
 
           gblnOpenDataBase = gvmdbGData.AddColumn("ContractCustomer", "DeliveryNoteValid", "bit not null", 0)
           gblnOpenDataBase = gvmdbGData.AddColumn("ContractCustomer", "SmallDeliveryNote", "smallint not null", 0)
@@ -536,6 +537,8 @@ Module Convert_11_00_00
 
           rdoCompany.MoveNext()
         Loop
+        ' Dropped once the link type of every company has been copied.
+        gblnOpenDataBase = gvmdbGData.DropColumn("PriceGroupLinkTicket", "Optional")
       End If
       If rdoCompany IsNot Nothing Then
         rdoCompany.Close()
@@ -547,9 +550,12 @@ Module Convert_11_00_00
         gblnOpenDataBase = gvmdbGData.DropColumn("Company", "Logo")
         If gblnOpenDataBase Then
           gblnOpenDataBase = gvmdbGData.AddColumn("Company", "Logo", "image")
-          If String.IsNullOrEmpty(strLogoBase64) = False Then
-            gvmdbGData.UpdateBlob("Company", "Logo", "", strLogoBase64)
-          End If
+          ' Each company gets its own logo back.
+          For Each strCode As String In dicLogoBase64.Keys
+            If String.IsNullOrEmpty(dicLogoBase64(strCode)) = False Then
+              gvmdbGData.UpdateBlob("Company", "Logo", "Code" & GBasic.GBString.VBtoSQLEgal(strCode), dicLogoBase64(strCode))
+            End If
+          Next
         End If
       End If
 
@@ -589,7 +595,7 @@ Module Convert_11_00_00
       ' ERName.
       Dim EDataType As Integer = 0
       Do
-        Dim lRepresentation As ERepresentation
+        Dim lRepresentation As ERepresentation = ERepresentation.ERName
 
         If EDataType = 5 Then
           Dim rdoOrderBy As GBasic.GMDBResultSet = Nothing
@@ -654,8 +660,8 @@ Module Convert_11_00_00
       lstrSQLCmd = lstrSQLCmd & "," & GBasic.GBString.VBtoSQL("")
       lstrSQLCmd = lstrSQLCmd & "," & 2
       lstrSQLCmd = lstrSQLCmd & "," & New GBasic.GBBoolean(False).VBtoSQL(gvmdbGData.BaseType)
-      lstrSQLCmd = lstrSQLCmd & "," & CStr(EMoreInfoProcess.EMIPNone)
       lstrSQLCmd = lstrSQLCmd & "," & New GBasic.GBBoolean(False).VBtoSQL(gvmdbGData.BaseType)
+      lstrSQLCmd = lstrSQLCmd & "," & CStr(EMoreInfoProcess.EMIPNone)
       lstrSQLCmd = lstrSQLCmd & "," & New GBasic.GBBoolean(True).VBtoSQL(gvmdbGData.BaseType)
       lstrSQLCmd = lstrSQLCmd & "," & New GBasic.GBBoolean(True).VBtoSQL(gvmdbGData.BaseType)
       lstrSQLCmd = lstrSQLCmd & "," & GBasic.GBString.VBtoSQL("")
@@ -771,7 +777,7 @@ Module Convert_11_00_00
     Dim vbTaxCode As New GBasic.GBString("")
 
     ' Try to find a tax code of 0% with a rate = 0
-    If VMDB.ExecuteQueryWithResult("SELECT CompanyCode, Tax_Code FROM TaxPeriod WHERE Tax_Code='EXO' AND Rate=0", rdoTaxPeriod, lintRecordCount) And lintRecordCount = 1 Then
+    If VMDB.ExecuteQueryWithResult("SELECT CompanyCode, Tax_Code FROM TaxPeriod WHERE Tax_Code='EXO' AND Rate=0 AND CompanyCode" & companyCode.VBtoSQLEgal, rdoTaxPeriod, lintRecordCount) And lintRecordCount = 1 Then
       vbTaxCode.Value = "EXO"
     End If
     ' Search any 0% code
@@ -780,7 +786,7 @@ Module Convert_11_00_00
         rdoTaxPeriod.Close()
         rdoTaxPeriod = Nothing
       End If
-      If VMDB.ExecuteQueryWithResult("SELECT CompanyCode, Tax_Code FROM TaxPeriod WHERE Rate=0", rdoTaxPeriod, lintRecordCount) And lintRecordCount > 0 Then
+      If VMDB.ExecuteQueryWithResult("SELECT CompanyCode, Tax_Code FROM TaxPeriod WHERE Rate=0 AND CompanyCode" & companyCode.VBtoSQLEgal, rdoTaxPeriod, lintRecordCount) And lintRecordCount > 0 Then
         vbTaxCode.SQLToVB(rdoTaxPeriod.rdoColumns("Tax_Code").Value)
       End If
     End If
@@ -1176,9 +1182,8 @@ Module Convert_11_00_00
             gblnOpenDataBase = objGGClient.ExecuteQuery(lstrSQLCmd)
             rdoConfig.MoveNext()
           Loop
-          ' The result set is closed only on this path.
-          rdoConfig.Close()
         End If
+        If rdoConfig IsNot Nothing Then rdoConfig.Close()
 
         ' Delete all the duplicated valid badge, this means Valid=TRUE
         lstrSQLCmd = "DELETE FROM BadgeHisto"
@@ -1405,6 +1410,7 @@ Module Convert_11_00_00
     If (gDataGVMDB.ExecuteQueryWithResult(strSQLCmd, rdoCurrentSet, lintRecordCount)) Then
       ' An empty ActionPad table leaves nothing to rename.
       If (lintRecordCount <= 0) Then
+        rdoCurrentSet.Close()
         Return
       End If
 

@@ -130,8 +130,8 @@ Module Convert_11_01_00
             ' Booleans and dates are rendered for the engine given by BaseType, not written as
             ' fixed literals.
             sSQLQuery &= "," & (New GBasic.GBBoolean(False).VBtoSQL(oGVMDB.BaseType))
-            sSQLQuery &= "," & 0
             sSQLQuery &= "," & (New GBasic.GBBoolean(False).VBtoSQL(oGVMDB.BaseType))
+            sSQLQuery &= "," & 0
             sSQLQuery &= "," & (New GBasic.GBBoolean(True).VBtoSQL(oGVMDB.BaseType))
             sSQLQuery &= "," & (New GBasic.GBBoolean(True).VBtoSQL(oGVMDB.BaseType))
             sSQLQuery &= "," & GBasic.GBString.VBtoSQL("")

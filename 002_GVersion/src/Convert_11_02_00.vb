@@ -147,8 +147,9 @@ Module Convert_11_02_00
             oGVMDB.DropColumn("ManagementModel", "Credit_CalendarCode")
             oGVMDB.DropColumn("ManagementModel", "Credit_CalendarCompanyCode")
             oGVMDB.DropColumn("ManagementModel", "Credit_CalendarType")
-            oGVMDB.AddColumn("ManagementModel", "Credit_BasicPGCompanyCode", "char(5) not null")
-            oGVMDB.AddColumn("ManagementModel", "Credit_BasicPGCode", "char(5) not null")
+            ' Existing models get empty codes for the new not-null columns.
+            oGVMDB.AddColumn("ManagementModel", "Credit_BasicPGCompanyCode", "char(5) not null", "''")
+            oGVMDB.AddColumn("ManagementModel", "Credit_BasicPGCode", "char(5) not null", "''")
 
             ' ManagementModel_PK must exist before ContractPriceGroup1_FK below can reference it.
             sSQLQuery = "ALTER TABLE ManagementModel ADD CONSTRAINT ManagementModel_PK PRIMARY KEY (CompanyCode,CardType,Code)"

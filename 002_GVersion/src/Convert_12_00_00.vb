@@ -59,6 +59,7 @@ Module Convert_12_00_00
                     If (rc = True And rowsAffected = 0) Then
                         rc = gGVMDB.ExecuteQuery("INSERT INTO SupportedChipType (CompanyCode, ChipTypeCode, ChipTypeLabel) VALUES (" & gCurrentCompany.VBtoSQL & "," & "'1'" & "," & "'Flexspace'" & ")")
                     End If
+                    If gDBResult IsNot Nothing Then gDBResult.Close()
 
                     ' Add missing Manufacturers
                     gGVMDB.BeginTransaction()

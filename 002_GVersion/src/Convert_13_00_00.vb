@@ -194,18 +194,19 @@ Module Convert_13_00_00
             Return
         End If
         If iCount <= 0 Then
+            rsDescription.Close()
             Return
         End If
         While Not rsDescription.EOF
             Dim sXML As String = ConvertFromSQL(rsDescription.rdoColumns("XMLDescription").Value)
             ' Text that is not bare XML and not "Empty" is trimmed and cut from the first '<' to
             ' the last '>'. For "ab<pad/>c", IndexOf gives 2 and LastIndexOf gives 7, so the
-            ' length is 7 - 2 + 1 = 6, giving "<pad/>". Math.Max keeps the length from going
-            ' negative.
+            ' length is 7 - 2 + 1 = 6, giving "<pad/>". Without a '<' followed later by a '>' the
+            ' trimmed text stays as it is.
             If Not (sXML.StartsWith("<") AndAlso sXML.EndsWith(">")) Then
                 If String.Compare(sXML, "Empty") <> 0 Then
                     sXML = sXML.Trim()
-                    sXML = sXML.Substring(sXML.IndexOf("<"), Math.Max(0, sXML.LastIndexOf(">") - sXML.IndexOf("<") + 1))
+                    If sXML.IndexOf("<") >= 0 AndAlso sXML.LastIndexOf(">") > sXML.IndexOf("<") Then sXML = sXML.Substring(sXML.IndexOf("<"), sXML.LastIndexOf(">") - sXML.IndexOf("<") + 1)
                 End If
             End If
             ' Any exception while parsing or rewriting leaves sXML as it stood before the Try, and
@@ -287,6 +288,7 @@ Module Convert_13_00_00
                 Dim sTmpFile As String = System.IO.Path.GetTempFileName()
                 oXML.Save(sTmpFile)
                 sXML = IO.File.ReadAllText(sTmpFile, System.Text.Encoding.UTF8)
+                IO.File.Delete(sTmpFile)
             Catch ex As Exception
             End Try
             ' Every row is written back, matched by CompanyCode and Code, including rows where

@@ -54,6 +54,7 @@ Module Convert_14_00_00
             bRes = GICSector.ExecuteQuery("DROP TABLE PriceGroup")
 
             bRes = GICSector.AddColumn("Config", "IgnoreMinValues", "bit not null", "0")
+            GICSector.Dispose()
 
         End If
     End Sub
@@ -112,9 +113,8 @@ Module Convert_14_00_00
                 If bRes Then bRes = gDatabase.AddColumn("Family", "CommercialMailing", "bit not null", "0")
                 If bRes Then bRes = gDatabase.AddColumn("Family", "ThirdPartMailing", "bit not null", "0")
 
-                ' bRes is overwritten here, so the version is stamped whether or not the chain
-                ' completed.
-                bRes = gDatabase.SetVersionNumber(VERSION)
+                ' The version is stamped only when the whole chain completed.
+                If bRes Then bRes = gDatabase.SetVersionNumber(VERSION)
             End If
 
             gDatabase.Dispose()
@@ -133,13 +133,13 @@ Module Convert_14_00_00
                 If bRes Then bRes = GInvoicingDatabase.ExtendColumn("AdjustmentOperation", "Voucher", "varchar (64) null")
                 If bRes Then bRes = GInvoicingDatabase.ExtendColumn("InformationDetail", "Voucher", "varchar (64) null")
                 ' The key is dropped before Voucher is widened and is rebuilt afterwards on
-                ' (CompanyCode, Invoice_Code, Voucher). A failure at any step skips the steps
-                ' after it.
+                ' (CompanyCode, Invoice_Code, Voucher), so Voucher stays not null. A failure at any
+                ' step skips the steps after it and the version.
                 If bRes Then bRes = GInvoicingDatabase.ExecuteQuery("ALTER TABLE InvoiceVoucher DROP CONSTRAINT InvoiceVoucher_PK")
-                If bRes Then bRes = GInvoicingDatabase.ExtendColumn("InvoiceVoucher", "Voucher", "varchar (64) null")
+                If bRes Then bRes = GInvoicingDatabase.ExtendColumn("InvoiceVoucher", "Voucher", "varchar (64) not null")
                 If bRes Then bRes = GInvoicingDatabase.ExecuteQuery("ALTER TABLE InvoiceVoucher ADD CONSTRAINT InvoiceVoucher_PK PRIMARY KEY (CompanyCode,Invoice_Code,Voucher)")
 
-                bRes = GInvoicingDatabase.SetVersionNumber(VERSION)
+                If bRes Then bRes = GInvoicingDatabase.SetVersionNumber(VERSION)
             End If
             GInvoicingDatabase.Dispose()
         Next
@@ -170,8 +170,9 @@ Module Convert_14_00_00
             ' lost when the copy fails.
             If bRes Then bRes = gData.DropColumn("Contact", "ExternalContactId")
 
-            ' Contractor and its keys are created only if every earlier step succeeded. The
-            ' foreign keys need Contract and Partner to be keyed on (CompanyCode, Code).
+            ' Contractor and its keys are created, and the version stamped, only if every earlier
+            ' step succeeded. The foreign keys need Contract and Partner to be keyed on
+            ' (CompanyCode, Code).
             SQL = "CREATE TABLE Contractor(Partner_CompanyCode char(5) not null,Partner_Code char(5) not null,Contract_CompanyCode char(5) not null,Contract_Code char(5) not null,InsertDate datetime null,Contractor ntext not null)"
             If bRes Then bRes = gData.CreateTable(SQL)
             SQL = "ALTER TABLE Contractor ADD CONSTRAINT Contractor_PK PRIMARY KEY (Partner_CompanyCode, Partner_Code, Contract_CompanyCode, Contract_Code)"
@@ -181,7 +182,7 @@ Module Convert_14_00_00
             SQL = "ALTER TABLE Contractor ADD CONSTRAINT Contractor2_FK FOREIGN KEY (Partner_CompanyCode, Partner_Code) REFERENCES Partner(CompanyCode, Code)"
             If bRes Then bRes = gData.ExecuteQuery(SQL)
 
-            gData.SetVersionNumber(VERSION)
+            If bRes Then gData.SetVersionNumber(VERSION)
         End If
 
         gData.Dispose()

@@ -64,6 +64,7 @@ Module Convert_15_00_00
                     Return True
                 End If
             End If
+            rs.Close()
         Else
             If rs IsNot Nothing Then rs.Close()
         End If
@@ -81,23 +82,27 @@ Module Convert_15_00_00
                 sSQL = "SELECT ACPermissionSerialNumber FROM TicketItem WHERE TicketItemID IS NULL"
                 rs = Nothing
                 bOk = vmdb.ExecuteQueryWithResultNoNbr(sSQL, rs)
+                If bOk Then rs.Close()
                 If Not bOk Then bOk = vmdb.AddColumn("TicketItem", "ACPermissionSerialNumber", "varchar(32) null", Nothing, Nothing)
                 ' One existing company code is read to fill the placeholder row. When the query
                 ' fails or the code is empty, the key rebuild below is skipped.
                 sSQL = "SELECT TOP 1 CompanyCode FROM [370WebCashDesk]"
                 bOk = vmdb.ExecuteQueryWithResultNoNbr(sSQL, rs)
                 Dim gs As New GBasic.GBString
-                If bOk Then gs.SQLToVB(rs.rdoColumns("CompanyCode").Value)
+                If bOk AndAlso Not rs.EOF Then gs.SQLToVB(rs.rdoColumns("CompanyCode").Value)
+                If bOk Then rs.Close()
                 If Not String.IsNullOrEmpty(gs.Value) Then
                     vmdb.BeginTransaction()
                     sSQL = "INSERT INTO [370WebCashDesk] (CompanyCode,ContractorId,CashDeskId,ClientID,UserName,TicketSellerName) VALUES (" & gs.VBtoSQL
                     sSQL &= ",0,0,'X','X',NULL)"
                     bOk = vmdb.ExecuteQuery(sSQL)
+                    ' The placeholder row only tests that TicketSellerName still takes NULL: it is
+                    ' rolled back whether or not it went in.
+                    vmdb.EndTransaction(False)
                     If bOk Then
-                        vmdb.EndTransaction(False)
-                        ' Order matters: the row is inserted, then TicketSellerName is made not
-                        ' null, then the old key is dropped and rebuilt. Each step runs only if
-                        ' the one before succeeded.
+                        ' Order matters: the row is inserted and rolled back, then
+                        ' TicketSellerName is made not null, then the old key is dropped and
+                        ' rebuilt. Each step runs only if the one before succeeded.
                         bOk = vmdb.ExtendColumn("[370WebCashDesk]", "TicketSellerName", "Varchar(15) not null")
                         If bOk Then
                             bOk = vmdb.ExecuteQuery("ALTER TABLE [370WebCashDesk] DROP CONSTRAINT [370WebCashDesk_PK]")
@@ -179,8 +184,8 @@ Module Convert_15_00_00
                 resultat.Add(parentCompany)
                 mdbrs.MoveNext()
             End While
-            mdbrs.Close()
         End If
+        If bOk Then mdbrs.Close()
         'For all cildrens found, look for the childrens of each one
         If resultat.Count > 0 Then
             Dim listOfParent As New List(Of Short)

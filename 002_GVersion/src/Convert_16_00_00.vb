@@ -92,7 +92,7 @@ Module Convert_16_00_00
             If bOk Then bOk = vmdb.Init(sDatabaseName)
             ' The loop stops at the first database that cannot be read or opened, so a failure on
             ' GGClient also skips GGClientLocal.
-            If Not bOk Then Exit For
+            If Not bOk Then vmdb.Dispose() : Exit For
             If vmdb.IsUpdatable(VERSION) Then
                 ' Each AddColumn result is overwritten by the next; only the result of
                 ' SetVersionNumber is kept.

@@ -163,6 +163,9 @@ Module Convert_17_00_00
         End If
 
         WriteLog("RenameSqlBase <{0}> to <{1}> on server <{2}> : Success", dbNewName, dbFinalName, sServerName)
+        ' The entry now points to the final name.
+        sline.InitSQLServer(dbOldName, sServerName, dbFinalName)
+        sline.Save(False)
     End Sub
 
     Private Sub UpdateGInvoicing()

@@ -299,13 +299,14 @@ Friend Class GVMDB
 
         If Me.BaseType = GBasic.GDeclaration.EDBDriverType.EDBSQLServer Then
 
-            ' " BYTE" becomes " Tinyint": "Qty BYTE" gives "Qty Tinyint". The replaced text no
-            ' longer matches, so the loop ends. A match at index 0 is skipped.
+            ' " BYTE" becomes " Tinyint": "Qty BYTE" gives "Qty Tinyint", while a column name such
+            ' as " ByteCount" stays. Each search starts after the last match, so the loop ends. A
+            ' match at index 0 is skipped.
             position = strReqUP.IndexOf(" BYTE")
             While position > 0
-                req = req.Substring(0, position + 1) & "Tinyint" & req.Substring(position + 5)
+                If IsWholeWord(strReqUP, position + 5) Then req = req.Substring(0, position + 1) & "Tinyint" & req.Substring(position + 5)
                 strReqUP = req.ToUpper
-                position = strReqUP.IndexOf(" BYTE")
+                position = strReqUP.IndexOf(" BYTE", position + 1)
             End While
             ' Refresh so the Unicode pass searches the rewritten text.
             strReqUP = req.ToUpper
@@ -313,34 +314,43 @@ Friend Class GVMDB
         End If ' 20070613
 
         If Me.IsSQLServerUnicode Then
-            ' Each pass puts N after the space: " VARCHAR(10)" gives " NVARCHAR(10)". The N breaks
-            ' the match, which ends the loop, and " CHAR" cannot match inside " NVARCHAR" later.
+            ' Each pass puts N after the space: " VARCHAR(10)" gives " NVARCHAR(10)", while a column
+            ' name such as " TextLabel" stays. Each search starts after the last match, which ends
+            ' the loop, and " CHAR" cannot match inside " NVARCHAR" later.
             position = strReqUP.IndexOf(" VARCHAR")
             While position > 0
-                req = req.Substring(0, position + 1) & "N" & req.Substring(position + 1)
+                If IsWholeWord(strReqUP, position + 8) Then req = req.Substring(0, position + 1) & "N" & req.Substring(position + 1)
                 strReqUP = req.ToUpper
-                position = strReqUP.IndexOf(" VARCHAR")
+                position = strReqUP.IndexOf(" VARCHAR", position + 1)
             End While
             'RESET FOR INDEXOF CHAR
             strReqUP = req.ToUpper
             position = strReqUP.IndexOf(" CHAR")
             While position > 0
-                req = req.Substring(0, position + 1) & "N" & req.Substring(position + 1)
+                If IsWholeWord(strReqUP, position + 5) Then req = req.Substring(0, position + 1) & "N" & req.Substring(position + 1)
                 strReqUP = req.ToUpper
-                position = strReqUP.IndexOf(" CHAR")
+                position = strReqUP.IndexOf(" CHAR", position + 1)
             End While
             'RESET FOR INDEXOF TEXT
             strReqUP = req.ToUpper
             position = strReqUP.IndexOf(" TEXT")
             While position > 0
-                req = req.Substring(0, position + 1) & "N" & req.Substring(position + 1)
+                If IsWholeWord(strReqUP, position + 5) Then req = req.Substring(0, position + 1) & "N" & req.Substring(position + 1)
                 strReqUP = req.ToUpper
-                position = strReqUP.IndexOf(" TEXT")
+                position = strReqUP.IndexOf(" TEXT", position + 1)
             End While
         End If
 
         Return MyBase.ExecuteQuery(req)
 
+    End Function
+
+    ''' <summary>
+    ''' True when the word that ends at wordEnd is whole: the next character, if any, is not a
+    ''' letter, digit or underscore.
+    ''' </summary>
+    Private Shared Function IsWholeWord(ByVal text As String, ByVal wordEnd As Integer) As Boolean
+        Return wordEnd >= text.Length OrElse Not (Char.IsLetterOrDigit(text(wordEnd)) OrElse text(wordEnd) = "_"c)
     End Function
 
     ''' <summary>

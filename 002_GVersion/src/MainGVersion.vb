@@ -269,8 +269,7 @@ Module MainGVersion
         UpdateVersionINI(GPath + "\INI\GBasic.ini", NewVersion)
 
         ' GBasic.ini already carries NewVersion at this point. If a step fails, it is rewritten to
-        ' the last step that succeeded. If the first step fails, lastConvert is Nothing and
-        ' NewVersion stays.
+        ' the last step that succeeded, or back to oldVersion when the first step fails.
         Dim lastConvert As GVVersion = Nothing
         For Each v As GVVersion In versions
             WriteLog("")
@@ -291,6 +290,8 @@ Module MainGVersion
                 frmProgress.Close()
                 If lastConvert IsNot Nothing Then
                     UpdateVersionINI(GPath + "\INI\GBasic.ini", lastConvert.Value)
+                Else
+                    UpdateVersionINI(GPath + "\INI\GBasic.ini", oldVersion)
                 End If
                 Exit Sub
             End Try
@@ -774,6 +775,7 @@ Module MainGVersion
                 Message = Trim(MRS.Fields("Default").Value)
             End If
         End If
+        MMDB.SafeCloseResult(MRS)
 
         GetMessage = Message
 
@@ -802,6 +804,7 @@ Module MainGVersion
         GMDBMESSAGE.Init(G7Path & "\Message\GMGData.mdb", False)
 
         If Not GMDBSAFE.Init(GPath & "\DB\GSAFE.MDB", False) Then
+            GMDBMESSAGE.Dispose()
             Exit Sub
         End If
 
@@ -843,10 +846,14 @@ Module MainGVersion
         ' Nothing for an enum is its zero value, so EANSNone stops here after the Service rows,
         ' before any company or user link.
         If mode = Nothing Then
+            GMDBSAFE.Dispose()
+            GMDBMESSAGE.Dispose()
             Exit Sub
         End If
 
         If Not GMDBDATA.Init(GPath & "\DB\GDATA.MDB", False) Then
+            GMDBSAFE.Dispose()
+            GMDBMESSAGE.Dispose()
             Exit Sub
         End If
 
@@ -856,7 +863,7 @@ Module MainGVersion
         If Prerequisite <> "" Then
             Query = Query & " WHERE " + Prerequisite
         End If
-        If Not GMDBDATA.ExecuteQueryWithResult(Query, MRS, res) Then : Exit Sub : End If
+        If Not GMDBDATA.ExecuteQueryWithResult(Query, MRS, res) Then : GMDBSAFE.Dispose() : GMDBDATA.Dispose() : GMDBMESSAGE.Dispose() : Exit Sub : End If
 
         While Not MRS.EOF
             Company = Trim(MRS.Fields("Company_Code").Value)
@@ -930,6 +937,7 @@ Module MainGVersion
         GMDBSAFE.ExecuteQuery(Query)
 
         If Not GMDBDATA.Init(GPath & "\DB\GDATA.MDB", False) Then
+            GMDBSAFE.Dispose()
             Exit Sub
         End If
 

@@ -213,6 +213,7 @@ Public Class frmRepair
         rk_clsid = Registry.ClassesRoot.OpenSubKey("CLSID\{20D04FE0-3AEA-1069-A2D8-08002B30309D}")
         If rk_clsid IsNot Nothing Then
             sPosteDeTravailKeyName = CType(rk_clsid.GetValue(""), String)
+            rk_clsid.Close()
         End If
 
         Dim RegeditKey As RegistryKey
@@ -220,6 +221,7 @@ Public Class frmRepair
         If RegeditKey IsNot Nothing Then
             ' Written only if the Regedit applet key already exists; it is not created here.
             RegeditKey.SetValue("LastKey", sPosteDeTravailKeyName & "\HKEY_USERS\.DEFAULT\Software\IXNOREL\General")
+            RegeditKey.Close()
         End If
         Shell("regedit", AppWinStyle.NormalFocus)
     End Sub
