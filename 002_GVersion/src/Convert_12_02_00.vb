@@ -19,10 +19,11 @@ Module Convert_12_02_00
         ' Every database returned is disposed here, whether it was updated or not.
         For Each gCurrentGInvoicingMDB As GVMDB In MainGVersion.GetGInvoicingDatabases(True)
             If gCurrentGInvoicingMDB.IsUpdatable(VERSION) Then
-                gCurrentGInvoicingMDB.AddColumn("Config", "Logo", "image null")
-
-                ' The version is stamped only for databases where IsUpdatable(VERSION) is True.
-                gCurrentGInvoicingMDB.SetVersionNumber(VERSION)
+                ' The version is stamped only for databases where IsUpdatable(VERSION) is True
+                ' and the column was added.
+                If gCurrentGInvoicingMDB.AddColumn("Config", "Logo", "image null") Then
+                    gCurrentGInvoicingMDB.SetVersionNumber(VERSION)
+                End If
             End If
             gCurrentGInvoicingMDB.Dispose()
         Next
@@ -88,12 +89,12 @@ Module Convert_12_02_00
         If rc Then rc = gGVMDB.Init(gDatabaseName)
 
         If rc AndAlso gGVMDB.IsUpdatable(VERSION) AndAlso gGVMDB.BaseType = GBasic.GDeclaration.EDBDriverType.EDBSQLServer Then
-            ' The table name starts with a digit, so it must stay bracketed. Both AddColumn
-            ' results are ignored, and the version is stamped anyway.
+            ' The table name starts with a digit, so it must stay bracketed. The version is stamped
+            ' only when both columns were added.
             rc = gGVMDB.AddColumn("[370WebCashDesk]", "TicketSellerId", "varchar(15) null")
-            rc = gGVMDB.AddColumn("[370WebCashDesk]", "TicketSellerName", "varchar(15) null")
+            If rc Then rc = gGVMDB.AddColumn("[370WebCashDesk]", "TicketSellerName", "varchar(15) null")
 
-            gGVMDB.SetVersionNumber(VERSION)
+            If rc Then gGVMDB.SetVersionNumber(VERSION)
         End If
 
         gGVMDB.Dispose()
