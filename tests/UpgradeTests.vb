@@ -16,6 +16,13 @@ Public Class UpgradeTests
         Next
     End Sub
 
+    ''' <summary>Runs GVersion -admin, answering every box; every step must end without an exception.</summary>
+    Private Shared Sub AdminRunsEveryStep(ByVal inst As Installation)
+        Assert.Equal(0, inst.GVersion("-admin", "*GVersion|Return").ExitCode)
+        Assert.DoesNotContain("Exception", inst.LogText())
+        Assert.Equal("21.0.0", inst.IniValue(Path.Combine(inst.GPath, "INI", "GBasic.ini"), "IXNOREL", "VERSION"))
+    End Sub
+
     <Fact>
     Public Sub Admin_From19_BringsSettingsAndDatabasesTo21()
         Dim inst As New Installation("--version", "19.0.0")
@@ -72,9 +79,7 @@ Public Class UpgradeTests
         Exec(gdata, "CREATE TABLE ActionPad (CompanyCode char(5) not null, Code varchar(32) not null, Label varchar(64) null, XMLDescription text null, IsSystem bit null)",
              "INSERT INTO ActionPad (CompanyCode, Code, XMLDescription) VALUES ('01', 'P1', 'plain text')",
              "INSERT INTO ActionPad (CompanyCode, Code, XMLDescription) VALUES ('01', 'P2', 'x>y')")
-        Assert.Equal(0, inst.GVersion("-admin", "*GVersion|Return").ExitCode)
-        Assert.DoesNotContain("Exception", inst.LogText())
-        Assert.Equal("21.0.0", inst.IniValue(Path.Combine(inst.GPath, "INI", "GBasic.ini"), "IXNOREL", "VERSION"))
+        AdminRunsEveryStep(inst)
         Assert.Equal({"plain text", "x>y"}, Installation.Query(gdata, "SELECT XMLDescription FROM ActionPad ORDER BY Code").Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))))
     End Sub
 
@@ -91,7 +96,7 @@ Public Class UpgradeTests
              "INSERT INTO TaxPeriod (CompanyCode, Tax_Code, Rate) VALUES ('01', 'T0', 0)",
              "CREATE TABLE ParamTicket (CompanyCode char(5) not null, Code char(5) not null, TaxCode char(5) null, Tax_CompanyCode char(5) null)",
              "INSERT INTO ParamTicket (CompanyCode, Code) VALUES ('02', 'PT')")
-        Assert.Equal(0, inst.GVersion("-admin", "*GVersion|Return").ExitCode)
+        AdminRunsEveryStep(inst)
 
         Dim rows = Function(sql As String) Installation.Query(gdata, sql).Rows.Cast(Of DataRow).Select(Function(r) Convert.ToString(r(0)).Trim()).ToArray()
         Assert.Equal({"TG9nbzAx", "TG9nbzAy"}, rows("SELECT CAST(Logo AS text) FROM Company ORDER BY Code"))
@@ -106,9 +111,7 @@ Public Class UpgradeTests
         Dim inst As New Installation("--version", "14.0.0", "--sql", "GDTA")
         Exec(Path.Combine(inst.Env("GSQLSERVER_DATA"), "(local)", "GDTA.db"),
              "CREATE TABLE [370WebCashDesk] (CompanyCode char(5) not null, ContractorId smallint not null, CashDeskId int null, ClientID varchar(50) not null, UserName varchar(15) not null, TicketSellerName varchar(15) null)")
-        Assert.Equal(0, inst.GVersion("-admin", "*GVersion|Return").ExitCode)
-        Assert.DoesNotContain("Exception", inst.LogText())
-        Assert.Equal("21.0.0", inst.IniValue(Path.Combine(inst.GPath, "INI", "GBasic.ini"), "IXNOREL", "VERSION"))
+        AdminRunsEveryStep(inst)
     End Sub
 
     <Fact>
