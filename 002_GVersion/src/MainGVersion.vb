@@ -10,7 +10,6 @@ Module MainGVersion
     Public GSharedPath As String
     Public SeasonCode As String
     Public NewVersion As String
-    Private LastMinor, LastRevision As Object
     Private MDBCompany As GVMDB
     Private IsModeBatch As Boolean
     Private IsModeInstall As Boolean
@@ -38,8 +37,6 @@ Module MainGVersion
         GBasicCS.HandleException.ActivateExceptionHandler()
 
         Dim OldVersion As String = ""
-
-        Dim MDir As New GBasic.GDirectory
 
         ' Command() returns the whole argument string, so only an exact single switch matches.
         ' Anything else, including no argument, runs the interactive upgrade.
