@@ -817,27 +817,27 @@ Module MainGVersion
         ' CDTypes is a flag set. Each cash-desk type is tested on its own, so one service can be
         ' added for several workstation groups.
         If CDTypes And GDeclaration.ECashDeskType.ECDTCentral Then
-            GMDBSAFE.AddNewServiceForEachWorkStation("0-CEN", Code, ToV11OrLater)
+            GMDBSAFE.AddNewServiceForEachWorkStation(GDeclaration.CENTRAL_C, Code, ToV11OrLater)
         End If
 
         If CDTypes And GDeclaration.ECashDeskType.ECDTAuxCentral Then
-            GMDBSAFE.AddNewServiceForEachWorkStation("1-AUX", Code, ToV11OrLater)
+            GMDBSAFE.AddNewServiceForEachWorkStation(GDeclaration.AUXCENTRAL_C, Code, ToV11OrLater)
         End If
 
         If CDTypes And GDeclaration.ECashDeskType.ECDTInterCentral Then
-            GMDBSAFE.AddNewServiceForEachWorkStation("2-INT", Code, ToV11OrLater)
+            GMDBSAFE.AddNewServiceForEachWorkStation(GDeclaration.INTERCENTRAL_C, Code, ToV11OrLater)
         End If
 
         If CDTypes And GDeclaration.ECashDeskType.ECDTAuxInterCentral Then
-            GMDBSAFE.AddNewServiceForEachWorkStation("3-AIC", Code, ToV11OrLater)
+            GMDBSAFE.AddNewServiceForEachWorkStation(GDeclaration.AUXINTERCENTRAL_C, Code, ToV11OrLater)
         End If
 
         If CDTypes And GDeclaration.ECashDeskType.ECDTCashDesk Then
-            GMDBSAFE.AddNewServiceForEachWorkStation("4-CDK", Code, ToV11OrLater)
+            GMDBSAFE.AddNewServiceForEachWorkStation(GDeclaration.CASHDESK_C, Code, ToV11OrLater)
         End If
 
         If CDTypes And GDeclaration.ECashDeskType.ECDTSlotMachine Then
-            GMDBSAFE.AddNewServiceForEachWorkStation("5-SMC", Code, ToV11OrLater)
+            GMDBSAFE.AddNewServiceForEachWorkStation(GDeclaration.SLOTMACHINE_C, Code, ToV11OrLater)
         End If
 
         ' Nothing for an enum is its zero value, so EANSNone stops here after the Service rows,
