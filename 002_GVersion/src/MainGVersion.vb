@@ -840,9 +840,8 @@ Module MainGVersion
             GMDBSAFE.AddNewServiceForEachWorkStation(GDeclaration.SLOTMACHINE_C, Code, ToV11OrLater)
         End If
 
-        ' Nothing for an enum is its zero value, so EANSNone stops here after the Service rows,
-        ' before any company or user link.
-        If mode = Nothing Then
+        ' EANSNone stops here after the Service rows, before any company or user link.
+        If mode = GDeclaration.EAddNewService.EANSNone Then
             GMDBSAFE.Dispose()
             GMDBMESSAGE.Dispose()
             Exit Sub
