@@ -962,17 +962,17 @@ Module MainGVersion
     Public Function GetAllCompanyCodes() As String()
         Dim GConfig As New GConfig
         Dim mList As New List(Of String)
-        Dim DBQ As String = ""
+        Dim DsnName As String = ""
 
         ' The GData DSN name comes from GData.ini, "GData" by default.
         GConfig.Init(GPath & "\Ini\GData.ini")
-        GConfig.ReadString("Database", "GData", "GData", DBQ, False)
+        GConfig.ReadString("Database", "GData", "GData", DsnName, False)
 
         ' Init de la database
         MDBCompany = New GVMDB
         ' On failure the user sees a message and an empty array is returned, so callers simply
         ' iterate over no companies.
-        If Not MDBCompany.Init(DBQ) Then
+        If Not MDBCompany.Init(DsnName) Then
             MsgBox("Erreur FindFirstCompanyCode - MDBCompany.Init : " + Err.Description)
             Return mList.ToArray
         End If
@@ -1034,14 +1034,14 @@ Module MainGVersion
     ''' GAccount.ini is the SQL Server name, "(local)" by default.
     ''' </summary>
     Public Function GetGAccountMDB(ByVal CompanyCode As String, ByVal beforeV17 As Boolean) As GVMDB
-        Dim DBQ As String = ""
+        Dim Server As String = ""
         Dim DriverType As String = ""
         Dim Prefix As String = "GAccount"
 
         Dim GConfig As New GConfig
         GConfig.Init(GPath + "\Ini\GAccount.ini")
         GConfig.ReadString("Database", "DriverType", "ACCESS", DriverType, False)
-        GConfig.ReadString("Database", "Server", "(local)", DBQ, False)
+        GConfig.ReadString("Database", "Server", "(local)", Server, False)
 
         Dim Database As String = "GAccount" + CompanyCode
 
@@ -1068,9 +1068,9 @@ Module MainGVersion
                 Else
                     db = Prefix + CompanyCode
                 End If
-                msDsn.InitSQLServer(Database, DBQ, db)
+                msDsn.InitSQLServer(Database, Server, db)
                 msDsn.Save(False)
-                WriteLog("{0}: {1} on {2}", Database, db, DBQ)
+                WriteLog("{0}: {1} on {2}", Database, db, Server)
         End Select
 
         ' For any other DriverType no DSN is written, and Init uses whatever DSN of that name
@@ -1088,14 +1088,14 @@ Module MainGVersion
     ''' GInvoicing&lt;CompanyCode&gt; DSN.
     ''' </summary>
     Public Function GetGInvoicingMDB(ByVal CompanyCode As String, ByVal beforeV17 As Boolean) As GVMDB
-        Dim DBQ As String = ""
+        Dim Server As String = ""
         Dim DriverType As String = ""
         Dim Prefix As String = "GInvoicing"
 
         Dim GConfig As New GConfig
         GConfig.Init(GPath + "\Ini\GInvoicing.ini")
         GConfig.ReadString("Database", "DriverType", "ACCESS", DriverType, False)
-        GConfig.ReadString("Database", "Server", "(local)", DBQ, False)
+        GConfig.ReadString("Database", "Server", "(local)", Server, False)
 
         Dim Database As String = "GInvoicing" + CompanyCode
 
@@ -1119,9 +1119,9 @@ Module MainGVersion
                 Else
                     db = Prefix + CompanyCode
                 End If
-                msDsn.InitSQLServer(Database, DBQ, db)
+                msDsn.InitSQLServer(Database, Server, db)
                 msDsn.Save(False)
-                WriteLog("{0}: {1} on {2}", Database, db, DBQ)
+                WriteLog("{0}: {1} on {2}", Database, db, Server)
         End Select
 
         Dim MDBResult As New GVMDB
