@@ -1250,8 +1250,7 @@ Module MainGVersion
     End Function
 
     Public Function GetDSN(ByVal db As GDeclaration.DatabaseEnum) As GBasic.GDsn
-        Dim dsName As String = GetDSNName(db)
-        Return GBasic.GDsn.GetDSN(dsName)
+        Return GBasic.GDsn.GetDSN(GetDSNName(db))
     End Function
 
     Public Function GetVMDB(ByVal db As GDeclaration.DatabaseEnum) As GVMDB
