@@ -725,7 +725,7 @@ Module MainGVersion
 
 
     Public Sub WriteLog(format As String, ParamArray params As Object())
-        ' msg is a String.Format pattern: literal braces must be doubled.
+        ' format is a String.Format pattern: literal braces must be doubled.
         WriteLog(String.Format(format, params))
     End Sub
 
