@@ -58,7 +58,7 @@ Public Class frmRepair
         Dim sIniPath As String
         sIniPath = GLocalPath & "\LocalIni\GGClient.ini"
 
-        Dim config As New Gbasic.GConfig
+        Dim config As New GBasic.GConfig
         config.Init(sIniPath)
         ' Gives "" when the key is absent, and the row then reports DSN <> as not found.
         config.ReadString(section, key, "", sValue, False)
@@ -68,7 +68,7 @@ Public Class frmRepair
     Private Sub LoadInfos(readVersion As Boolean)
 
         Dim sDatabaseVersion As String = ""
-        Call MainGVersion.ReadVersion(gpath & "\INI", sDatabaseVersion)
+        Call MainGVersion.ReadVersion(GPath & "\INI", sDatabaseVersion)
 
         lstInfo.Items.Clear()
         AddPropertyValue("Installed Version", GBasicCS.GG7.GetAppInstallVersion)
