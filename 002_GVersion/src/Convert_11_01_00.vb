@@ -1,6 +1,5 @@
 Imports GBasic
 Imports GUI
-Imports GNS
 
 
 Module Convert_11_01_00

@@ -1,5 +1,4 @@
 Imports GUI
-Imports GNS
 Imports GBasic
 
 

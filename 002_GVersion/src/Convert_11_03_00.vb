@@ -1,4 +1,3 @@
-Imports GNS
 Imports GUI
 Imports GBasic
 
