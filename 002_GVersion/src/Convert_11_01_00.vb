@@ -90,7 +90,6 @@ Module Convert_11_01_00
 
         If bRes Then
             Dim bvCompanyCode As GBasic.GBString = New GBasic.GBString
-            Dim strCompanyCode As New GBasic.GBString
             rs = Nothing
 
             ' Only the first Company row is read. Its code becomes the CompanyCode of the MoreInfo
@@ -210,7 +209,6 @@ Module Convert_11_01_00
 
         Dim oGConfig As GConfig
         Dim bRes As Boolean
-        Dim sSQLQuery As String
         Dim sConnect As String = ""
 
         Dim iSite As Integer
