@@ -129,7 +129,7 @@ Module Convert_11_01_00
             ' fixed literals.
             sSQLQuery &= "," & (New GBasic.GBBoolean(False).VBtoSQL(oGVMDB.BaseType))
             sSQLQuery &= "," & (New GBasic.GBBoolean(False).VBtoSQL(oGVMDB.BaseType))
-            sSQLQuery &= "," & 0
+            sSQLQuery &= "," & EMoreInfoProcess.EMIPNone
             sSQLQuery &= "," & (New GBasic.GBBoolean(True).VBtoSQL(oGVMDB.BaseType))
             sSQLQuery &= "," & (New GBasic.GBBoolean(True).VBtoSQL(oGVMDB.BaseType))
             sSQLQuery &= "," & GBasic.GBString.VBtoSQL("")
