@@ -732,16 +732,16 @@ Module Convert_11_00_00
         ' Long.MaxValue has 19 digits. With MaxLength up to 19 the entry becomes Type 6 with
         ' MaxValue made of MaxLength nines (MaxLength 4 gives "9999"). Longer entries become Type
         ' 7 with an empty MaxValue. A negative MaxLength makes New String throw.
-        Dim minVal As String = New String("9"c, iMaxLength)
+        Dim maxVal As String = New String("9"c, iMaxLength)
         Dim Info_Type As Integer
         If iMaxLength <= Long.MaxValue.ToString.Length Then
           Info_Type = 6
         Else
           Info_Type = 7
-          minVal = String.Empty
+          maxVal = String.Empty
         End If
         ' Converted entries allow text lengths 0 to 128.
-        strSQLCmd = String.Format("UPDATE MoreInfo SET Type={0}, MinLength=0, MaxLength=128, MinValue='0', MaxValue={1} WHERE CompanyCode{2} AND Code{3}", Info_Type, (New GBasic.GBString(minVal).VBtoSQL), vbsCompanyCode.VBtoSQLEgal, vbsCode.VBtoSQLEgal)
+        strSQLCmd = String.Format("UPDATE MoreInfo SET Type={0}, MinLength=0, MaxLength=128, MinValue='0', MaxValue={1} WHERE CompanyCode{2} AND Code{3}", Info_Type, (New GBasic.GBString(maxVal).VBtoSQL), vbsCompanyCode.VBtoSQLEgal, vbsCode.VBtoSQLEgal)
         VMDB.ExecuteQuery(strSQLCmd)
         rdoMoreInfo.MoveNext()
       Loop
