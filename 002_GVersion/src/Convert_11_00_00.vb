@@ -628,7 +628,7 @@ Module Convert_11_00_00
         lstrSQLCmd = lstrSQLCmd & " VALUES (" & gvbsCompanyCode.VBtoSQL
         lstrSQLCmd = lstrSQLCmd & ", " & EDataType
         lstrSQLCmd = lstrSQLCmd & ", " & lRepresentation
-        lstrSQLCmd = lstrSQLCmd & ", " & 0
+        lstrSQLCmd = lstrSQLCmd & ", " & ESortOrder.ESORepresentation
         lstrSQLCmd = lstrSQLCmd & ")"
         gblnOpenDataBase = gvmdbGData.ExecuteQuery(lstrSQLCmd)
         EDataType += 1
