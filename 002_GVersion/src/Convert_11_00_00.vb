@@ -371,8 +371,6 @@ Module Convert_11_00_00
   ''' Only copies the model database and ini; no existing database is changed here.
   ''' </summary>
   Public Sub InstallLoyaltyMiles()
-    Dim objConfig As New GBasic.GConfig
-
     ' Copy GLoyaltyMiles.mdb in GPath Model
     CopyModel("DB", "GLoyaltyMiles.mdb")
 
