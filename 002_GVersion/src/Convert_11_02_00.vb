@@ -29,21 +29,20 @@ Module Convert_11_02_00
     End Sub
 
     ''' <summary>
-    ''' Init is given the literal "GICSector" rather than a string read from an ini file. sConnect
-    ''' holds SQL text here, not a connection string.
+    ''' Init is given the literal "GICSector" rather than a string read from an ini file.
     ''' </summary>
     Private Sub UpdateGICSector()
 
         Dim oGConfig As GConfig = New GConfig
-        Dim sConnect As String
+        Dim sSQLQuery As String
         Dim oGVMDB As GVMDB
 
         oGVMDB = New GVMDB
 
         If oGVMDB.Init("GICSector") Then
 
-            sConnect = "CREATE TABLE AdvPriceGroup( CompanyCode Char(5) not null, PriceGroup_CompanyCode Char(5) not null, PriceGroup_Code Char(5) not null)"
-            oGVMDB.CreateTable(sConnect)
+            sSQLQuery = "CREATE TABLE AdvPriceGroup( CompanyCode Char(5) not null, PriceGroup_CompanyCode Char(5) not null, PriceGroup_Code Char(5) not null)"
+            oGVMDB.CreateTable(sSQLQuery)
             oGVMDB.Dispose()
         End If
     End Sub
