@@ -33,7 +33,6 @@ Module Convert_11_02_00
     ''' </summary>
     Private Sub UpdateGICSector()
 
-        Dim oGConfig As GConfig = New GConfig
         Dim sSQLQuery As String
         Dim oGVMDB As GVMDB
 
