@@ -96,18 +96,18 @@ Module Convert_10_01_00
           namespaceManager.AddNamespace("torvozo", "TorvoZo.Windows.Forms")
           ' The loop ends because each pass removes ActionId from the button it handles. The
           ' search is repeated from the root on every pass, so converted buttons no longer match.
-          Dim documentElement As System.Xml.XmlNode = xmlDocument.DocumentElement.SelectSingleNode("descendant::torvozo:ActionButton[@ActionId]", namespaceManager)
-          Do Until documentElement Is Nothing
+          Dim actionButton As System.Xml.XmlNode = xmlDocument.DocumentElement.SelectSingleNode("descendant::torvozo:ActionButton[@ActionId]", namespaceManager)
+          Do Until actionButton Is Nothing
             'Change/Convert:
             'each ActionId having DirectPaymentType has to be replaced with PayBySpecifiedPaymentType., Property remains the same
             'each ActionId having PayByCash has to be replaced with PayByPreferredPaymentType. Property remains the same.
             'Any ActionId having one of the property ‘ModifyMainProductQuantity’, ‘ModifyAdditionalProductQuantity’, ‘ModifyUnitPrice’ (both main & additional) has to be replaced with None
             'Any ActionId having ProcessKeyboardKey has to be replaced with property only.
 
-            Dim actionIdName As String = documentElement.Attributes("ActionId").InnerXml
-            documentElement.Attributes.Remove(documentElement.Attributes("ActionId"))
+            Dim actionIdName As String = actionButton.Attributes("ActionId").InnerXml
+            actionButton.Attributes.Remove(actionButton.Attributes("ActionId"))
             Dim referenceIds As String = String.Empty
-            Dim nextNode As System.Xml.XmlNode = documentElement.SelectSingleNode("descendant::system:StringDictionaryEntry[@Key='referenceids']", namespaceManager)
+            Dim nextNode As System.Xml.XmlNode = actionButton.SelectSingleNode("descendant::system:StringDictionaryEntry[@Key='referenceids']", namespaceManager)
             If Not nextNode Is Nothing Then
               referenceIds = nextNode.Attributes("Value").InnerXml
               ' The reference entries are removed so their values survive only in the new
@@ -115,18 +115,18 @@ Module Convert_10_01_00
               nextNode.ParentNode.RemoveChild(nextNode)
             End If
             Dim listReferenceIds As String = String.Empty
-            nextNode = documentElement.SelectSingleNode("descendant::system:StringDictionaryEntry[@Key='listreferenceids']", namespaceManager)
+            nextNode = actionButton.SelectSingleNode("descendant::system:StringDictionaryEntry[@Key='listreferenceids']", namespaceManager)
             If Not nextNode Is Nothing Then
               listReferenceIds = nextNode.Attributes("Value").InnerXml
               nextNode.ParentNode.RemoveChild(nextNode)
             End If
             '<system:UserTagTable>
             '  <system:StringDictionaryEntry Value="02100" Key="ActionId;SelectPriceCategory;0;c8891621-51b4-4f0a-bd85-cb14f9c81c3e" />
-            Dim usrTagTbl As System.Xml.XmlNode = documentElement.SelectSingleNode("descendant::system:UserTagTable", namespaceManager)
+            Dim usrTagTbl As System.Xml.XmlNode = actionButton.SelectSingleNode("descendant::system:UserTagTable", namespaceManager)
             If usrTagTbl Is Nothing Then
               ' A button without a UserTagTable gets an empty one to receive the entry.
               usrTagTbl = xmlDocument.CreateNode(Xml.XmlNodeType.Element, "UserTagTable", "System.Windows.Forms")
-              documentElement.AppendChild(usrTagTbl)
+              actionButton.AppendChild(usrTagTbl)
             End If
             ' Action names are compared case-insensitively. The combined action is split into two
             ' entries: index 0 holds referenceIds and index 1 holds listReferenceIds.
@@ -172,7 +172,7 @@ Module Convert_10_01_00
                                                          IIf(Not String.IsNullOrEmpty(listReferenceIds), listReferenceIds, String.Empty)).ToString()
               usrTagTbl.AppendChild(newNode)
             End If
-            documentElement = xmlDocument.DocumentElement.SelectSingleNode("descendant::torvozo:ActionButton[@ActionId]", namespaceManager)
+            actionButton = xmlDocument.DocumentElement.SelectSingleNode("descendant::torvozo:ActionButton[@ActionId]", namespaceManager)
           Loop
           ' The serialized document replaces the text only if parsing and conversion succeed.
           ' Otherwise the string-replaced text from above is what gets stored.
