@@ -39,8 +39,7 @@ Module Convert_12_00_00
         rc = gGConfig.ReadString("Database", "GDTA", "GDTA", gDatabaseName)
         If (rc = True) Then rc = gGVMDB.Init(gDatabaseName)
 
-        ' Not ... <> is the same as =, so this runs on SQL Server only.
-        If (rc = True) AndAlso (gGVMDB.IsUpdatable(VERSION)) AndAlso (Not gGVMDB.BaseType <> GBasic.GDeclaration.EDBDriverType.EDBSQLServer) Then
+        If (rc = True) AndAlso (gGVMDB.IsUpdatable(VERSION)) AndAlso (gGVMDB.BaseType = GBasic.GDeclaration.EDBDriverType.EDBSQLServer) Then
 
             Dim gQueryResult As GBasic.GMDBResultSet = Nothing
 
