@@ -73,8 +73,7 @@ Module Convert_12_00_00
                     Next i
                     gGVMDB.EndTransaction(rc)
 
-                    ' Only the Config cursor is advanced. The gDBResult from the chip-type
-                    ' check is never closed here.
+                    ' Only the Config cursor is advanced.
                     gQueryResult.MoveNext()
                 Loop
 
