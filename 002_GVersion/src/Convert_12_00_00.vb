@@ -24,7 +24,7 @@ Module Convert_12_00_00
 
         ' Pairs of code and label. For every company they replace the whole
         ' SupportedManufacturer list. Codes are strings because they are quoted with VBtoSQL.
-        Dim RequiredSupportedChipTypes(,) As String = {
+        Dim RequiredSupportedManufacturers(,) As String = {
             {"0", "Testing"},
             {"1", "NagraID"},
             {"2", "VisionCard"},
@@ -63,10 +63,10 @@ Module Convert_12_00_00
                     ' Add missing Manufacturers
                     gGVMDB.BeginTransaction()
                     rc = gGVMDB.ExecuteQuery("DELETE FROM SupportedManufacturer WHERE CompanyCode" & gCurrentCompany.VBtoSQLEgal)
-                    For i As Integer = 0 To RequiredSupportedChipTypes.GetLength(0) - 1
+                    For i As Integer = 0 To RequiredSupportedManufacturers.GetLength(0) - 1
                         If rc Then
-                            Dim currentCode As New GBasic.GBString(RequiredSupportedChipTypes(i, 0))
-                            Dim currentLabel As New GBasic.GBString(RequiredSupportedChipTypes(i, 1))
+                            Dim currentCode As New GBasic.GBString(RequiredSupportedManufacturers(i, 0))
+                            Dim currentLabel As New GBasic.GBString(RequiredSupportedManufacturers(i, 1))
                             sQuery = "INSERT INTO SupportedManufacturer (CompanyCode, ManufacturerCode, ManufacturerLabel) VALUES ({0}, {1}, {2})"
                             rc = gGVMDB.ExecuteQuery(String.Format(sQuery, gCurrentCompany.VBtoSQL, currentCode.VBtoSQL, currentLabel.VBtoSQL))
                         End If
