@@ -130,9 +130,6 @@ Module Convert_12_00_00
     ''' The result is not checked. If no ActionPad row has that code, nothing is removed.
     ''' </summary>
     Private Sub DeleteOldActionPad(ByVal gDataGVMDB As GVMDB)
-        Dim sQuery As String
-
-        sQuery = "DELETE FROM [ActionPad] WHERE Code='AdditionalDataPad'"
-        gDataGVMDB.ExecuteQuery(sQuery)
+        gDataGVMDB.ExecuteQuery("DELETE FROM [ActionPad] WHERE Code='AdditionalDataPad'")
     End Sub
 End Module
