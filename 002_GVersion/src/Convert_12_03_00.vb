@@ -32,10 +32,10 @@ Module Convert_12_03_00
         ' its value is the date literal that DateVBtoSQL builds for this BaseType after
         ' SetDateNull.
         If gGVMDB.CreateTable(sQuery) Then
-            Dim GBoofer As New GBasic.GBDate
-            GBoofer.SetDateNull()
+            Dim gNullDate As New GBasic.GBDate
+            gNullDate.SetDateNull()
 
-            sQuery = "INSERT INTO Notification VALUES ('','','',''," & GBoofer.DateVBtoSQL(gGVMDB.BaseType) & ")"
+            sQuery = "INSERT INTO Notification VALUES ('','','',''," & gNullDate.DateVBtoSQL(gGVMDB.BaseType) & ")"
             gGVMDB.ExecuteQuery(sQuery)
         End If
 
