@@ -225,8 +225,7 @@ Module Convert_17_00_00
         If bOk And vmdb.IsUpdatable(VERSION) Then
             bOk = vmdb.DropColumn("PartnerB2B", "PayOnCredit")
             bOk = vmdb.DropColumn("B2B_Contact", "PayOnCredit")
-            Dim sSQL As String = "DROP TABLE SupportedChipType"
-            bOk = vmdb.ExecuteQuery(sSQL)
+            bOk = vmdb.ExecuteQuery("DROP TABLE SupportedChipType")
         End If
         vmdb.Dispose()
     End Sub
