@@ -290,7 +290,6 @@ Module Convert_18_00_00
 		Dim Rc As Boolean
 		Dim Ini As New GConfig
 		Dim Database As String = ""
-		Dim Product As String = ""
 		Dim P As New GVMDB
 		Dim Req As String
 
