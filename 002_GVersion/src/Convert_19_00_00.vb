@@ -72,7 +72,7 @@ Module Convert_19_00_00
 
 		Dim D As GDirectory = New GDirectory
 		Dim SubDir As String = ""
-		Dim Err As Boolean
+		Dim Rc As Boolean
 		Dim vFileName As String
 
 		Trace("UpdateGSale " & Root)
@@ -84,13 +84,12 @@ Module Convert_19_00_00
 				' states.
 				If InStr(1, vFileName, "-") <> 0 Then
 					Dim DB As GVMDBDAO = New GVMDBDAO
-					' Despite its name, Err is True when Init succeeded.
-					Err = DB.Init(Root & "\" & vFileName, False)
+					Rc = DB.Init(Root & "\" & vFileName, False)
 
-					If Err Then
+					If Rc Then
 						' No version check gates this, so AddColumn is called on every matching
 						' file each time the conversion runs.
-						Err = DB.AddColumn("SCashState", "Signature", "varchar(255) null", Nothing, Nothing)
+						Rc = DB.AddColumn("SCashState", "Signature", "varchar(255) null", Nothing, Nothing)
 					End If
 
 					DB.Dispose()
@@ -104,10 +103,10 @@ Module Convert_19_00_00
 		' nested Dir(pattern) call would restart it and lose the parent's place.
 		D.Root = Root
 
-		Err = D.FindFirstSubDirectory(SubDir)
-		Do While Err = True
+		Rc = D.FindFirstSubDirectory(SubDir)
+		Do While Rc = True
 			UpdateCashStates(SubDir)
-			Err = D.FindNextSubDirectory(SubDir)
+			Rc = D.FindNextSubDirectory(SubDir)
 		Loop
 
 	End Sub
