@@ -143,7 +143,7 @@ Module Convert_15_00_00
                             SDCompanyCode = mdbrs.rdoColumns("SDCompanyCode").Value
                             sGcompanyCode.SQLToVB(mdbrs.rdoColumns("GCompanyCode").Value)
                             'Recursive loop to look for parent-child Tree starting with the code 
-                            Dim listSD As List(Of Short) = GetChildCompanys(SDCompanyCode, vmdb)
+                            Dim listSD As List(Of Short) = GetParentCompanies(SDCompanyCode, vmdb)
                             ' Example: if code 10 links up to 20 and 20 up to 30, rows
                             ' (code,20,10) and (code,30,10) are inserted. The company's own code
                             ' is not inserted unless a link returns it.
@@ -173,7 +173,7 @@ Module Convert_15_00_00
     ''' direct ones first, then theirs. Duplicates are kept. The links must hold no cycle, because
     ''' no code is remembered as visited and the recursion would not end.
     ''' </summary>
-    Private Function GetChildCompanys(childCompany As Short, mdb As GVMDB) As List(Of Short)
+    Private Function GetParentCompanies(childCompany As Short, mdb As GVMDB) As List(Of Short)
         Dim sSQL As String = "SELECT SDDomainCodeParent FROM ACSkiDomainLinks WHERE SDDomainCodeChild = " & childCompany.ToString, mdbrs As GBasic.GMDBResultSet = Nothing, iNbr As Integer, bOk As Boolean, parentCompany As Short
         Dim resultat As New List(Of Short)
         bOk = mdb.ExecuteQueryWithResult(sSQL, mdbrs, iNbr)
@@ -186,11 +186,11 @@ Module Convert_15_00_00
             End While
         End If
         If bOk Then mdbrs.Close()
-        'For all cildrens found, look for the childrens of each one
+        'For all parents found, look for the parents of each one
         If resultat.Count > 0 Then
             Dim listOfParent As New List(Of Short)
-            For Each childCom As Short In resultat
-                listOfParent.AddRange(GetChildCompanys(childCom, mdb))
+            For Each parentCom As Short In resultat
+                listOfParent.AddRange(GetParentCompanies(parentCom, mdb))
             Next
             resultat.AddRange(listOfParent)
         End If
