@@ -273,7 +273,7 @@ Module Convert_06_03_00
 
         ' Access takes the type name byte. The other drivers take tinyint.
         Select Case GV.BaseType
-            Case GBasic.GDeclaration.EDBDriverType.access
+            Case GBasic.GDeclaration.EDBDriverType.EDBJet
                 sChipIdDatatype = "byte"
             Case Else
                 sChipIdDatatype = "tinyint"
