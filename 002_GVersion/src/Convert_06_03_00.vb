@@ -237,8 +237,6 @@ Module Convert_06_03_00
 
 
     Private Sub InstallGIEI()  ' Add ini and  db file
-        Dim GCfg As New GBasic.GConfig
-
         ' Copy the database model
         CopyModel("DB", "GIEI.mdb")
 
