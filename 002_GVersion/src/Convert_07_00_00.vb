@@ -65,49 +65,49 @@ Module Convert_07_00_00
         ' use DROP VIEW. Every drop result is ignored, so a view that does not exist yet does not
         ' stop the step. The drops must come before the CREATE VIEW statements below, which cannot
         ' replace a view that still exists.
-        If (DBGData.BaseType = EDBDriverType.EDBDTAccess) Then
+        If (DBGData.BaseType = EDBDriverType.EDBJet) Then
             SDelete = "DROP TABLE CalendarList"
         Else
             SDelete = "DROP VIEW CalendarList"
         End If
         bOk = DBGData.ExecuteQuery(SDelete)
 
-        If (DBGData.BaseType = EDBDriverType.EDBDTAccess) Then
+        If (DBGData.BaseType = EDBDriverType.EDBJet) Then
             SDelete = "DROP TABLE CalendarsList"
         Else
             SDelete = "DROP VIEW CalendarsList"
         End If
         bOk = DBGData.ExecuteQuery(SDelete)
 
-        If (DBGData.BaseType = EDBDriverType.EDBDTAccess) Then
+        If (DBGData.BaseType = EDBDriverType.EDBJet) Then
             SDelete = "DROP TABLE PriceGroupList"
         Else
             SDelete = "DROP VIEW PriceGroupList"
         End If
         bOk = DBGData.ExecuteQuery(SDelete)
 
-        If (DBGData.BaseType = EDBDriverType.EDBDTAccess) Then
+        If (DBGData.BaseType = EDBDriverType.EDBJet) Then
             SDelete = "DROP TABLE PGroupTicketList"
         Else
             SDelete = "DROP VIEW PGroupTicketList"
         End If
         bOk = DBGData.ExecuteQuery(SDelete)
 
-        If (DBGData.BaseType = EDBDriverType.EDBDTAccess) Then
+        If (DBGData.BaseType = EDBDriverType.EDBJet) Then
             SDelete = "DROP TABLE PrintingFormatTextFieldList"
         Else
             SDelete = "DROP VIEW PrintingFormatTextFieldList"
         End If
         bOk = DBGData.ExecuteQuery(SDelete)
 
-        If (DBGData.BaseType = EDBDriverType.EDBDTAccess) Then
+        If (DBGData.BaseType = EDBDriverType.EDBJet) Then
             SDelete = "DROP TABLE CalendarList2"
         Else
             SDelete = "DROP VIEW CalendarList2"
         End If
         bOk = DBGData.ExecuteQuery(SDelete)
 
-        If (DBGData.BaseType = EDBDriverType.EDBDTAccess) Then
+        If (DBGData.BaseType = EDBDriverType.EDBJet) Then
             SDelete = "DROP TABLE PackageList"
         Else
             SDelete = "DROP VIEW PackageList"
@@ -123,7 +123,7 @@ Module Convert_07_00_00
             "(SELECT Calendar.CompanyCode AS CCompanyCode,Calendar.Code AS CCode,"
         SDatabase = SDatabase & "Calendar.Type AS CType,Calendar.Label AS CLabel,PeriodType.Code AS PTCode,"
         SDatabase = SDatabase & "PeriodType.Label AS PTLabel,Company.Name AS CompName,"
-        If (DBGData.BaseType = EDBDriverType.EDBDTAccess) Then
+        If (DBGData.BaseType = EDBDriverType.EDBJet) Then
             SDatabase = SDatabase & "Format(Period.StartDate,'dd/mm/yyyy hh:nn:ss') AS PStartDate,"
             SDatabase = SDatabase & "Format(Period.EndDate,'dd/mm/yyyy hh:nn:ss') AS PEndDate"
         Else
@@ -346,7 +346,7 @@ Module Convert_07_00_00
         SDatabase = SDatabase & "SELECT Calendar.CompanyCode AS CCompanyCode,Calendar.Code AS CCode,"
         SDatabase = SDatabase & "Calendar.Type AS CType,Calendar.Label AS CLabel,PeriodType.Code AS PTCode,"
         SDatabase = SDatabase & "PeriodType.Label AS PTLabel,Company.Name AS CompName,"
-        If (DBGData.BaseType = EDBDriverType.EDBDTAccess) Then
+        If (DBGData.BaseType = EDBDriverType.EDBJet) Then
             SDatabase = SDatabase & "Format(Period.StartDate,'dd/mm/yyyy hh:mm:ss') AS PStartDate,"
             SDatabase = SDatabase & "Format(Period.EndDate,'dd/mm/yyyy hh:mm:ss') AS PEndDate"
         Else
