@@ -4,7 +4,6 @@ Option Explicit On
 Imports GBasic.GDirectory
 Imports GBasic.GDeclaration
 Imports GBasic.GConfig
-Imports GBasicCS.GDatabase
 
 ''' <summary>
 ''' Version 7.0.0 data conversion. It rebuilds reporting views, adds columns, removes obsolete group
