@@ -504,10 +504,6 @@ Module Convert_07_00_00
     'GMDAY-7200
     Public Sub InstallStock()
 
-        Dim GConf As GConfig
-
-        GConf = New GConfig
-
         ' The model database and its ini files are copied only when GStock.mdb is absent, so an
         ' existing stock database is kept. In a GVER_DIST build nothing is copied.
         If Dir(GPath & "\DB\GStock.mdb") = vbNullString Then
@@ -522,10 +518,6 @@ Module Convert_07_00_00
     End Sub
 
     Public Sub InstallIEI()
-
-        Dim GIni As GConfig
-
-        GIni = New GConfig
 
         ' Unlike InstallStock, this copies without first checking for an existing GIEI.mdb.
         CopyModel("DB", "GIEI.mdb")
