@@ -450,7 +450,7 @@ Module Convert_07_00_00
     Private Sub UpdateGSale(ByRef Root As String)
 
         Dim bOk As Boolean
-        Dim DBGSale As String
+        Dim SQuery As String
         Dim nInstr As Short
         Dim File As String
         Dim Directory As String = ""
@@ -468,18 +468,18 @@ Module Convert_07_00_00
                 ' directory are left untouched. Any nonzero InStr position counts as True.
                 nInstr = InStr(1, File, "-", CompareMethod.Text)
                 If nInstr Then
-                    Dim DBGSale_ As New GVMDBDAO
-                    With DBGSale_
+                    Dim DBGSale As New GVMDBDAO
+                    With DBGSale
                         bOk = .Init((Root & "\") & File)
                         If bOk Then
                             ' No default is passed here. The UPDATE below sets rows still NULL to
                             ' false.
                             bOk = .AddColumn("SOperation", "IsAlreadyStored", "bit not null")
-                            DBGSale = "UPDATE SOperation SET IsAlreadyStored=false WHERE IsAlreadyStored  IS NULL"
-                            bOk = .ExecuteQuery(DBGSale)
+                            SQuery = "UPDATE SOperation SET IsAlreadyStored=false WHERE IsAlreadyStored  IS NULL"
+                            bOk = .ExecuteQuery(SQuery)
                         End If
                     End With
-                    DBGSale_.Dispose()
+                    DBGSale.Dispose()
                 End If
 
                 ' Dir() with no argument continues the pattern last given to Dir, so this loop
