@@ -589,77 +589,77 @@ Module Convert_07_00_00
         Dim GConf As GConfig
         Dim SDBFilePath As String
         Dim SDatabase As String
-        Dim DBGData As GVMDB
+        Dim DBGSDControl As GVMDB
         Dim SVersion As String
 
         GConf = New GConfig
         SDBFilePath = ""
-        DBGData = New GVMDB
+        DBGSDControl = New GVMDB
         SVersion = ""
 
         GConf.Init(GPath & "\Ini\GSDControl.ini")
         bOk = GConf.ReadString("Database", "GSDControl", "", SDBFilePath)
 
-        If bOk Then bOk = DBGData.Init(SDBFilePath)
-        If bOk Then bOk = DBGData.GetVersionNumber(SVersion)
+        If bOk Then bOk = DBGSDControl.Init(SDBFilePath)
+        If bOk Then bOk = DBGSDControl.GetVersionNumber(SVersion)
         ' Same guard as UpdateGData: a missing path, failed open or unreadable version ends this
         ' step with no change.
         If bOk = False Then
-            DBGData.Dispose()
+            DBGSDControl.Dispose()
             Exit Sub
         End If
 
 
         'GPRI-5782 Extension of Periodgroup for the Transport
-        bOk = DBGData.AddColumn("ACSkiValidityLink", "GProductType_Code", "char(1) null")
+        bOk = DBGSDControl.AddColumn("ACSkiValidityLink", "GProductType_Code", "char(1) null")
 
         ' The table is created, then the primary key is added as a separate statement. Both
         ' results are ignored, so a second run that finds the table already there carries on with
         ' the column changes.
         SDatabase = "CREATE TABLE ACSkiPeriodGroup(SDInternalRef int not null,SDDomainCode smallint not null," & _
             "SDLabel varchar(40) null)"
-        bOk = DBGData.ExecuteQuery(SDatabase)
+        bOk = DBGSDControl.ExecuteQuery(SDatabase)
 
         SDatabase = "ALTER TABLE ACSkiPeriodGroup ADD CONSTRAINT ACSkiPeriodGroup_PK PRIMARY KEY (SDInternalRef)"
-        bOk = DBGData.ExecuteQuery(SDatabase)
+        bOk = DBGSDControl.ExecuteQuery(SDatabase)
 
-        bOk = DBGData.AddColumn("ACSkiTicket", "ACSkiPeriodGroup_SDInternalRef", "int null")
+        bOk = DBGSDControl.AddColumn("ACSkiTicket", "ACSkiPeriodGroup_SDInternalRef", "int null")
 
         'GMDAY-6900 GUI SkiDream Evolution for Unlimited offer
-        bOk = DBGData.AddColumn("ACSkiValidity", "SDCodeBis", "varchar(6) null")
+        bOk = DBGSDControl.AddColumn("ACSkiValidity", "SDCodeBis", "varchar(6) null")
         ' Existing validities start with SDCodeBis equal to SDCode.
         SDatabase = "UPDATE ACSkiValidity SET SDCodeBis = SDCode"
-        bOk = DBGData.ExecuteQuery(SDatabase)
+        bOk = DBGSDControl.ExecuteQuery(SDatabase)
 
         ' CStr(-1) gives the default "-1", which fills existing multi-credit rows so the not null
         ' columns can be added.
-        bOk = DBGData.AddColumn("ACSkiMultiCredit", "SDInitDays1", "int not null", CStr(-1))
-        bOk = DBGData.AddColumn("ACSkiMultiCredit", "SDInitDays2", "int not null", CStr(-1))
-        bOk = DBGData.AddColumn("ACSkiMultiCredit", "SDInitDays3", "int not null", CStr(-1))
-        bOk = DBGData.AddColumn("ACSkiMultiCredit", "SDInitDays4", "int not null", CStr(-1))
-        bOk = DBGData.AddColumn("ACSkiMultiCredit", "SDInitDays5", "int not null", CStr(-1))
+        bOk = DBGSDControl.AddColumn("ACSkiMultiCredit", "SDInitDays1", "int not null", CStr(-1))
+        bOk = DBGSDControl.AddColumn("ACSkiMultiCredit", "SDInitDays2", "int not null", CStr(-1))
+        bOk = DBGSDControl.AddColumn("ACSkiMultiCredit", "SDInitDays3", "int not null", CStr(-1))
+        bOk = DBGSDControl.AddColumn("ACSkiMultiCredit", "SDInitDays4", "int not null", CStr(-1))
+        bOk = DBGSDControl.AddColumn("ACSkiMultiCredit", "SDInitDays5", "int not null", CStr(-1))
 
         'GMDAY-6901 Add new link definition for the transport
-        bOk = DBGData.AddColumn("ACSkiCustomerTypeLink", "Temp", "char(1) null")
+        bOk = DBGSDControl.AddColumn("ACSkiCustomerTypeLink", "Temp", "char(1) null")
 
         ' This rebuilds GProductType_Code through Temp, so it ends up as char(1) null whatever its
         ' earlier definition was. The values must be copied into Temp before the column is
         ' dropped, or they are lost.
         SDatabase = "UPDATE ACSkiCustomerTypeLink Set Temp=GProductType_Code"
-        bOk = DBGData.ExecuteQuery(SDatabase)
+        bOk = DBGSDControl.ExecuteQuery(SDatabase)
 
         ' Runs only after Temp holds the copied values.
-        If bOk Then bOk = DBGData.DropColumn("ACSkiCustomerTypeLink", "GProductType_Code")
+        If bOk Then bOk = DBGSDControl.DropColumn("ACSkiCustomerTypeLink", "GProductType_Code")
 
-        If bOk Then bOk = DBGData.AddColumn("ACSkiCustomerTypeLink", "GProductType_Code", "char(1) null")
+        If bOk Then bOk = DBGSDControl.AddColumn("ACSkiCustomerTypeLink", "GProductType_Code", "char(1) null")
 
         SDatabase = "UPDATE ACSkiCustomerTypeLink Set GProductType_Code=Temp"
-        If bOk Then bOk = DBGData.ExecuteQuery(SDatabase)
+        If bOk Then bOk = DBGSDControl.ExecuteQuery(SDatabase)
 
         ' Drop Temp only after the values have been copied back.
-        If bOk Then bOk = DBGData.DropColumn("ACSkiCustomerTypeLink", "Temp")
+        If bOk Then bOk = DBGSDControl.DropColumn("ACSkiCustomerTypeLink", "Temp")
 
-        DBGData.Dispose()
+        DBGSDControl.Dispose()
 
     End Sub
 
@@ -670,12 +670,12 @@ Module Convert_07_00_00
         Dim GConf As GConfig
         Dim SDBFilePath As String
         Dim SDelete As String
-        Dim DBGData As GVMDB
+        Dim DBGDevice As GVMDB
         Dim SVersion As String
 
         GConf = New GConfig
         SDBFilePath = ""
-        DBGData = New GVMDB
+        DBGDevice = New GVMDB
         SVersion = ""
 
         GConf.Init(GLocalPath & "\LocalIni\GDevice.ini")
@@ -683,11 +683,11 @@ Module Convert_07_00_00
         ' default it leaves in SDBFilePath.
         GConf.ReadString("Database", "GDevice", "GDevice", SDBFilePath, False)
 
-        bOk = DBGData.Init(SDBFilePath)
-        If bOk Then bOk = DBGData.GetVersionNumber(SVersion)
+        bOk = DBGDevice.Init(SDBFilePath)
+        If bOk Then bOk = DBGDevice.GetVersionNumber(SVersion)
         ' If the device database does not open, nothing below runs.
         If bOk = False Then
-            DBGData.Dispose()
+            DBGDevice.Dispose()
             Exit Sub
         End If
 
@@ -696,11 +696,11 @@ Module Convert_07_00_00
         SDelete = "DELETE FROM PrinterTypePaperSource WHERE PrinterType_Code=16"
         ' Paper sources are deleted before their printer type, so no PrinterTypePaperSource row is
         ' left referring to code 16.
-        bOk = DBGData.ExecuteQuery(SDelete)
+        bOk = DBGDevice.ExecuteQuery(SDelete)
         SDelete = "DELETE FROM PrinterType WHERE Code=16"
-        bOk = DBGData.ExecuteQuery(SDelete)
+        bOk = DBGDevice.ExecuteQuery(SDelete)
 
-        DBGData.Dispose()
+        DBGDevice.Dispose()
 
     End Sub
 
