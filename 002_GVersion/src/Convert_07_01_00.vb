@@ -156,21 +156,21 @@ Module Convert_07_01_00
         Dim ok As Boolean
         Dim currentVersion As String = ""
         
-        Dim GGREntal As New GVMDB
+        Dim GGRental As New GVMDB
         
         G_CONFIG.Init(MainGVersion.GLocalPath & "\LocalIni\GGRental.ini")
         
         ok = G_CONFIG.ReadString("Database", "GGRental", "", strConnection)
         
-        If ok Then ok = GGREntal.Init(strConnection)
-        If ok Then ok = GGREntal.GetVersionNumber(currentVersion)
+        If ok Then ok = GGRental.Init(strConnection)
+        If ok Then ok = GGRental.GetVersionNumber(currentVersion)
         If Not ok Then
-            GGREntal.Dispose()
+            GGRental.Dispose()
             Exit Sub
         End If
         
-        ok = GGREntal.SetVersionNumber(VERSION)
-        GGREntal.Dispose()
+        ok = GGRental.SetVersionNumber(VERSION)
+        GGRental.Dispose()
     End Sub
     
 End Module
