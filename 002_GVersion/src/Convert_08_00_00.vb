@@ -1213,7 +1213,7 @@ Module Convert_08_00_00
 
         '       Mise a jausr de la vue PriceGroupList
         '       Drop de la vue/Table
-        If MDB.BaseType = GBasic.GDeclaration.EDBDriverType.DBAccess Then
+        If MDB.BaseType = GBasic.GDeclaration.EDBDriverType.EDBJet Then
             SQL = "DROP TABLE PriceGroupList"
         Else
             SQL = "DROP VIEW PriceGroupList"
@@ -1266,7 +1266,7 @@ Module Convert_08_00_00
 
         '   Mise a jour de la vue PGroupTicketList
         '   Drop de la vue/table
-        If MDB.BaseType = GBasic.GDeclaration.EDBDriverType.DBAccess Then
+        If MDB.BaseType = GBasic.GDeclaration.EDBDriverType.EDBJet Then
             SQL = "DROP TABLE PGroupTicketList"
         Else
             SQL = "DROP VIEW PGroupTicketList"
@@ -1328,7 +1328,7 @@ Module Convert_08_00_00
 
         ' Mise a jour de la vue PrintingFormatTextFieldList
         '   Drop de la vue/Table
-        If MDB.BaseType = GBasic.GDeclaration.EDBDriverType.DBAccess Then
+        If MDB.BaseType = GBasic.GDeclaration.EDBDriverType.EDBJet Then
             SQL = "DROP TABLE PrintingFormatTextFieldList"
         Else
             SQL = "DROP VIEW PrintingFormatTextFieldList"
