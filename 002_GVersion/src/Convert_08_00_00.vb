@@ -60,7 +60,6 @@ Module Convert_08_00_00
     ''' still run.
     ''' </summary>
     Sub Conversion_08_00_00()
-        Dim Parent As String
         MainGVersion.Trace("UpdateGData")
         UpdateGData()
         MainGVersion.Trace("UpdateGStock")
@@ -93,8 +92,7 @@ Module Convert_08_00_00
         UpdateGGRental()
         MainGVersion.Trace("UpdateGSale")
         ' UpdateGSale walks this folder and all of its subfolders.
-        Parent = MainGVersion.GPath & "\DB"
-        UpdateGSale(Parent)
+        UpdateGSale(MainGVersion.GPath & "\DB")
         MainGVersion.Trace("Install GICSector")
         InstallGICSector()
         MainGVersion.Trace("UpdateGSharedData")
