@@ -1721,20 +1721,18 @@ Module Convert_08_00_00
     Private Sub UpdateGInvoicing()
         Dim MDB As GVMDB
         Dim Found As Boolean
-        Dim VersionNumber As String
         Dim GConfig As GBasic.GConfig
 
-        VersionNumber = VERSION
         ' Mise a jour de toutes les versions de bases de donnees
         For Each MDB In MainGVersion.GetGInvoicingDatabases(True)
             ' Only databases that IsUpdatable accepts for VERSION are altered and stamped.
             ' Every database is disposed either way.
-            If MDB.IsUpdatable(VersionNumber) Then
+            If MDB.IsUpdatable(VERSION) Then
                 ' Ajout des Priecegroups avec cle partagée
                 ' Ajout des clés étrangères obligatoires
                 Found = MDB.AddColumn("InvoiceDetail", "PriceGroup_CompanyCode", "char(5) null")
                 Found = MDB.AddColumn("InvoiceDetail", "PriceGroup_Code", "char(5) null")
-                Found = MDB.SetVersionNumber(VersionNumber)
+                Found = MDB.SetVersionNumber(VERSION)
             End If
             MDB.Dispose()
         Next
@@ -2184,12 +2182,10 @@ Module Convert_08_00_00
     Private Sub UpdateGAccount()
         Dim MDB As GVMDB
         Dim Found As Boolean
-        Dim VersionNumber As String
 
-        VersionNumber = VERSION
         ' Mise a jour de toutes les versions de bases de donnees
         For Each MDB In MainGVersion.GetGAccountDatabases(True)
-            If MDB.IsUpdatable(VersionNumber) Then
+            If MDB.IsUpdatable(VERSION) Then
 
                 ' Conversion de la colenne client dans le table l'inde en CHAR 9
                 Found = MDB.ExtendColumn("PaymentOperation", "ClientCode", "char(9) null")
