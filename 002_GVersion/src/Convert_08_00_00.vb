@@ -631,7 +631,7 @@ Module Convert_08_00_00
         Dim SQL As String
         Dim RecordCount As Integer
         Dim RSet1 As GBasic.GMDBResultSet
-        Dim MinUnit As Short
+        Dim IniValue As Short
         Dim CompanyLinkCopied As Boolean
 
         VersionNumber = ""
@@ -1596,11 +1596,11 @@ Module Convert_08_00_00
                 End With
             End If
 
-            ' MinUnit is only a scratch integer here. It carries the ini value into the
-            ' WithBlank default: for example, CurrencyWithBlank=1 gives every existing
-            ' currency WithBlank 1. It is reused the same way for B2BOrderBy below.
-            Call GConfig.ReadInteger("Parameters", "CurrencyWithBlank", 1, MinUnit)
-            Found = MDB.AddColumn("TCurrency", "WithBlank", "bit not null", CStr(MinUnit))
+            ' IniValue carries the number read from the ini into the WithBlank default: for
+            ' example, CurrencyWithBlank=1 gives every existing currency WithBlank 1. It is
+            ' reused the same way for B2BOrderBy below.
+            Call GConfig.ReadInteger("Parameters", "CurrencyWithBlank", 1, IniValue)
+            Found = MDB.AddColumn("TCurrency", "WithBlank", "bit not null", CStr(IniValue))
 
 
             '       Champ Discount d'un object GCG dans le company
@@ -1628,8 +1628,8 @@ Module Convert_08_00_00
             ' value.
             Call GConfig.ReadBoolean("Parameters", "bAutomaticMoreInfoCancel", False, FV.Value)
             Found = MDB.AddColumn("Company", "AutomaticMoreInfoCancel", "bit not null", FV.VBtoSQL(MDB.BaseType))
-            Call GConfig.ReadInteger("Order", "ContractCustomer", 1, MinUnit)
-            Found = MDB.AddColumn("Company", "B2BOrderBy", "int not null", CStr(MinUnit))
+            Call GConfig.ReadInteger("Order", "ContractCustomer", 1, IniValue)
+            Found = MDB.AddColumn("Company", "B2BOrderBy", "int not null", CStr(IniValue))
 
             ' Init de la cle type
             Found = MDB.AddColumn("InfoList", "Type", "byte not null", "0")
