@@ -1872,8 +1872,8 @@ Module Convert_08_00_00
         CompanyCode = New GBasic.GBString
         Dim I As Short ' Utilisé dans boucle FOR
         Dim RecordCount As Integer
-        Dim DirectoryPath As String
-        Dim TempDir As String
+        Dim NewFileName As String
+        Dim PhotoPath As String
         Dim RSet1 As GBasic.GMDBResultSet
         Dim MDB As GVMDB
         Dim StringCode As New GBasic.GBString
@@ -1883,13 +1883,13 @@ Module Convert_08_00_00
         Dim FileName As String
 
         RSet1 = Nothing
-        TempDir = ""
+        PhotoPath = ""
         DBNames(1) = "GGClient"
         DBNames(2) = "GGClientLocal"
         GConfig.Init(MainGVersion.GLocalPath & "\LocalIni\GGClient.ini")
         ' Photos are looked up in GClientPhotoPath, or in GPath\Photo\Client when the ini has
         ' no entry.
-        Found = GConfig.ReadString("Database", "GClientPhotoPath", MainGVersion.GPath & "\Photo\Client", TempDir)
+        Found = GConfig.ReadString("Database", "GClientPhotoPath", MainGVersion.GPath & "\Photo\Client", PhotoPath)
 
         For I = 1 To 2
 
@@ -2159,14 +2159,14 @@ Module Convert_08_00_00
             ' Only top-level .jpg files of the photo folder that match seven single-character
             ' wildcards are taken. GetFiles builds the complete list before the loop starts,
             ' so files renamed inside the loop are not visited again.
-            For Each FileName In My.Computer.FileSystem.GetFiles(TempDir, FileIO.SearchOption.SearchTopLevelOnly, "???????.jpg")
+            For Each FileName In My.Computer.FileSystem.GetFiles(PhotoPath, FileIO.SearchOption.SearchTopLevelOnly, "???????.jpg")
                 SplittedLine = FileName.Split("\".ToCharArray)
                 ' RenameFile takes a bare file name, not a path, so only the last path segment
                 ' is kept. Insert(2, "00") puts two zeros after the first two characters, the
                 ' same change made to the widened client codes. For example, AB12345.jpg
                 ' becomes AB0012345.jpg.
-                DirectoryPath = SplittedLine(SplittedLine.Length - 1).Insert(2, "00")
-                My.Computer.FileSystem.RenameFile(FileName, DirectoryPath)
+                NewFileName = SplittedLine(SplittedLine.Length - 1).Insert(2, "00")
+                My.Computer.FileSystem.RenameFile(FileName, NewFileName)
             Next
 
         Catch ex As Exception
