@@ -2391,7 +2391,7 @@ Module Convert_08_00_00
     ''' default.
     ''' </summary>
     Private Sub AddNewCashDeskService()
-        Dim IniLanguageError As Boolean
+        Dim Found As Boolean
         Dim LanguageCode As String
         Dim MDBMessage As GVMDBDAO
         Dim SQL As String
@@ -2404,7 +2404,7 @@ Module Convert_08_00_00
         LanguageCode = String.Empty
 
         GConfig.Init(MainGVersion.GPath & "\INI\GBasic.ini")
-        IniLanguageError = GConfig.ReadString("Database", "Language", "French", LanguageCode)
+        Found = GConfig.ReadString("Database", "Language", "French", LanguageCode)
 
         ' Open message BD
         MDBMessage.Init(MainGVersion.G7Path & "\Message\GMGData.mdb")
@@ -2417,13 +2417,13 @@ Module Convert_08_00_00
         ' Single quotes in the label are doubled so the label stays one SQL string literal.
         SQL = SQL & "('SNewCashDesk','40000000000000000000008000000000','" & _
             Replace(MainGVersion.GetMessage(MDBMessage, 59, 247, LanguageCode), "'", "''") & "')"
-        IniLanguageError = MDBGSafe.ExecuteQuery(SQL)
+        Found = MDBGSafe.ExecuteQuery(SQL)
         ' The service is added for each workstation type with the same False argument.
-        IniLanguageError = MDBGSafe.AddNewServiceForEachWorkStation("0-CEN", "SNewCashDesk", False)
-        IniLanguageError = MDBGSafe.AddNewServiceForEachWorkStation("1-AUX", "SNewCashDesk", False)
-        IniLanguageError = MDBGSafe.AddNewServiceForEachWorkStation("2-INT", "SNewCashDesk", False)
-        IniLanguageError = MDBGSafe.AddNewServiceForEachWorkStation("3-AIC", "SNewCashDesk", False)
-        IniLanguageError = MDBGSafe.AddNewServiceForEachWorkStation("4-CDK", "SNewCashDesk", False)
+        Found = MDBGSafe.AddNewServiceForEachWorkStation("0-CEN", "SNewCashDesk", False)
+        Found = MDBGSafe.AddNewServiceForEachWorkStation("1-AUX", "SNewCashDesk", False)
+        Found = MDBGSafe.AddNewServiceForEachWorkStation("2-INT", "SNewCashDesk", False)
+        Found = MDBGSafe.AddNewServiceForEachWorkStation("3-AIC", "SNewCashDesk", False)
+        Found = MDBGSafe.AddNewServiceForEachWorkStation("4-CDK", "SNewCashDesk", False)
 
         MDBGSafe.Dispose()
         MDBMessage.Dispose()
