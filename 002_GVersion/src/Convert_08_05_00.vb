@@ -129,7 +129,6 @@ Module Convert_08_05_00
     End Sub
 
     Private Sub UpdateSystemActionPads(gDataGVMDB As GVMDB)
-        Dim updated As Boolean = False
         ' Every .xml file under G7Path\Model\ActionPad is one system pad, and its file name is
         ' used as both its Code and its Label. The extension test is case-sensitive, so ".XML"
         ' files are skipped.
