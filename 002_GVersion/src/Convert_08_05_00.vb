@@ -132,30 +132,30 @@ Module Convert_08_05_00
         ' Every .xml file under G7Path\Model\ActionPad is one system pad, and its file name is
         ' used as both its Code and its Label. The extension test is case-sensitive, so ".XML"
         ' files are skipped.
-        For Each companyDir As String In GetAllCompanyCodes()
+        For Each companyCode As String In GetAllCompanyCodes()
             ' GBasic generated System actionpads directory
             Dim slotPath As String = IO.Path.Combine(IO.Path.Combine(G7Path, "Model"), "ActionPad")
             If IO.Directory.Exists(slotPath) Then
                 Dim slotFiles As String() = IO.Directory.GetFiles(slotPath)
-                For Each slotFoldersPath As String In slotFiles
-                    If String.Compare(IO.Path.GetExtension(slotFoldersPath), ".xml") = 0 Then
+                For Each slotFilePath As String In slotFiles
+                    If String.Compare(IO.Path.GetExtension(slotFilePath), ".xml") = 0 Then
                         Dim gstrQuery As String =
                             "SELECT [CompanyCode], [Code] " &
                             "FROM [ActionPad] " &
-                            "WHERE [Code]" & GBString.VBtoSQLEgal(IO.Path.GetFileNameWithoutExtension(slotFoldersPath)) &
-                            " AND [CompanyCode]" & GBString.VBtoSQLEgal(companyDir)
+                            "WHERE [Code]" & GBString.VBtoSQLEgal(IO.Path.GetFileNameWithoutExtension(slotFilePath)) &
+                            " AND [CompanyCode]" & GBString.VBtoSQLEgal(companyCode)
                         Dim gcolRs As GMDBResultSet = Nothing
                         Dim gintNumberOfRecord As Integer = 0
 
                         ' A failed select is treated like an empty result, and in both cases
-                        ' the pad is inserted for companyDir.
+                        ' the pad is inserted for companyCode.
                         If Not (gDataGVMDB.ExecuteQueryWithResult(gstrQuery, gcolRs, gintNumberOfRecord) AndAlso gintNumberOfRecord > 0) Then
                             ' The slot actionpad does not exist in GData - insert it for this company
-                            Dim xmlContent As String = IO.File.ReadAllText(slotFoldersPath).Replace(cCompanyIdMacro, companyDir)
+                            Dim xmlContent As String = IO.File.ReadAllText(slotFilePath).Replace(cCompanyIdMacro, companyCode)
                             gstrQuery =
                                  "INSERT INTO ActionPad(CompanyCode, Code, Label, XMLDescription, IsSystem) " &
-                                 "VALUES(" & GBString.VBtoSQL(companyDir) & "," & GBString.VBtoSQL(IO.Path.GetFileNameWithoutExtension(slotFoldersPath)) & "," &
-                                 GBString.VBtoSQL(IO.Path.GetFileNameWithoutExtension(slotFoldersPath)) & "," & GBString.VBtoSQL(xmlContent) & ",1)"
+                                 "VALUES(" & GBString.VBtoSQL(companyCode) & "," & GBString.VBtoSQL(IO.Path.GetFileNameWithoutExtension(slotFilePath)) & "," &
+                                 GBString.VBtoSQL(IO.Path.GetFileNameWithoutExtension(slotFilePath)) & "," & GBString.VBtoSQL(xmlContent) & ",1)"
                             gDataGVMDB.ExecuteQuery(gstrQuery)
                             If gcolRs IsNot Nothing Then gcolRs.Close()
                             Continue For
@@ -163,17 +163,17 @@ Module Convert_08_05_00
 
                         ' The slot actionpad is already present in GData - replace it
                         While Not gcolRs.EOF()
-                            Dim xmlContent As String = IO.File.ReadAllText(slotFoldersPath).Replace(cCompanyIdMacro, GBString.ConvertFromSQL(gcolRs.rdoColumns("CompanyCode").Value))
+                            Dim xmlContent As String = IO.File.ReadAllText(slotFilePath).Replace(cCompanyIdMacro, GBString.ConvertFromSQL(gcolRs.rdoColumns("CompanyCode").Value))
                             ' The row is deleted and inserted again rather than updated, so
                             ' Label, XMLDescription and IsSystem all come from the file.
                             ' CompanyCode is read from the current row before it is deleted.
                             gstrQuery = "DELETE FROM [ActionPad] WHERE [CompanyCode]" & GBString.VBtoSQLEgal(GBString.ConvertFromSQL(gcolRs.rdoColumns("CompanyCode").Value)) &
-                            " AND [Code]" & GBString.VBtoSQLEgal(IO.Path.GetFileNameWithoutExtension(slotFoldersPath))
+                            " AND [Code]" & GBString.VBtoSQLEgal(IO.Path.GetFileNameWithoutExtension(slotFilePath))
                             gDataGVMDB.ExecuteQuery(gstrQuery)
                             gstrQuery =
                                 "INSERT INTO ActionPad(CompanyCode, Code, Label, XMLDescription, IsSystem) " &
-                                "VALUES(" & GBString.VBtoSQL(GBString.ConvertFromSQL(gcolRs.rdoColumns("CompanyCode").Value)) & "," & GBString.VBtoSQL(IO.Path.GetFileNameWithoutExtension(slotFoldersPath)) & "," &
-                                GBString.VBtoSQL(IO.Path.GetFileNameWithoutExtension(slotFoldersPath)) & "," & GBString.VBtoSQL(xmlContent) & ",1)"
+                                "VALUES(" & GBString.VBtoSQL(GBString.ConvertFromSQL(gcolRs.rdoColumns("CompanyCode").Value)) & "," & GBString.VBtoSQL(IO.Path.GetFileNameWithoutExtension(slotFilePath)) & "," &
+                                GBString.VBtoSQL(IO.Path.GetFileNameWithoutExtension(slotFilePath)) & "," & GBString.VBtoSQL(xmlContent) & ",1)"
                             gDataGVMDB.ExecuteQuery(gstrQuery)
                             gcolRs.MoveNext()
                         End While
