@@ -488,7 +488,7 @@ Module Convert_08_05_00
     Private Sub UpdateGDTA()
         Dim gConfig As New GBasic.GConfig
         Dim gstrMessage As String
-        Dim gintLastProgressION As Integer
+        Dim gintLastProgression As Integer
         Dim gblnReturnCode, gblnReturnCode2 As Boolean
         Dim gintNumberOfRecord As Integer
         Dim gstrQuery As String
@@ -497,7 +497,7 @@ Module Convert_08_05_00
 
         gstrMessage = ""
         gcolRs = Nothing
-        gintLastProgressION = 0
+        gintLastProgression = 0
         Try
             ' File.Delete does nothing for a missing file. The empty catch keeps a missing
             ' directory or a locked file from stopping the conversion, but an exception skips
@@ -722,13 +722,13 @@ Module Convert_08_05_00
                     gstrQuery = gstrQuery & " AND PublishedTicket_CompanyCode" & gCompanyCode.VBtoSQLEgal
                     gblnReturnCode = gvmdbGVMDB.ExecuteQuery(gstrQuery)
 
-                    gintLastProgressION += 1
+                    gintLastProgression += 1
 
                     ' Progress is printed every 100 rows. VB "/" yields a Double, so 300 rows
                     ' out of 1200 prints "25.0". The loop body runs only when rows exist, so
                     ' the divisor is never zero at this point.
-                    If gintLastProgressION Mod 100 = 0 Then
-                        TraceWithoutLog(String.Format("UpdateGDTA (PublishedTicket): {0}%", ((gintLastProgressION * 100 / gintNumberOfRecord).ToString("0.0"))))
+                    If gintLastProgression Mod 100 = 0 Then
+                        TraceWithoutLog(String.Format("UpdateGDTA (PublishedTicket): {0}%", ((gintLastProgression * 100 / gintNumberOfRecord).ToString("0.0"))))
                     End If
 
                     gcolRs.MoveNext()
@@ -761,7 +761,7 @@ Module Convert_08_05_00
 
                 ' The counter is reset so the address percentage starts from zero rather than
                 ' continuing from the ticket count.
-                gintLastProgressION = 0
+                gintLastProgression = 0
                 ' Each address row is found by its old key values and gets its own GUID.
                 ' Position is an Integer and goes into the SQL without quotes.
                 While Not gcolRs.EOF()
@@ -774,10 +774,10 @@ Module Convert_08_05_00
                     gstrQuery = gstrQuery & " AND Position=" & gPosition
                     gblnReturnCode = gvmdbGVMDB.ExecuteQuery(gstrQuery)
 
-                    gintLastProgressION += 1
+                    gintLastProgression += 1
 
-                    If gintLastProgressION Mod 100 = 0 Then
-                        TraceWithoutLog(String.Format("UpdateGDTA (Addresses): {0}%", ((gintLastProgressION * 100 / gintNumberOfRecord).ToString("0.0"))))
+                    If gintLastProgression Mod 100 = 0 Then
+                        TraceWithoutLog(String.Format("UpdateGDTA (Addresses): {0}%", ((gintLastProgression * 100 / gintNumberOfRecord).ToString("0.0"))))
                     End If
 
                     gcolRs.MoveNext()
