@@ -448,7 +448,6 @@ Module Convert_09_00_00
     End Sub
 
     Private Sub UpdateSystemActionPads(ByVal gDataGVMDB As GVMDB)
-        Dim Res As Boolean = False
         For Each companyCode As String In GetAllCompanyCodes()
 
             Dim realDirectory As String = System.IO.Path.Combine(System.IO.Path.Combine(G7Path, "Model"), "ActionPad")
