@@ -370,7 +370,7 @@ Module Convert_09_00_00
         Dim Connection As String = "", MDB As New GVMDB
         Dim CTLanguage As String
         Dim VERSIONS As String = ""
-        Dim GVMDBDAOI As GVMDBDAO, NBR As Integer, Title As String, GMR As GMDBResultSet
+        Dim GVMDBDAOI As GVMDBDAO, NBR As Integer, Query As String, GMR As GMDBResultSet
         Dim ConfigSDate As GBDate, NBR2 As Integer
         Dim CodeCompany As GBString
 
@@ -405,7 +405,7 @@ Module Convert_09_00_00
 
         'Update MoreInfo table
         CodeCompany = New GBString()
-        GMR = Nothing : Title = "SELECT Code FROM Company" : Res = MDB.ExecuteQueryWithResult(Title, GMR, NBR)
+        GMR = Nothing : Query = "SELECT Code FROM Company" : Res = MDB.ExecuteQueryWithResult(Query, GMR, NBR)
         ' One UPID MoreInfo row is inserted per company, with values in the order of the column
         ' list. In that order they are List False, a label from the message database, MinLength 0,
         ' MaxLength 128, Format "", Type 2, FreeEdit, MultiLine and ProcessType False, Quantity 0,
@@ -413,18 +413,18 @@ Module Convert_09_00_00
         If Res AndAlso Not GMR Is Nothing AndAlso NBR > 0 Then
             Do While Not GMR.EOF
                 CodeCompany.SQLToVB(GMR.rdoColumns("Code").Value)
-                Title = " INSERT INTO MoreInfo (CompanyCode,Code,InfoListCode,InfoList_CompanyCode,List,Label,"
-                Title &= " MinLength,MaxLength,Format,Type,FreeEdit,MultiLine,ProcessType,"
-                Title &= "Quantity,InfoSys,Visible,MIDefaultValue,InsertDate,UpdateDate)"
-                Title &= " VALUES (" & CodeCompany.VBtoSQL & "," & VBtoSQL("UPID")
-                Title &= "," & VBtoSQL("") & "," & VBtoSQL("") & "," & New GBBoolean(False).VBtoSQL(MDB.BaseType)
-                Title &= "," & VBtoSQL(GetMessage(GVMDBDAOI, 52, 19, CTLanguage)) & ",0" & ",128" & "," & VBtoSQL("")
-                Title &= ",2" & "," & New GBBoolean(False).VBtoSQL(MDB.BaseType) & "," & New GBBoolean(False).VBtoSQL(MDB.BaseType)
-                Title &= "," & New GBBoolean(False).VBtoSQL(MDB.BaseType) & ",0" & "," & New GBBoolean(True).VBtoSQL(MDB.BaseType)
-                Title &= "," & New GBBoolean(True).VBtoSQL(MDB.BaseType) & "," & VBtoSQL("")
-                Title &= "," & New GBDate(Now).DateTimeVBtoSQL(MDB.BaseType)
-                Title &= "," & New GBDate(Now).DateTimeVBtoSQL(MDB.BaseType) & ")"
-                Res = MDB.ExecuteQuery(Title) : GMR.MoveNext()
+                Query = " INSERT INTO MoreInfo (CompanyCode,Code,InfoListCode,InfoList_CompanyCode,List,Label,"
+                Query &= " MinLength,MaxLength,Format,Type,FreeEdit,MultiLine,ProcessType,"
+                Query &= "Quantity,InfoSys,Visible,MIDefaultValue,InsertDate,UpdateDate)"
+                Query &= " VALUES (" & CodeCompany.VBtoSQL & "," & VBtoSQL("UPID")
+                Query &= "," & VBtoSQL("") & "," & VBtoSQL("") & "," & New GBBoolean(False).VBtoSQL(MDB.BaseType)
+                Query &= "," & VBtoSQL(GetMessage(GVMDBDAOI, 52, 19, CTLanguage)) & ",0" & ",128" & "," & VBtoSQL("")
+                Query &= ",2" & "," & New GBBoolean(False).VBtoSQL(MDB.BaseType) & "," & New GBBoolean(False).VBtoSQL(MDB.BaseType)
+                Query &= "," & New GBBoolean(False).VBtoSQL(MDB.BaseType) & ",0" & "," & New GBBoolean(True).VBtoSQL(MDB.BaseType)
+                Query &= "," & New GBBoolean(True).VBtoSQL(MDB.BaseType) & "," & VBtoSQL("")
+                Query &= "," & New GBDate(Now).DateTimeVBtoSQL(MDB.BaseType)
+                Query &= "," & New GBDate(Now).DateTimeVBtoSQL(MDB.BaseType) & ")"
+                Res = MDB.ExecuteQuery(Query) : GMR.MoveNext()
             Loop
         End If
         If Not GMR Is Nothing Then GMR.Close() : GMR = Nothing
