@@ -92,9 +92,9 @@ Module Convert_09_00_00
             If VMDB.IsUpdatable(VERSION) Then
                 If UpdateCTNUM Then UpdateGGClientCTNUM(VMDB)
 
-                Dim listt As String() = {"Country_ListCode", "Nationality_ListCode",
+                Dim clientColumns As String() = {"Country_ListCode", "Nationality_ListCode",
                     "Identity_ListCode", "Heading_ListCode", "ClientType"}
-                For Each s2 As String In listt
+                For Each s2 As String In clientColumns
                     WriteLog("UpdateGGClient (Replace NULL by * for Client." & s2 & ")")
                     ' Rows whose column matches VBtoSQLEgal(String.Empty) get "*". Each column is
                     ' logged separately, and a failure does not stop the others.
