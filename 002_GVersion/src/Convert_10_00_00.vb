@@ -105,14 +105,10 @@ Module Convert_10_00_00
 
     Private Sub UpdateGState()
         Dim lOk As Boolean
-        Dim lErr As Integer
-        Dim lRs As DAO.Recordset
 
         Dim lGVMDBDAO As New GVMDBDAO
 
         lOk = True
-        lErr = 0
-        lRs = Nothing
 
         ' The model GState.mdb is copied only when the existing file opens, carries no version
         ' number, and the DB\59 folder does not exist.
@@ -263,7 +259,6 @@ Module Convert_10_00_00
         Dim lConfig As New GBasic.GConfig
         Dim lDSN As String = ""
         Dim lGVMDB As New GVMDB
-        Dim lSQL As String = ""
 
         lConfig.Init(GPath & "\INI\GUIAccount.ini")
         lOk = lConfig.ReadString("Database", "GUIAccount", "GUIAccount", lDSN, False)
@@ -299,7 +294,6 @@ Module Convert_10_00_00
         Dim lDSN As String = ""
         Dim lGDTAGVMDB As New GVMDB
         Dim lSQL As String
-        Dim lCurrencyCode As String = ""
         Dim i As Integer
 
         lConfig.Init(GPath & "\INI\GDTA.ini")
@@ -1185,7 +1179,6 @@ Module Convert_10_00_00
 
     Private Sub UpdateSystemActionPads(ByVal gDataGVMDB As GVMDB)
         'START update systems ActionPads to add missing ones
-        Dim lActionPadInsertDone As Boolean = False
         ' The template folder is scanned once per company code returned by GetAllCompanyCodes.
         For Each lCompanyId As String In GetAllCompanyCodes()
             Dim lDirectory As String = System.IO.Path.Combine(System.IO.Path.Combine(G7Path, "Model"), "ActionPad")
