@@ -500,7 +500,7 @@ Module Convert_10_00_00
         Dim lGMDBAutoCashierLanguage As String = String.Empty
         Dim lOtherLanguage As Boolean
         Dim lRs As GBasic.GMDBResultSet
-        Dim lErr As Integer
+        Dim lRows As Integer
 
         Dim lAllActionIdChangesMade As System.Collections.Generic.Dictionary(Of String, String)
 
@@ -529,17 +529,17 @@ Module Convert_10_00_00
         lOtherLanguage = lGMDBAutoCashierGBase2.ReadString("Database", "Language", "French", lGMDBAutoCashierLanguage, False)
         lGMDBAutoCashierGVMDBDAO.Init(G7Path & "\Message\GMGData.mdb")
 
-        lErr = 0
+        lRows = 0
         lCompanyCode = New GBasic.GBString 'Les données ne doivent être insérée que sur une compagnie pour éviter de dupliquer les informations.
         lRs = Nothing
         'On récupère le code d'une compagnie au hasard.
         lSQL = "SELECT Code FROM Company"
         ' The third argument is used as a row count, as in UpdateSystemActionPads. Only a positive
         ' count means a first row is there to read.
-        lOk = lGDataGVMDB.ExecuteQueryWithResult(lSQL, lRs, lErr)
+        lOk = lGDataGVMDB.ExecuteQueryWithResult(lSQL, lRs, lRows)
         If lOk Then
             If Not lRs Is Nothing Then
-                If lErr > 0 Then
+                If lRows > 0 Then
                     lCompanyCode.SQLToVB(lRs.rdoColumns("Code").Value)
                 End If
             End If
@@ -1238,12 +1238,12 @@ Module Convert_10_00_00
         Dim lOk As Boolean
         Dim lSQL As String = "SELECT * FROM [ActionPad]"
         Dim lRS As GBasic.GMDBResultSet = Nothing
-        Dim lErr As Integer = 0
-        lOk = gDataGVMDB.ExecuteQueryWithResult(lSQL, lRS, lErr)
+        Dim lRows As Integer = 0
+        lOk = gDataGVMDB.ExecuteQueryWithResult(lSQL, lRS, lRows)
         If Not lOk Then
             Exit Sub
         End If
-        If lErr <= 0 Then
+        If lRows <= 0 Then
             If lRS IsNot Nothing Then lRS.Close()
             Exit Sub
         End If
@@ -1303,13 +1303,13 @@ Module Convert_10_00_00
         Dim lOk As Boolean
         Dim lSQL As String = "SELECT * FROM [ActionPad]"
         Dim lRS As GBasic.GMDBResultSet = Nothing
-        Dim lErr As Integer = 0
+        Dim lRows As Integer = 0
         Dim lKey As Keys
-        lOk = gDataGVMDB.ExecuteQueryWithResult(lSQL, lRS, lErr)
+        lOk = gDataGVMDB.ExecuteQueryWithResult(lSQL, lRS, lRows)
         If Not lOk Then
             Exit Sub
         End If
-        If lErr <= 0 Then
+        If lRows <= 0 Then
             If lRS IsNot Nothing Then lRS.Close()
             Exit Sub
         End If
