@@ -1530,8 +1530,8 @@ Module Convert_10_00_00
         Dim Language As Integer
         Dim Code As GBasic.GBString
         Dim CompanyCode As GBasic.GBString
-        Dim DefErr As Integer
-        Dim OkMessage As Boolean
+        Dim Rows As Integer
+        Dim Ok As Boolean
 
         CompanyCode = New GBasic.GBString
         Code = New GBasic.GBString
@@ -1541,18 +1541,18 @@ Module Convert_10_00_00
         ' 0.
         If [Type] = EInventoryObjectType.ECompany Then
             CommonLabelTableName = "CompanyLabel"
-            OkMessage = mdb.ExecuteQueryWithResult("SELECT CompanyCode, CompanyCode as Code, Language, Label, 0 as Unit FROM CompanyLabel", Rs, DefErr)
+            Ok = mdb.ExecuteQueryWithResult("SELECT CompanyCode, CompanyCode as Code, Language, Label, 0 as Unit FROM CompanyLabel", Rs, Rows)
         ElseIf [Type] = EInventoryObjectType.ETicket Then
             CommonLabelTableName = "TicketLabel"
-            OkMessage = mdb.ExecuteQueryWithResult("SELECT CompanyCode, Code, Language, Label, MinUnit as Unit FROM TicketLabel", Rs, DefErr)
+            Ok = mdb.ExecuteQueryWithResult("SELECT CompanyCode, Code, Language, Label, MinUnit as Unit FROM TicketLabel", Rs, Rows)
         Else
             ' The table name is the enum member name without its leading "E", plus "Label".
             ' Example: EPriceGroup gives "PriceGroupLabel", EMoreInfo gives "MoreInfoLabel".
             CommonLabelTableName = [Enum].GetName(GetType(EInventoryObjectType), [Type]).Substring(1) & "Label"
-            OkMessage = mdb.ExecuteQueryWithResult("SELECT CompanyCode, Code, Language, 0 as Unit, Label FROM " & CommonLabelTableName, Rs, DefErr)
+            Ok = mdb.ExecuteQueryWithResult("SELECT CompanyCode, Code, Language, 0 as Unit, Label FROM " & CommonLabelTableName, Rs, Rows)
         End If
 
-        If OkMessage Then
+        If Ok Then
             While Not Rs.EOF
                 CompanyCode.SQLToVB(Rs.rdoColumns("CompanyCode").Value)
                 Code.SQLToVB(Rs.rdoColumns("Code").Value)
@@ -1561,7 +1561,7 @@ Module Convert_10_00_00
                 Dim Unit As Integer = CInt(Rs.rdoColumns("Unit").Value)
                 ' Type is part of the LocalizedLabel key, so two kinds that use the same Code for
                 ' the same company and language do not collide.
-                OkMessage = mdb.ExecuteQuery(String.Format("INSERT INTO LocalizedLabel (CompanyCode, Code, Unit, Language, Type, Label) VALUES ({0},{1},{2},{3},{4},{5})", CompanyCode.VBtoSQL(), Code.VBtoSQL(), Unit, Language, CInt([Type]), Label.VBtoSQL()))
+                Ok = mdb.ExecuteQuery(String.Format("INSERT INTO LocalizedLabel (CompanyCode, Code, Unit, Language, Type, Label) VALUES ({0},{1},{2},{3},{4},{5})", CompanyCode.VBtoSQL(), Code.VBtoSQL(), Unit, Language, CInt([Type]), Label.VBtoSQL()))
                 Rs.MoveNext()
             End While
 
@@ -1575,7 +1575,7 @@ Module Convert_10_00_00
 
             ' This drop follows the recordset Close and the forced collection above; the source
             ' table must not still be held open by the read.
-            OkMessage = mdb.ExecuteQuery("DROP TABLE " & CommonLabelTableName)
+            Ok = mdb.ExecuteQuery("DROP TABLE " & CommonLabelTableName)
 
         End If
     End Sub
