@@ -1584,7 +1584,7 @@ Module Convert_10_00_00
         Dim lOkUpdate As Boolean
         Dim i, j As Short
         Dim lSQL As String
-        Dim lLabel As String
+        Dim lPaymentOrderTableName As String
         Dim lConfig As New GBasic.GConfig
         Dim lOk As Boolean
         Dim lDSN As String = ""
@@ -1746,7 +1746,7 @@ Module Convert_10_00_00
                 End If
 
                 'Add conversion for SO_OrderInformation table (TicketPaymentMode column)
-                lLabel = ""
+                lPaymentOrderTableName = ""
 
                 For j = 1 To 4
 
@@ -1755,16 +1755,16 @@ Module Convert_10_00_00
                     Select Case j
                         Case 1
                             lTableName = "PMICurrent"
-                            lLabel = "CurrentPaymentOrder"
+                            lPaymentOrderTableName = "CurrentPaymentOrder"
                         Case 2
                             lTableName = "PMICancel"
-                            lLabel = "CancelPaymentOrder"
+                            lPaymentOrderTableName = "CancelPaymentOrder"
                         Case 3
                             lTableName = "PMIEncash"
-                            lLabel = "EncashPaymentOrder"
+                            lPaymentOrderTableName = "EncashPaymentOrder"
                         Case 4
                             lTableName = "PMIArchive"
-                            lLabel = "ArchivePaymentOrder"
+                            lPaymentOrderTableName = "ArchivePaymentOrder"
                     End Select
 
                     ' The foreign key below expects the referenced payment-order table to have a
@@ -1782,7 +1782,7 @@ Module Convert_10_00_00
                         End If
                         If lOk Then
                             lSQL = "ALTER TABLE " & lTableName & " ADD CONSTRAINT  " _
-                            & lTableName & "_FK FOREIGN KEY (CompanyCode,Payment_Code) REFERENCES " & lLabel & "(CompanyCode,Code)"
+                            & lTableName & "_FK FOREIGN KEY (CompanyCode,Payment_Code) REFERENCES " & lPaymentOrderTableName & "(CompanyCode,Code)"
                             lOk = lGVMDB.ExecuteQuery(lSQL)
                         End If
                     End If
