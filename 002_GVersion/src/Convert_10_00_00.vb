@@ -1809,16 +1809,16 @@ Module Convert_10_00_00
         Dim lOk As Boolean
         Dim lPath As String = String.Empty
         Dim lDirectory As New GBasic.GDirectory
-        Dim lDirs() As String
+        Dim lFiles() As String
 
         ' The pattern selects every .mdb file whose name contains a hyphen. A three-letter
         ' extension in a GetFiles pattern also matches longer extensions that start with the same
         ' letters.
-        lDirs = System.IO.Directory.GetFiles(Root, "*-*.mdb")
+        lFiles = System.IO.Directory.GetFiles(Root, "*-*.mdb")
         Dim lDB As String
         Dim gvmdbdao As GVMDBDAO
         Dim lSQL As String
-        For Each lDB In lDirs
+        For Each lDB In lFiles
             gvmdbdao = New GVMDBDAO
             ' There is no Catch. An exception in one file still disposes its connection but stops
             ' the remaining files and subfolders.
