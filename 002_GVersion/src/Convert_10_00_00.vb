@@ -495,9 +495,9 @@ Module Convert_10_00_00
         Dim lType As String
         Dim lKind As EInventoryObjectType
         Dim lCompanyCode As GBasic.GBString
-        Dim lGMDBAutoCashierGVMDBDAO As GVMDBDAO
-        Dim lGMDBAutoCashierGBase2 As GBasic.GConfig
-        Dim lGMDBAutoCashierLanguage As String = String.Empty
+        Dim lMessageGVMDBDAO As GVMDBDAO
+        Dim lGBasicConfig As GBasic.GConfig
+        Dim lLanguage As String = String.Empty
         Dim lOtherLanguage As Boolean
         Dim lRs As GBasic.GMDBResultSet
         Dim lRows As Integer
@@ -520,14 +520,14 @@ Module Convert_10_00_00
         End If
 
         ' recherche de la langue utilisée pour l'installation
-        lGMDBAutoCashierGVMDBDAO = New GVMDBDAO
-        lGMDBAutoCashierGBase2 = New GBasic.GConfig
-        lGMDBAutoCashierLanguage = String.Empty
-        lGMDBAutoCashierGBase2.Init(GPath & "\INI\GBasic.ini")
+        lMessageGVMDBDAO = New GVMDBDAO
+        lGBasicConfig = New GBasic.GConfig
+        lLanguage = String.Empty
+        lGBasicConfig.Init(GPath & "\INI\GBasic.ini")
         ' The language name read here selects which message text is fetched from GMGData.mdb for
         ' the MoreInfo labels.
-        lOtherLanguage = lGMDBAutoCashierGBase2.ReadString("Database", "Language", "French", lGMDBAutoCashierLanguage, False)
-        lGMDBAutoCashierGVMDBDAO.Init(G7Path & "\Message\GMGData.mdb")
+        lOtherLanguage = lGBasicConfig.ReadString("Database", "Language", "French", lLanguage, False)
+        lMessageGVMDBDAO.Init(G7Path & "\Message\GMGData.mdb")
 
         lRows = 0
         lCompanyCode = New GBasic.GBString 'Les données ne doivent être insérée que sur une compagnie pour éviter de dupliquer les informations.
@@ -562,7 +562,7 @@ Module Convert_10_00_00
                 ' The label comes from message catalogue section 52, id 21, in the language read
                 ' from GBasic.ini, with "French" as the fallback when the key is missing. The
                 ' other rows use ids 23, 25, 27 and 29.
-                lSQL = lSQL & "," & GBasic.GBString.VBtoSQL(GetMessage(lGMDBAutoCashierGVMDBDAO, 52, 21, lGMDBAutoCashierLanguage))
+                lSQL = lSQL & "," & GBasic.GBString.VBtoSQL(GetMessage(lMessageGVMDBDAO, 52, 21, lLanguage))
                 ' MinLength 0 and MaxLength 128 are fixed for all five system MoreInfo rows, as
                 ' are the flags and values that follow.
                 lSQL = lSQL & "," & CShort(0)
@@ -589,7 +589,7 @@ Module Convert_10_00_00
                 lSQL = lSQL & "," & GBasic.GBString.VBtoSQL("")
                 lSQL = lSQL & "," & GBasic.GBString.VBtoSQL("")
                 lSQL = lSQL & "," & New GBasic.GBBoolean(False).VBtoSQL(lGDataGVMDB.BaseType)
-                lSQL = lSQL & "," & GBasic.GBString.VBtoSQL(GetMessage(lGMDBAutoCashierGVMDBDAO, 52, 23, lGMDBAutoCashierLanguage))
+                lSQL = lSQL & "," & GBasic.GBString.VBtoSQL(GetMessage(lMessageGVMDBDAO, 52, 23, lLanguage))
                 lSQL = lSQL & "," & CShort(0)
                 lSQL = lSQL & "," & CShort(128)
                 lSQL = lSQL & "," & GBasic.GBString.VBtoSQL("")
@@ -614,7 +614,7 @@ Module Convert_10_00_00
                 lSQL = lSQL & "," & GBasic.GBString.VBtoSQL("")
                 lSQL = lSQL & "," & GBasic.GBString.VBtoSQL("")
                 lSQL = lSQL & "," & New GBasic.GBBoolean(False).VBtoSQL(lGDataGVMDB.BaseType)
-                lSQL = lSQL & "," & GBasic.GBString.VBtoSQL(GetMessage(lGMDBAutoCashierGVMDBDAO, 52, 25, lGMDBAutoCashierLanguage))
+                lSQL = lSQL & "," & GBasic.GBString.VBtoSQL(GetMessage(lMessageGVMDBDAO, 52, 25, lLanguage))
                 lSQL = lSQL & "," & CShort(0)
                 lSQL = lSQL & "," & CShort(128)
                 lSQL = lSQL & "," & GBasic.GBString.VBtoSQL("")
@@ -639,7 +639,7 @@ Module Convert_10_00_00
                 lSQL = lSQL & "," & GBasic.GBString.VBtoSQL("")
                 lSQL = lSQL & "," & GBasic.GBString.VBtoSQL("")
                 lSQL = lSQL & "," & New GBasic.GBBoolean(False).VBtoSQL(lGDataGVMDB.BaseType)
-                lSQL = lSQL & "," & GBasic.GBString.VBtoSQL(GetMessage(lGMDBAutoCashierGVMDBDAO, 52, 27, lGMDBAutoCashierLanguage))
+                lSQL = lSQL & "," & GBasic.GBString.VBtoSQL(GetMessage(lMessageGVMDBDAO, 52, 27, lLanguage))
                 lSQL = lSQL & "," & CShort(0)
                 lSQL = lSQL & "," & CShort(128)
                 lSQL = lSQL & "," & GBasic.GBString.VBtoSQL("")
@@ -664,7 +664,7 @@ Module Convert_10_00_00
                 lSQL = lSQL & "," & GBasic.GBString.VBtoSQL("")
                 lSQL = lSQL & "," & GBasic.GBString.VBtoSQL("")
                 lSQL = lSQL & "," & New GBasic.GBBoolean(False).VBtoSQL(lGDataGVMDB.BaseType)
-                lSQL = lSQL & "," & GBasic.GBString.VBtoSQL(GetMessage(lGMDBAutoCashierGVMDBDAO, 52, 29, lGMDBAutoCashierLanguage))
+                lSQL = lSQL & "," & GBasic.GBString.VBtoSQL(GetMessage(lMessageGVMDBDAO, 52, 29, lLanguage))
                 lSQL = lSQL & "," & CShort(0)
                 lSQL = lSQL & "," & CShort(128)
                 lSQL = lSQL & "," & GBasic.GBString.VBtoSQL("")
@@ -707,9 +707,9 @@ Module Convert_10_00_00
         ' saved only when its own pass changed something.
         UpdateActionPadKeyboardKeys(lGDataGVMDB)
 
-        lGMDBAutoCashierGVMDBDAO.Dispose()
+        lMessageGVMDBDAO.Dispose()
         lGDataGVMDB.Dispose()
-        lGMDBAutoCashierGVMDBDAO = Nothing
+        lMessageGVMDBDAO = Nothing
         lGDataGVMDB = Nothing
 
         ' This forces release of the connections and recordsets used by the action-pad work, so
