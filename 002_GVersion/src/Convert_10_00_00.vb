@@ -1000,8 +1000,8 @@ Module Convert_10_00_00
 
         lOk = lGDataGVMDB.AddColumn("TextField", "FrameWidth", "float not null", "0", Nothing)
         lOk = lGDataGVMDB.AddColumn("TextField", "FrameHeight", "float not null", "0", Nothing)
-        lOk = lGDataGVMDB.AddColumn("TextField", "Alignment", "byte not null", (0).ToString(), Nothing)
-        lOk = lGDataGVMDB.AddColumn("TextField", "LineAlignment", "byte not null", (0).ToString(), Nothing)
+        lOk = lGDataGVMDB.AddColumn("TextField", "Alignment", "byte not null", "0", Nothing)
+        lOk = lGDataGVMDB.AddColumn("TextField", "LineAlignment", "byte not null", "0", Nothing)
         lOk = lGDataGVMDB.ExtendColumn("TextField", "XPos", "float not null")
         lOk = lGDataGVMDB.ExtendColumn("TextField", "YPos", "float not null")
         lOk = lGDataGVMDB.ExtendColumn("TextField", "XDim", "float not null")
