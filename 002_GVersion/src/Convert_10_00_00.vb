@@ -284,7 +284,7 @@ Module Convert_10_00_00
         lConfig.Init(GPath & "\INI\GUIData.ini")
         lOk = lConfig.WriteString("PaylaterLinearContractList", "Report", "DesignReport\PaylaterLinearContractList.rpt")
         If lOk Then
-            lOk = lOk = lConfig.WriteString("PaylaterNoLinearContractList", "Report", "DesignReport\PaylaterNoLinearContractList.rpt")
+            lOk = lConfig.WriteString("PaylaterNoLinearContractList", "Report", "DesignReport\PaylaterNoLinearContractList.rpt")
         End If
     End Sub
 
