@@ -1842,7 +1842,7 @@ Module Convert_08_00_00
         Found = MDB.AddColumn("Config", "B2CPaymentMoreInfoCode", "char(5) null")
         '   Assure pour les bases postérieures à la version 7.0
         Found = MDB.ExtendColumn("Person", "ClientCode", "char(9) null")
-        Found = MDB.InsertSringInColumn("Person", "ClientCode", "00", 2, 5, 7)
+        Found = MDB.InsertStringInColumn("Person", "ClientCode", "00", 2, 5, 7)
         MDB.Dispose()
     End Sub
 
@@ -2085,27 +2085,27 @@ Module Convert_08_00_00
 
                 ' Parent and child columns are all rewritten the same way, so a child code
                 ' still equals its parent's code afterwards.
-                Found = MDB.InsertSringInColumn("Client", "Code", "00", 2, 5, 7)
-                Found = MDB.InsertSringInColumn("BadgeHisto", "Client_Code", "00", 2, 5, 7)
-                Found = MDB.InsertSringInColumn("ClientSaleOperation", "ClientCode", "00", 2, 5, 7)
-                Found = MDB.InsertSringInColumn("ClientPaymentOperation", "ClientCode", "00", 2, 5, 7)
+                Found = MDB.InsertStringInColumn("Client", "Code", "00", 2, 5, 7)
+                Found = MDB.InsertStringInColumn("BadgeHisto", "Client_Code", "00", 2, 5, 7)
+                Found = MDB.InsertStringInColumn("ClientSaleOperation", "ClientCode", "00", 2, 5, 7)
+                Found = MDB.InsertStringInColumn("ClientPaymentOperation", "ClientCode", "00", 2, 5, 7)
 
-                Found = MDB.InsertSringInColumn("CurrentOrder", "Client_Code", "00", 2, 5, 7)
-                Found = MDB.InsertSringInColumn("CancelOrder", "Client_Code", "00", 2, 5, 7)
-                Found = MDB.InsertSringInColumn("EditOrder", "Client_Code", "00", 2, 5, 7)
-                Found = MDB.InsertSringInColumn("ArchiveOrder", "Client_Code", "00", 2, 5, 7)
-                Found = MDB.InsertSringInColumn("SOCurrentOrder", "Client_Code", "00", 2, 5, 7)
-                Found = MDB.InsertSringInColumn("SOCancelOrder", "Client_Code", "00", 2, 5, 7)
-                Found = MDB.InsertSringInColumn("SOEditOrder", "Client_Code", "00", 2, 5, 7)
-                Found = MDB.InsertSringInColumn("SOArchiveOrder", "Client_Code", "00", 2, 5, 7)
+                Found = MDB.InsertStringInColumn("CurrentOrder", "Client_Code", "00", 2, 5, 7)
+                Found = MDB.InsertStringInColumn("CancelOrder", "Client_Code", "00", 2, 5, 7)
+                Found = MDB.InsertStringInColumn("EditOrder", "Client_Code", "00", 2, 5, 7)
+                Found = MDB.InsertStringInColumn("ArchiveOrder", "Client_Code", "00", 2, 5, 7)
+                Found = MDB.InsertStringInColumn("SOCurrentOrder", "Client_Code", "00", 2, 5, 7)
+                Found = MDB.InsertStringInColumn("SOCancelOrder", "Client_Code", "00", 2, 5, 7)
+                Found = MDB.InsertStringInColumn("SOEditOrder", "Client_Code", "00", 2, 5, 7)
+                Found = MDB.InsertStringInColumn("SOArchiveOrder", "Client_Code", "00", 2, 5, 7)
 
-                Found = MDB.InsertSringInColumn("CurrentPaymentOrder", "Client_Code", "00", 2, 5, 7)
-                Found = MDB.InsertSringInColumn("CancelPaymentOrder", "Client_Code", "00", 2, 5, 7)
-                Found = MDB.InsertSringInColumn("EncashPaymentOrder", "Client_Code", "00", 2, 5, 7)
-                Found = MDB.InsertSringInColumn("ArchivePaymentOrder", "Client_Code", "00", 2, 5, 7)
-                Found = MDB.InsertSringInColumn("Member", "Client_Code", "00", 2, 5, 7)
-                Found = MDB.InsertSringInColumn("Family", "Code", "00", 2, 5, 7)
-                Found = MDB.InsertSringInColumn("Member", "Family_Code", "00", 2, 5, 7)
+                Found = MDB.InsertStringInColumn("CurrentPaymentOrder", "Client_Code", "00", 2, 5, 7)
+                Found = MDB.InsertStringInColumn("CancelPaymentOrder", "Client_Code", "00", 2, 5, 7)
+                Found = MDB.InsertStringInColumn("EncashPaymentOrder", "Client_Code", "00", 2, 5, 7)
+                Found = MDB.InsertStringInColumn("ArchivePaymentOrder", "Client_Code", "00", 2, 5, 7)
+                Found = MDB.InsertStringInColumn("Member", "Client_Code", "00", 2, 5, 7)
+                Found = MDB.InsertStringInColumn("Family", "Code", "00", 2, 5, 7)
+                Found = MDB.InsertStringInColumn("Member", "Family_Code", "00", 2, 5, 7)
 
                 ' Constraints come back only after every column holds its new value. Otherwise
                 ' a parent and its children could briefly disagree and the foreign keys would
@@ -2189,11 +2189,11 @@ Module Convert_08_00_00
 
                 ' Conversion de la colenne client dans le table l'inde en CHAR 9
                 Found = MDB.ExtendColumn("PaymentOperation", "ClientCode", "char(9) null")
-                Found = MDB.InsertSringInColumn("PaymentOperation", "ClientCode", "00", 2, 5, 7)
+                Found = MDB.InsertStringInColumn("PaymentOperation", "ClientCode", "00", 2, 5, 7)
                 Found = MDB.ExtendColumn("SaleOperation", "ClientCode", "char(9) null")
-                Found = MDB.InsertSringInColumn("SaleOperation", "ClientCode", "00", 2, 5, 7)
+                Found = MDB.InsertStringInColumn("SaleOperation", "ClientCode", "00", 2, 5, 7)
                 Found = MDB.ExtendColumn("OrderOperation", "ClientCode", "char(9) null")
-                Found = MDB.InsertSringInColumn("OrderOperation", "ClientCode", "00", 2, 5, 7)
+                Found = MDB.InsertStringInColumn("OrderOperation", "ClientCode", "00", 2, 5, 7)
 
                 Found = MDB.SetVersionNumber(VERSION)
             End If
@@ -2219,7 +2219,7 @@ Module Convert_08_00_00
         If MDB.IsUpdatable(VERSION) Then
             ' Conversion de la colenne client dans le table l'inde en CHAR 9
             Found = MDB.ExtendColumn("CardGroup", "ClientCode", "char(9) null")
-            Found = MDB.InsertSringInColumn("CardGroup", "ClientCode", "00", 2, 5, 7)
+            Found = MDB.InsertStringInColumn("CardGroup", "ClientCode", "00", 2, 5, 7)
             Found = MDB.SetVersionNumber(VERSION)
         End If
 
@@ -2256,11 +2256,11 @@ Module Convert_08_00_00
 
                 '   Extension des champs Cleints
                 Found = MDB.ExtendColumn("Rental", "ClientCode", "char(9) not null")
-                Found = MDB.InsertSringInColumn("Rental", "ClientCode", "00", 2, 5, 7)
+                Found = MDB.InsertStringInColumn("Rental", "ClientCode", "00", 2, 5, 7)
                 Found = MDB.ExtendColumn("RentalHisto", "ClientCode", "char(9) not null")
-                Found = MDB.InsertSringInColumn("RentalHisto", "ClientCode", "00", 2, 5, 7)
+                Found = MDB.InsertStringInColumn("RentalHisto", "ClientCode", "00", 2, 5, 7)
                 Found = MDB.ExtendColumn("Guarantee", "ClientCode", "char(9) not null")
-                Found = MDB.InsertSringInColumn("Guarantee", "ClientCode", "00", 2, 5, 7)
+                Found = MDB.InsertStringInColumn("Guarantee", "ClientCode", "00", 2, 5, 7)
 
                 Found = MDB.ExecuteQuery("CREATE INDEX IRental1 ON Rental(CompanyCode,ClientCode,BadgeNumber,DivisionBadgeNumber,TicketCode,TicketMinUnit,ArticleCode)")
                 Found = MDB.ExecuteQuery("CREATE INDEX IRental2 ON Rental(CompanyCode,ClientCode,BadgeNumber,DivisionBadgeNumber,ArticleCode)")
@@ -2312,7 +2312,7 @@ Module Convert_08_00_00
                         ' rewritten, the same width used for client codes in the other
                         ' databases.
                         Found = MDB.ExtendColumn("SOperation", "ClientCode", "char(9) null")
-                        Found = MDB.InsertSringInColumn("SOperation", "ClientCode", "00", 2, 5)
+                        Found = MDB.InsertStringInColumn("SOperation", "ClientCode", "00", 2, 5)
                     End If
                     MDB.Dispose()
                 End If

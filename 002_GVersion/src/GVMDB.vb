@@ -256,12 +256,12 @@ Friend Class GVMDB
 
     ''' <summary>
     ''' Samples only one non-null row and returns True when its trimmed length is at most
-    ''' LenghtBeforeInsert. An empty table, an all-null column or a failed query gives False. A
-    ''' value already longer than LenghtBeforeInsert counts as done.
+    ''' LengthBeforeInsert. An empty table, an all-null column or a failed query gives False. A
+    ''' value already longer than LengthBeforeInsert counts as done.
     ''' </summary>
     Public Function IsInsertHaveToBeDone(ByVal strTable As String _
     , ByVal strCol As String _
-    , ByVal LenghtBeforeInsert As Integer) As Boolean
+    , ByVal LengthBeforeInsert As Integer) As Boolean
 
         Dim rs As GMDBResultSet = Nothing
         Dim count As Integer
@@ -278,7 +278,7 @@ Friend Class GVMDB
         If rs IsNot Nothing Then rs.Close()
 
         If strValue <> "" Then
-            If strValue.Length > LenghtBeforeInsert Then
+            If strValue.Length > LengthBeforeInsert Then
                 Return False
             Else
                 Return True
@@ -358,15 +358,15 @@ Friend Class GVMDB
     ''' characters from position NbCarLeft + 1. With 3, "X" and 5, "ABCDEFGH" gives "ABCXDEFGH".
     ''' Returns True without any change when IsInsertHaveToBeDone says no.
     ''' </summary>
-    Public Function InsertSringInColumn(ByVal strTable As String _
+    Public Function InsertStringInColumn(ByVal strTable As String _
     , ByVal strCol As String _
     , ByVal strVal As String _
     , ByVal NbCarLeft As Short _
     , ByVal NbCarRight As Short _
-    , ByVal LenghtBeforeInsert As Integer) As Boolean
+    , ByVal LengthBeforeInsert As Integer) As Boolean
 
         'Compute if query will be exec. If concatenation is not possible return true
-        If Me.IsInsertHaveToBeDone(strTable, strCol, LenghtBeforeInsert) Then
+        If Me.IsInsertHaveToBeDone(strTable, strCol, LengthBeforeInsert) Then
             Dim strReq As String
             If Me.BaseType = GBasic.GDeclaration.EDBDriverType.EDBSQLServer Then
                 strReq = " UPDATE " & strTable & " SET " & strCol

@@ -80,10 +80,10 @@ Friend Class GVMDBDAO
         Return Me.ExecuteQuery(strReq)
     End Function
     ''' <summary>
-    ''' Unlike GVMDB.InsertSringInColumn, there is no length check here, so each call inserts strVal
+    ''' Unlike GVMDB.InsertStringInColumn, there is no length check here, so each call inserts strVal
     ''' again.
     ''' </summary>
-    Public Function InsertSringInColumn(ByVal strTable As String _
+    Public Function InsertStringInColumn(ByVal strTable As String _
     , ByVal strCol As String _
     , ByVal strVal As String _
     , ByVal NbCarLeft As Short _
