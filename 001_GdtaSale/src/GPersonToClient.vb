@@ -216,10 +216,10 @@ Public Class GPersonToClient
         If lb_Ret Then
             ' find corresponding FInfo code ?
             If Not String.IsNullOrEmpty(la_attribute.StringValue.Value) Then
-                Dim li_person As New GData.GInfoListItem
+                Dim la_listItem As New GData.GInfoListItem
                 ' The client type is set only when the value exists in the CTYPE list. Otherwise
                 ' it keeps its default.
-                If GDataGDGlobal_definst.GD.FindInfoListItem(Cli.CompanyCode, New GBasic.GBString("CTYPE"), la_attribute.StringValue, li_person) Then
+                If GDataGDGlobal_definst.GD.FindInfoListItem(Cli.CompanyCode, New GBasic.GBString("CTYPE"), la_attribute.StringValue, la_listItem) Then
                     Cli.ClientType.Value = la_attribute.StringValue.Value
                 End If
             End If
