@@ -8,7 +8,7 @@ Public Class GPersonToClient
         Dim lb_Ret As Boolean
         Dim lb_clientExisting As Boolean = False
         Dim la_Address As New GDta.GAddress
-        Dim lb_RegionNeeded As Boolean = False
+        Dim lb_RegionDone As Boolean = False
         Dim lb_setByReference As Boolean = False
 
         ' Any client object passed in by the caller is discarded, so Cli always refers to a new or
@@ -161,7 +161,7 @@ Public Class GPersonToClient
             ' The region fills the first empty slot among Address3 and Address4, and only once.
             ' Setting the flag afterwards stops it from being written twice. Nothing is written
             ' when the region is empty.
-            lb_RegionNeeded = String.IsNullOrEmpty(la_Address.Region.Value)
+            lb_RegionDone = String.IsNullOrEmpty(la_Address.Region.Value)
 
             Cli.Address1.Value = la_Address.FirstAddress.Value
             If Not String.IsNullOrEmpty(la_Address.SecondAddress.Value) Then
@@ -170,16 +170,16 @@ Public Class GPersonToClient
 
             If Not String.IsNullOrEmpty(la_Address.ThirdAddress.Value) Then
                 Cli.Address3.Value = la_Address.ThirdAddress.Value
-            ElseIf Not lb_RegionNeeded Then
+            ElseIf Not lb_RegionDone Then
                 Cli.Address3.Value = la_Address.Region.Value
-                lb_RegionNeeded = True
+                lb_RegionDone = True
             End If
 
             If Not String.IsNullOrEmpty(la_Address.FourthAddress.Value) Then
                 Cli.Address4.Value = la_Address.FourthAddress.Value
-            ElseIf Not lb_RegionNeeded Then
+            ElseIf Not lb_RegionDone Then
                 Cli.Address4.Value = la_Address.Region.Value
-                lb_RegionNeeded = True
+                lb_RegionDone = True
             End If
 
             If Not String.IsNullOrEmpty(la_Address.City.Value) Then
