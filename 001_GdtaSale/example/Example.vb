@@ -1,7 +1,6 @@
 ' GdtaSale's caller, on an installation laid by the stand-in installer (run it with that
 ' installation's MONO_REGISTRY_PATH and HOME): writes two contacts to GDTA, makes their clients
 ' through person2Client, then updates the first one's client, and prints the client codes.
-Imports GBasic
 
 Module Example
     Private Contacts As Mono.Data.Sqlite.SqliteConnection
