@@ -591,11 +591,11 @@ Module Convert_11_00_00
       ' Writes eight rows (DataType 0 to 7) for the first company, all with SortOrder 0. DataType
       ' 5 takes its representation from Company.B2BOrderBy: 1 gives ERCodeName, anything else
       ' ERName.
-      Dim EDataType As Integer = 0
+      Dim lDataType As Integer = 0
       Do
         Dim lRepresentation As ERepresentation = ERepresentation.ERName
 
-        If EDataType = 5 Then
+        If lDataType = 5 Then
           Dim rdoOrderBy As GBasic.GMDBResultSet = Nothing
 
           lstrSQLCmd = "SELECT B2BOrderBy FROM Company WHERE Code" & gvbsCompanyCode.VBtoSQLEgal
@@ -613,7 +613,7 @@ Module Convert_11_00_00
             rdoOrderBy.Close()
             rdoOrderBy = Nothing
           End If
-        ElseIf EDataType = 6 Then
+        ElseIf lDataType = 6 Then
           ' For DataType 6 the payment types' existing DisplayOrder is copied into the new
           ' SortOrder column.
           lstrSQLCmd = "UPDATE PaymentType SET SortOrder=DisplayOrder WHERE CompanyCode" & gvbsCompanyCode.VBtoSQLEgal
@@ -624,13 +624,13 @@ Module Convert_11_00_00
 
         lstrSQLCmd = "INSERT INTO DataPresentation (CompanyCode, DataType, Representation, SortOrder)"
         lstrSQLCmd = lstrSQLCmd & " VALUES (" & gvbsCompanyCode.VBtoSQL
-        lstrSQLCmd = lstrSQLCmd & ", " & EDataType
+        lstrSQLCmd = lstrSQLCmd & ", " & lDataType
         lstrSQLCmd = lstrSQLCmd & ", " & lRepresentation
         lstrSQLCmd = lstrSQLCmd & ", " & ESortOrder.ESORepresentation
         lstrSQLCmd = lstrSQLCmd & ")"
         gblnOpenDataBase = gvmdbGData.ExecuteQuery(lstrSQLCmd)
-        EDataType += 1
-      Loop While EDataType < 8
+        lDataType += 1
+      Loop While lDataType < 8
 
       ' Table Paymenttype
       gblnOpenDataBase = gvmdbGData.AddColumn("PaymentType", "UseCashDrawer", "bit not null", New GBasic.GBBoolean(False).VBtoSQL(gvmdbGData.BaseType))

@@ -45,16 +45,16 @@ Module Convert_12_03_00
     Private Sub UpdateGSDControl()
         Dim gGConfig As New GConfig
         Dim gDatabaseName As String = ""
-        Dim gDATAGVMDB As New GVMDB
+        Dim gGVMDB As New GVMDB
 
         'Init Gconfig and GVMDB
         gGConfig.Init(MainGVersion.GPath & "\Ini\GSDControl.ini")
         ' AndAlso means Init is attempted only when ReadString returns True. The column is added
         ' with no version check.
-        If gGConfig.ReadString("Database", "GSDControl", "", gDatabaseName) AndAlso gDATAGVMDB.Init(gDatabaseName) Then
-            gDATAGVMDB.AddColumn("Config", "ReadOnlyCoder", "bit not null", "0")
+        If gGConfig.ReadString("Database", "GSDControl", "", gDatabaseName) AndAlso gGVMDB.Init(gDatabaseName) Then
+            gGVMDB.AddColumn("Config", "ReadOnlyCoder", "bit not null", "0")
 
-            gDATAGVMDB.Dispose()
+            gGVMDB.Dispose()
         End If
     End Sub
 End Module
