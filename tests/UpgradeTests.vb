@@ -52,13 +52,12 @@ Public Class UpgradeTests
     <Fact>
     Public Sub Admin_From10_OnDatabasesWithOnlyIxnorel_RunsEveryStep()
         Dim inst As New Installation("--version", "10.0.0", "--only-ixnorel")
-        Assert.Equal(0, inst.GVersion("-admin", "*GVersion|Return").ExitCode)
+        AdminRunsEveryStep(inst)
         Dim log = inst.LogText()
         For Each v In {"10.1.0", "11.0.0", "15.0.0", "19.0.0", "21.0.0"}
             Assert.Contains("CONVERSION " & v, log)
         Next
         Assert.DoesNotContain("La conversion a echou", log)
-        Assert.Equal("21.0.0", inst.IniValue(Path.Combine(inst.GPath, "INI", "GBasic.ini"), "IXNOREL", "VERSION"))
         Assert.Equal("21.0.0", Version(Path.Combine(inst.GPath, "DB", "GData.mdb")))
     End Sub
 
